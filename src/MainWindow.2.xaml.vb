@@ -1,0 +1,5 @@
+Imports FontFamily = System.Windows.Media.FontFamily
+
+Partial Public Class MainWindow
+
+End Class

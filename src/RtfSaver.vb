@@ -1,0 +1,48 @@
+Imports System.IO
+Imports System.Text
+
+Public Class RtfSaver
+    Private CurrentText As String
+    ''' <summary>
+    ''' Appends one paragraph whose RTF control words come from Format. The text goes in unescaped,
+    ''' so a backslash or brace in s is read as RTF markup. A Format not handled below gets no
+    ''' paragraph prefix.
+    ''' </summary>
+    Public Sub AddLine(s As String, Format As RtfFormat)
+        Dim Head As String = ""
+        Select Case Format
+            Case RtfFormat.Title
+                Head = "\pard\sl276\slmult1\qc\lang2052\b\f0\fs60 "
+            Case RtfFormat.FirstLevel
+                Head = "\pard\sl276\slmult1\qc\lang2052\b\f0\fs44 "
+            Case RtfFormat.SecondLevel
+                Head = "\pard\sl276\slmult1\b\fs48 "
+            Case RtfFormat.Context
+                Head = "\pard\b0\sl276\slmult1\fs24 "
+            Case RtfFormat.ThirdLevel
+                Head = "\pard\sl276\slmult1\b\fs32 "
+            Case RtfFormat.Narration
+                Head = "\pard\b0\b\fs24 "
+        End Select
+        Head += s & "\par" & vbCrLf
+        CurrentText += Head
+    End Sub
+    Private ReadOnly Property CurrentRtf As String
+        Get
+            ' The header declares code page 936 and a GB font charset (134), which matches the
+            ' GB2312 encoding used in Save.
+            Dim Head As String = "{\rtf1\ansi\ansicpg936\deff0\deflang1033\deflangfe2052{\fonttbl{\f0\fnil\fcharset134 \'cb\'ce\'cc\'e5;}}" & vbCrLf
+            Head &= "{\*\generator Msftedit 5.41.21.2510;}\viewkind4\uc1"
+            Head &= CurrentText
+            Head &= "}"
+            Return Head
+        End Get
+    End Property
+    Public Sub Save(path As String)
+        Dim FileName As String = path
+        ' The comparison is case-sensitive, so "a.RTF" becomes "a.rtf". A path with no extension
+        ' gets ".rtf" added. An existing file is overwritten.
+        If Not System.IO.Path.GetExtension(path) = ".rtf" Then FileName = System.IO.Path.ChangeExtension(path, ".rtf")
+        File.WriteAllText(FileName, CurrentRtf, Encoding.GetEncoding("GB2312"))
+    End Sub
+End Class
