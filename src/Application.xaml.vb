@@ -60,28 +60,28 @@ Public Class Application
         If FileName <> "" Then
             Dim Suffix As String = LCase(IO.Path.GetExtension(FileName))
             Select Case _Project.OpenAProject(FileName)
-                Case OpenState.ErrorIndex
+                Case OpenState.IndexError
                     DialoadFunction.MsgBox("索引文件错误！", False, False)
-                Case OpenState.AlreadyOpen
+                Case OpenState.IsLock, OpenState.HaveOpenAnProject
                     DialoadFunction.MsgBox("您已经打开了这个项目！", False, False)
-                Case OpenState.NoDirectory
+                Case OpenState.NotExistFilePathOrDir
                     ' This drops the last five characters of the path, so "x.manu" becomes "x".
                     DialoadFunction.MsgBox("找不到Author项目文件夹：" & Left(FileName, FileName.Length - 5), False, False)
-                Case OpenState.NoFoundM
+                Case OpenState.NotNeedFileEx
                     DialoadFunction.MsgBox("指定文件不是Auhtor的项目文件！", False, False)
-                Case OpenState.NoM
+                Case OpenState.NotProject
                     DialoadFunction.MsgBox("这不是Author的项目文件！", False, False)
-                Case OpenState.OpenManuScript
+                Case OpenState.NotProjectFile
                     DialoadFunction.MsgBox("Author项目文件的扩展名为"".manu""，您打开的是项目内容文件！", False, False)
-                Case OpenState.OpenSuccessed
+                Case OpenState.Succeed
                     'nothing
-                Case OpenState.SelectOrCreateDirectory
+                Case OpenState.NotProjectPath
                     DialoadFunction.MsgBox("项目文件夹不是Author的项目文件夹！", False, False)
-                Case OpenState.Unknow, OpenState.UnknowError
+                Case OpenState.OpenFalse
                     DialoadFunction.MsgBox("遇到不可预期的错误！", False, False)
-                Case OpenState.VersionError
+                Case OpenState.ProjectFileError
                     DialoadFunction.MsgBox("项目文件损坏！", False, False)
-                Case OpenState.WarringVersion
+                Case OpenState.VersionError
                     DialoadFunction.MsgBox("项目版本错误！", False, False)
             End Select
             'Auto Save

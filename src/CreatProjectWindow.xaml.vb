@@ -121,7 +121,7 @@ Public Class CreatProjectWindow
         ' default. The description is passed as typed and may be empty.
         Dim Developer As String = If(Not T3.Text = "", T3.Text, My.Computer.Name)
         Dim Publisher As String = If(Not T4.Text = "", T4.Text, "YY小说")
-        Dim Result = CreatANewProject(FolderDirectory, Name, Developer, Publisher, T5.Text)
+        Dim Result = Project.CreatANewProject(FolderDirectory, Name, Developer, Publisher, T5.Text)
         ' An empty result means creation failed. Otherwise the path is exposed through
         ' ProjectFile, and setting DialogResult closes the modal dialog.
         If Not Result = "" Then

@@ -125,31 +125,31 @@ Partial Public Class MainWindow
             Return
         End Try
         Select Case s
-            Case OpenState.SystemFail
+            Case OpenState.HaveOpenAnProject
                 MsgBox("系统发生严重错误，即将退出Author，您的工作可能会丢失，对此我们深表抱歉！")
                 My.Application.HaveDeadlyError = True
             Case OpenState.IndexError
                 MsgBox("索引文件错误！")
-            Case OpenState.AlreadyOpenOne
+            Case OpenState.IsLock
                 MsgBox("您已经打开了这个项目！")
-            Case OpenState.CantFindProject
+            Case OpenState.NotExistFilePathOrDir
                 MsgBox("找不到Author项目：" & path)
                 ' A missing project is removed from the history, and the list is rebound to the
                 ' returned entries.
                 HistoryListBox.DataContext = History.RemoveHistory(path)
-            Case OpenState.ErrorFileType
+            Case OpenState.NotNeedFileEx
                 MsgBox("指定文件不是Auhtor的项目文件！")
-            Case OpenState.ErrorManuType
+            Case OpenState.NotProject
                 MsgBox("这不是Author的项目文件！")
-            Case OpenState.ErrorProjectFile
+            Case OpenState.NotProjectFile
                 MsgBox("Author项目文件的扩展名为"".manu""，您打开的是项目内容文件！")
-            Case OpenState.ErrorProjectFoulder
+            Case OpenState.NotProjectPath
                 MsgBox("项目文件夹不是Author的项目文件夹！")
-            Case OpenState.ErrorUnknowValue
+            Case OpenState.OpenFalse
                 MsgBox("遇到不可预期的错误！")
-            Case OpenState.ErrorVerhoef
+            Case OpenState.ProjectFileError
                 MsgBox("项目文件损坏！")
-            Case OpenState.ErrorVersion
+            Case OpenState.VersionError
                 MsgBox("项目版本错误！")
         End Select
         If s <> OpenState.Succeed Then
@@ -185,31 +185,31 @@ Partial Public Class MainWindow
                 Dim filepath As String = openprojectdiaload.FileName
                 res = My.Application.Project.OpenAProject(filepath)
                 Select Case res
-                    Case OpenState.SystemFail
+                    Case OpenState.HaveOpenAnProject
                         MsgBox("系统发生严重错误，即将退出Author，您的工作可能会丢失，对此我们深表抱歉！")
                         My.Application.HaveDeadlyError = True
                     Case OpenState.IndexError
                         MsgBox("索引文件错误！")
-                    Case OpenState.AlreadyOpenOne
+                    Case OpenState.IsLock
                         MsgBox("您已经打开了这个项目！")
-                    Case OpenState.CantFindProject
+                    Case OpenState.NotExistFilePathOrDir
                         ' This drops the last 5 characters, which is the length of ".manu". The
                         ' dialog filter only allows that extension, so "D:\Novel.manu" is shown as
                         ' the folder "D:\Novel".
                         MsgBox("找不到Author项目文件夹：" & Strings.Left(filepath, filepath.Length - 5))
-                    Case OpenState.ErrorFileType
+                    Case OpenState.NotNeedFileEx
                         MsgBox("指定文件不是Auhtor的项目文件！")
-                    Case OpenState.ErrorManuType
+                    Case OpenState.NotProject
                         MsgBox("这不是Author的项目文件！")
-                    Case OpenState.ErrorProjectFile
+                    Case OpenState.NotProjectFile
                         MsgBox("Author项目文件的扩展名为"".manu""，您打开的是项目内容文件！")
-                    Case OpenState.ErrorProjectFoulder
+                    Case OpenState.NotProjectPath
                         MsgBox("项目文件夹不是Author的项目文件夹！")
-                    Case OpenState.ErrorUnknowValue
+                    Case OpenState.OpenFalse
                         MsgBox("遇到不可预期的错误！")
-                    Case OpenState.ErrorVerhoef
+                    Case OpenState.ProjectFileError
                         MsgBox("项目文件损坏！")
-                    Case OpenState.ErrorVersion
+                    Case OpenState.VersionError
                         MsgBox("项目版本错误！")
                 End Select
         End Select
@@ -402,7 +402,7 @@ Partial Public Class MainWindow
     Private Sub Button_Click_3(sender As Object, e As RoutedEventArgs)
         ' The returned index follows the array order, so reordering the options requires
         ' reordering the cases; any other value does nothing.
-        Select Case ComboboxDiaload("请选择要访问的社区：", , {"起点作者中心", "纵横作者中心", "17K作者中心", "Author - 开发者博客"})
+        Select Case ComboboxDiaload("请选择要访问的社区：", 0, {"起点作者中心", "纵横作者中心", "17K作者中心", "Author - 开发者博客"})
             Case 0
                 Process.Start("http://me.qidian.com/author/authorDoor.aspx")
             Case 1

@@ -8,7 +8,7 @@ Imports System.Windows.Media.Imaging
 Public Class NormalUserBackgroundControl
     Implements IDisposable
 
-    Private WithEvents SettingClass As My.MySettings
+    Private WithEvents SettingClass As MySettings
     Private WithEvents Timer As Timers.Timer
     Private _HideMotto
     Property HideMotto As Boolean

@@ -560,9 +560,9 @@ Public Class Project
         pp.Save(IO.Path.Combine(path, "RecordsIndex.manux"))
         'RecordsIndex.manux
 
-        xP = New XElement(Namespaces.NotesIndex_Namespace.GetName("NotesIndex"))
+        xP = New XElement(Namespaces.Notes_Namespace.GetName("NotesIndex"))
         xP.Add(New XAttribute("maxid", "-1"))
-        xP.Add(New XAttribute("xmlns", Namespaces.NotesIndex_Namespace.NamespaceName))
+        xP.Add(New XAttribute("xmlns", Namespaces.Notes_Namespace.NamespaceName))
         pp = xP
         pp.Save(IO.Path.Combine(path, "NotesIndex.manux"))
         'NotesIndex.manux
@@ -625,7 +625,7 @@ Public Class Project
         Dim id As Integer = _StoryIndexXESources.@maxid.ToString
         id += 1
         ' CreatDir is True, so the folder exists before GetFiles runs.
-        Dim p As String = Me.get_StoryDir(id, True)
+        Dim p As String = Me.StoryDir(id, True)
         Dim f() As String = IO.Directory.GetFiles(p)
         If f.Count > 0 Then
             If IO.Path.GetExtension(f.First) = ".manux" Then
@@ -635,7 +635,7 @@ Public Class Project
             End If
         End If
         ' Recomputed because recovery may have changed id.
-        p = Me.get_StoryDir(id, True)
+        p = Me.StoryDir(id, True)
         Dim x1 As XElement, x2 As XElement
         x2 = New XElement(Namespaces.Story_Namespace.GetName("Story"))
         x2.Add(New XAttribute("xmlns", Namespaces.Story_Namespace.NamespaceName))
@@ -716,7 +716,7 @@ Public Class Project
         If DialoadFunction.MsgBox("发现上次工作中意外（或因未保存）丢失的文件，是否修复？（选否将删除所有这样的文件！）", True, True) Then
             Dim wrei1 As Integer = 0, wrei As Integer = 0, p1 As Integer = i
             For index1 As Integer = i To Integer.MaxValue
-                Dim pp As String = Me.get_StoryDir(index1, False)
+                Dim pp As String = Me.StoryDir(index1, False)
                 Dim ppf As String = IO.Path.Combine(pp, "info.manux")
                 If IO.Directory.Exists(pp) AndAlso IO.File.Exists(ppf) Then
                     '目常目录合格
@@ -750,7 +750,7 @@ Public Class Project
             ' never reset, so the scan stops after ten such ids over the whole scan.
             Dim wrei1 As Integer = 0, p1 As Integer = i
             For index1 As Integer = i To Integer.MaxValue
-                Dim pp As String = Me.get_StoryDir(index1, False)
+                Dim pp As String = Me.StoryDir(index1, False)
                 Dim ppf As String = IO.Path.Combine(pp, "info.manux")
                 If IO.Directory.Exists(pp) AndAlso IO.File.Exists(ppf) Then
                     '目常目录合格
@@ -825,7 +825,7 @@ Public Class Project
         If Not xe.Name = Namespaces.RecordsIndex_Namespace.GetName("i") Then Return -1
         Dim id As Integer = _RecordsIndexXESources.@maxid.ToString
         id += 1
-        Dim p As String = Me.get_RecordDir(id, True)
+        Dim p As String = Me.RecordDir(id, True)
         Dim f() As String = IO.Directory.GetFiles(p)
         If f.Count > 0 Then
             If IO.Path.GetExtension(f.First) = ".manux" Then
@@ -834,7 +834,7 @@ Public Class Project
                 Me.Save()
             End If
         End If
-        p = Me.get_RecordDir(id, True)
+        p = Me.RecordDir(id, True)
         Dim x1 As XElement, x2 As XElement
         x2 = New XElement(Namespaces.Project_Record.GetName("Record"))
         x2.Add(New XAttribute("xmlns", Namespaces.Project_Record.NamespaceName))
@@ -875,7 +875,7 @@ Public Class Project
         If DialoadFunction.MsgBox("发现上次工作中意外（或因未保存）丢失的文件，是否修复？（选否将删除所有这样的文件！）", True, True) Then
             Dim wrei1 As Integer = 0, wrei As Integer = 0, p1 As Integer = i
             For index1 As Integer = i To Integer.MaxValue
-                Dim pp As String = Me.get_RecordDir(index1, False)
+                Dim pp As String = Me.RecordDir(index1, False)
                 Dim ppf As String = IO.Path.Combine(pp, "info.manux")
                 If IO.Directory.Exists(pp) AndAlso IO.File.Exists(ppf) Then
                     '目常目录合格
@@ -900,7 +900,7 @@ Public Class Project
         Else
             Dim wrei1 As Integer = 0, p1 As Integer = i
             For index1 As Integer = i To Integer.MaxValue
-                Dim pp As String = Me.get_RecordDir(index1, False)
+                Dim pp As String = Me.RecordDir(index1, False)
                 Dim ppf As String = IO.Path.Combine(pp, "info.manux")
                 If IO.Directory.Exists(pp) AndAlso IO.File.Exists(ppf) Then
                     '目常目录合格
@@ -998,7 +998,7 @@ Public Class Project
     End Property
     Friend ReadOnly Property notesindexCount As Integer
         Get
-            Dim b = From l As XElement In _NotesIndexXESources.Descendants(Namespaces.NotesIndex_Namespace.GetName("N"))
+            Dim b = From l As XElement In _NotesIndexXESources.Descendants(Namespaces.Notes_Namespace.GetName("N"))
             Return b.Count
         End Get
     End Property
@@ -1104,9 +1104,9 @@ Public Class Project
             Select Case DialoadFunction.AskSave("所有文件")
                 Case AskSaveResault.Save
                     ss = SaveState.Save
-                Case AskSaveResault.NotSave
+                Case AskSaveResault.NoSave
                     ss = SaveState.NoSave
-                Case AskSaveResault.CancelAndClose
+                Case AskSaveResault.Cancel
 
                     cencel = True
                     Exit Sub
@@ -1258,7 +1258,7 @@ Public Class Project
         ' Mid from position 3 takes the text after the two-letter prefix, for example "FN12" gives
         ' 12. Text that is not a number throws in CInt.
         Dim pj As Integer = CInt(Mid(key, 3))
-        Dim q = From l As XElement In Me.NotesIndexXESources.Descendants(Namespaces.NotesIndex_Namespace.GetName("N")) _
+        Dim q = From l As XElement In Me.NotesIndexXESources.Descendants(Namespaces.Notes_Namespace.GetName("N")) _
                   Where (CInt(l.@ID) = pj)
         Dim p As NoteEdit
         If q.Count > 0 Then
@@ -1337,7 +1337,7 @@ Public Class Project
     ''' Gives &lt;project&gt;\Stories\&lt;id&gt;, for example "D:\Books\Tale\Stories\7", and creates
     ''' the folder unless CreatDir is False. Returns "" while no project is open.
     ''' </summary>
-    Public Function get_StoryDir(ByVal id As Integer, Optional CreatDir As Boolean = True) As String
+    Public Function StoryDir(ByVal id As Integer, Optional CreatDir As Boolean = True) As String
         If Not HaveOpened Then Return ""
         Dim p As String = IO.Path.Combine(Directory, "Stories", id)
         If CreatDir AndAlso Not IO.Directory.Exists(p) Then
@@ -1345,7 +1345,7 @@ Public Class Project
         End If
         Return p
     End Function
-    Public Function get_RecordDir(ByVal id As Integer, Optional Creat As Boolean = True) As String
+    Public Function RecordDir(ByVal id As Integer, Optional Creat As Boolean = True) As String
         If Not HaveOpened Then Return ""
         Dim p As String = IO.Path.Combine(Directory, "Records", id)
         If Creat AndAlso Not IO.Directory.Exists(p) Then
@@ -1356,12 +1356,12 @@ Public Class Project
     ''' <summary>
     ''' Gives the note's file path, for example Notes\3.manux. Nothing is created.
     ''' </summary>
-    Public Function get_NotePath(ByVal id As Integer) As String
+    Public Function NotePath(ByVal id As Integer) As String
         If Not HaveOpened Then Return ""
         Dim p As String = IO.Path.Combine(Directory, "Notes", id & ".manux")
         Return p
     End Function
-    Public Function get_PublishPath(ByVal id As Integer) As String
+    Public Function PublishPath(ByVal id As Integer) As String
         If Not HaveOpened Then Return ""
         Dim p As String = IO.Path.Combine(Directory, "Publish", id & ".manux")
         Return p

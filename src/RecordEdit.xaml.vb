@@ -365,7 +365,7 @@ Public Class RecordEdit
 						Case AskSaveResault.Cancel
 							e.Cancel = True
 					End Select
-				Case SaveState.AutoSave
+				Case SaveState.Save
 					Save()
 			End Select
 		End If

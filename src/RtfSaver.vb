@@ -11,17 +11,17 @@ Public Class RtfSaver
     Public Sub AddLine(s As String, Format As RtfFormat)
         Dim Head As String = ""
         Select Case Format
-            Case RtfFormat.Title
+            Case RtfFormat.Titel
                 Head = "\pard\sl276\slmult1\qc\lang2052\b\f0\fs60 "
-            Case RtfFormat.FirstLevel
+            Case RtfFormat.ScendTitel
                 Head = "\pard\sl276\slmult1\qc\lang2052\b\f0\fs44 "
-            Case RtfFormat.SecondLevel
+            Case RtfFormat.GroupTitel
                 Head = "\pard\sl276\slmult1\b\fs48 "
-            Case RtfFormat.Context
+            Case RtfFormat.Text
                 Head = "\pard\b0\sl276\slmult1\fs24 "
-            Case RtfFormat.ThirdLevel
+            Case RtfFormat.CenterTitel
                 Head = "\pard\sl276\slmult1\b\fs32 "
-            Case RtfFormat.Narration
+            Case RtfFormat.Bolid
                 Head = "\pard\b0\b\fs24 "
         End Select
         Head += s & "\par" & vbCrLf

@@ -219,6 +219,44 @@ Partial Public Class SettingWindow
         End If
     End Sub
 
+    ''' <summary>
+    ''' The reverse of Confirm: fills the controls from My.Settings. The Background string is read
+    ''' as NormalUserBackgroundControl reads it. Font and the project's chapter options are filled
+    ''' by the code that already sets them.
+    ''' </summary>
+    Private Sub ReloadSetting()
+        '背景
+        BackgroundStyleSelected.SelectedIndex = My.Settings.BackgroundStyle
+        TileStyleSelected.SelectedIndex = My.Settings.TileStyle
+        Dim s As String = My.Settings.Background
+        Dim cc As ColorConverter = New ColorConverter()
+        If cc.IsValid(s) Then
+            Me.RB_SolidColorBackground.IsChecked = True
+            Me.col_SolidColorSelected.SelectedColor = cc.ConvertFromInvariantString(s)
+        ElseIf s.Length = 18 AndAlso s(0) = "#" AndAlso s(9) = "#" AndAlso cc.IsValid(Strings.Left(s, 9)) AndAlso cc.IsValid(Strings.Right(s, 9)) Then
+            Me.RB_LinerBackground.IsChecked = True
+            Me.col_LinerColorSelected1.SelectedColor = cc.ConvertFromInvariantString(Strings.Left(s, 9))
+            Me.col_LinerColorSelected2.SelectedColor = cc.ConvertFromInvariantString(Strings.Right(s, 9))
+        ElseIf IO.File.Exists(s) Then
+            Me.RB_ImageBackground.IsChecked = True
+            Me.textBox1.Text = s
+        Else
+            Me.RB_DefaultBackground.IsChecked = True
+        End If
+        '标志
+        Me.UseBackImage.IsChecked = My.Settings.ShowImg
+        '格言
+        Dim Motto As New IO.StringReader(My.Settings.motto)
+        Me.Motto1.Text = Motto.ReadLine
+        Me.Motto2.Text = Motto.ReadLine
+        Me.Motto3.Text = Motto.ReadLine
+        '自动保存
+        Me.AutoSaveNumeric.Value = My.Settings.AutoSave
+        Me.CheckedBox_BS.IsChecked = My.Settings.ShowBranchStory
+        Me.CheckedBox_DR.IsChecked = My.Settings.ShowDisposeRecords
+        Me.CheckedBox_DS.IsChecked = My.Settings.ShowDisposeStory
+    End Sub
+
     Private Sub ReSet()
         ' These defaults change My.Settings in memory only. Save runs only from the confirm
         ' button, and the project's chapter options are not reset.

@@ -287,9 +287,9 @@ Public Class ChapterIntegerToStringConversion
             End Try
 
             Select Case My.Application.Project.ChapterNumberFormate
-                Case PublishChapterFormate.ChapterNumber
+                Case PublishChapterFormate.Ch_No
                     Return "第" & ToChinessNormal(i) & "章"
-                Case PublishChapterFormate.ChapterNumberShort
+                Case PublishChapterFormate.Ch_Sh
                     Return "第" & ToChinessShort(i) & "章"
                 Case Else
                     Return ToAlInt(i)

@@ -35,11 +35,11 @@ Public Class asynchronousRTFS
     End Sub
     Private Sub BackgroundWorker1_DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles BackgroundWorker1.DoWork
         Select Case RTFT
-            Case RTFType.publishChapterwrite
+            Case RTFType.PublishChapter
                 PublishChapterWrite()
-            Case RTFType.StorylineWrite
+            Case RTFType.StoryLine
                 StoryLineWrite()
-            Case RTFType.VolumeChapterWrite
+            Case RTFType.VolumeChapter
                 VolumeChapterWrite()
         End Select
 

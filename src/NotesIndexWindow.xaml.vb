@@ -1,0 +1,123 @@
+Imports System.ComponentModel
+
+''' <summary>
+''' The notes list (key "LN"): the N elements of the project's NotesIndex. A double click opens a
+''' note's editor, and the button makes a new note.
+''' </summary>
+Public Class NotesIndexWindow
+    Implements FileEdiWindow
+
+#Region "文件编辑窗口"
+    ''' <summary>
+    ''' Edits go straight into the project's XElement, so there is nothing to save here.
+    ''' </summary>
+    Public Function Close(SaveState As SaveState) As Boolean Implements FileEdiWindow.Close
+        MyBase.Close()
+        Return True
+    End Function
+
+    Public ReadOnly Property FileCode As String Implements FileEdiWindow.FileCode
+        Get
+            Return "LN"
+        End Get
+    End Property
+
+    Public ReadOnly Property FileHeaderText As String Implements FileEdiWindow.FileHeaderText
+        Get
+            Return "索引 - 笔记"
+        End Get
+    End Property
+
+    Public ReadOnly Property FilePath As String Implements FileEdiWindow.FilePath
+        Get
+            Return ""
+        End Get
+    End Property
+
+    Public ReadOnly Property HasSaved As Boolean Implements FileEdiWindow.HasSaved
+        Get
+            Return True
+        End Get
+    End Property
+
+    Public ReadOnly Property IsLoad As Boolean Implements FileEdiWindow.IsLoad
+        Get
+            Return IsLoaded
+        End Get
+    End Property
+
+    Public Sub Save() Implements FileEdiWindow.Save
+
+    End Sub
+
+    Public Sub TryAct() Implements FileEdiWindow.TryAct
+        Try
+            If Not IsLoad Then
+                Show()
+            End If
+            If WindowState = Windows.WindowState.Minimized Then
+                If My.Settings.MainWindowFullScreen Then
+                    WindowState = Windows.WindowState.Maximized
+                Else
+                    WindowState = Windows.WindowState.Normal
+                End If
+            End If
+            Activate()
+        Catch ex As Exception
+
+        End Try
+    End Sub
+#End Region
+
+    Private _FullScreen As Boolean
+    Friend Property FullScreen As Boolean
+        Get
+            Return _FullScreen
+        End Get
+        Set(value As Boolean)
+            If _FullScreen <> value Then
+                _FullScreen = value
+                If value Then
+                    If WindowState = Windows.WindowState.Maximized Then
+                        WindowState = Windows.WindowState.Normal
+                    End If
+                    Me.WindowStyle = Windows.WindowStyle.None
+                    Me.ResizeMode = Windows.ResizeMode.NoResize
+                    WindowState = Windows.WindowState.Maximized
+                Else
+                    Me.WindowStyle = Windows.WindowStyle.SingleBorderWindow
+                    Me.ResizeMode = Windows.ResizeMode.CanResizeWithGrip
+                    WindowState = Windows.WindowState.Normal
+                End If
+            End If
+        End Set
+    End Property
+
+    Private Sub NotesIndexWindow_StateChanged(sender As Object, e As EventArgs) Handles Me.StateChanged
+        If Me.WindowState = Windows.WindowState.Maximized AndAlso Not FullScreen AndAlso My.Settings.MainWindowFullScreen Then
+            FullScreen = True
+        End If
+    End Sub
+
+    Public Sub New()
+        InitializeComponent()
+        Me.FullScreen = My.Settings.MainWindowFullScreen
+        DataContext = My.Application.Project.NotesIndexXESources
+        My.Application.SetFont(Me)
+    End Sub
+
+    Private Sub Window_Closing_1(sender As Object, e As CancelEventArgs)
+        My.Application.Project.RemoveWindowFromCollection(FileCode)
+    End Sub
+
+    Private Sub NotesListBox_MouseDoubleClick_1(sender As Object, e As MouseButtonEventArgs)
+        Dim n As XElement = NotesListBox.SelectedItem
+        If Not IsNothing(n) Then
+            My.Application.Project.OpenEditWindow("FN" & n.@ID).TryAct()
+        End If
+    End Sub
+
+    Private Sub NewNoteButton_Click_1(sender As Object, e As RoutedEventArgs)
+        My.Application.Project.CreacNewNote().TryAct()
+    End Sub
+End Class
