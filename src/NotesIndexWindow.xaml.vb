@@ -11,7 +11,7 @@ Public Class NotesIndexWindow
     ''' <summary>
     ''' Edits go straight into the project's XElement, so there is nothing to save here.
     ''' </summary>
-    Public Function Close(SaveState As SaveState) As Boolean Implements FileEdiWindow.Close
+    Public Overloads Function Close(SaveState As SaveState) As Boolean Implements FileEdiWindow.Close
         MyBase.Close()
         Return True
     End Function
