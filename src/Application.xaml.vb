@@ -50,7 +50,7 @@ Public Class Application
         'Project Open
         Dim FileName As String = ""
         ' Only the first argument that names an existing file is used. With no such argument, no
-        ' project is opened and auto-save is not set up here.
+        ' project is opened here.
         For Each item In e.Args
             If IO.File.Exists(item) Then
                 FileName = item
@@ -59,6 +59,9 @@ Public Class Application
         Next
         If FileName <> "" Then
             Dim Suffix As String = LCase(IO.Path.GetExtension(FileName))
+            ' A message box shown here is the first window; closing it must not end the program
+            ' before MainWindow opens.
+            ShutdownMode = ShutdownMode.OnExplicitShutdown
             Select Case _Project.OpenAProject(FileName)
                 Case OpenState.IndexError
                     DialoadFunction.MsgBox("索引文件错误！", False, False)
@@ -84,9 +87,10 @@ Public Class Application
                 Case OpenState.VersionError
                     DialoadFunction.MsgBox("项目版本错误！", False, False)
             End Select
-            'Auto Save
-            SetAutoSave()
+            ShutdownMode = ShutdownMode.OnLastWindowClose
         End If
+        'Auto Save
+        SetAutoSave()
 
         'set font
         ReloadFont()
@@ -229,9 +233,14 @@ Public Class Application
     End Sub
 
     Private Sub Timer_Elapsed(sender As Object, e As ElapsedEventArgs) Handles Timer.Elapsed
-        If Not Project.HaveSaved Then
-            Project.Save()
-        End If
+        ' Elapsed runs on a thread-pool thread, and Save reads the editors' controls, so it runs
+        ' through the dispatcher.
+        Dispatcher.Invoke(
+            Sub()
+                If Not Project.HaveSaved Then
+                    Project.Save()
+                End If
+            End Sub)
     End Sub
 
     ''' <summary>

@@ -105,9 +105,14 @@ Public Class IconSelector
             Dim c1 = Colors.Red
             Dim duration1 = New Duration(TimeSpan.FromSeconds(0.0))
             Dim ani1 = New ColorAnimation(c1, duration1)
-            ' Passing Nothing removes the red animation and restores the normal brushes.
-            scr.BeginAnimation(Control.BorderBrushProperty, Nothing)
-            scr.BeginAnimation(Control.ForegroundProperty, Nothing)
+            ' Passing Nothing removes the red animation and restores the normal brushes. The
+            ' cast or the animation throws if a brush is not an animatable SolidColorBrush; only
+            ' the colour cue is lost then.
+            Try
+                CType(scr.BorderBrush, SolidColorBrush).BeginAnimation(SolidColorBrush.ColorProperty, Nothing)
+                CType(scr.Foreground, SolidColorBrush).BeginAnimation(SolidColorBrush.ColorProperty, Nothing)
+            Catch ex As Exception
+            End Try
             SetImage(newpath)
         Else
             Dim c1 = Colors.Red
@@ -115,8 +120,11 @@ Public Class IconSelector
             Dim ani1 = New ColorAnimation(c1, duration1)
             ' A zero-length animation holds its end value, so the box stays red while the path is
             ' invalid.
-            scr.BeginAnimation(Control.BorderBrushProperty, ani1)
-            scr.BeginAnimation(Control.ForegroundProperty, ani1)
+            Try
+                CType(scr.BorderBrush, SolidColorBrush).BeginAnimation(SolidColorBrush.ColorProperty, ani1)
+                CType(scr.Foreground, SolidColorBrush).BeginAnimation(SolidColorBrush.ColorProperty, ani1)
+            Catch ex As Exception
+            End Try
             CoverImage.Source = Nothing
         End If
     End Sub

@@ -107,6 +107,7 @@ Public Class Project
             _PublishXESources = Nothing
             _NotesIndexXESources = Nothing
             XESources = Nothing
+            _Lock.Dispose()
             Return OpenState.IndexError      '缺少和先锋文件
         End Try
 
@@ -248,10 +249,13 @@ Public Class Project
             Dim index As Integer = textbox.SelectionStart
             Dim s As String = xe.Value
             Dim ss As String = My.Computer.Clipboard.GetText
+            ' SetText refuses an empty string: an empty key inserts nothing, and a clipboard that
+            ' held no text is left with none.
+            If s = "" Then Return True
             My.Computer.Clipboard.SetText(s)
             textbox.Paste()
             '恢复剪辑板中原来的数据（只有第一个是原生数据，后面都是用户输入的）
-            My.Computer.Clipboard.SetText(ss)
+            If ss = "" Then My.Computer.Clipboard.Clear() Else My.Computer.Clipboard.SetText(ss)
             Return True    '修改完成，顺利返回
         Else
             Return False   '修改失败，不知名原因

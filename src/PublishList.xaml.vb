@@ -388,6 +388,9 @@ Public Class PublishList
     Private Sub ToggleButton_Checked_1(sender As Object, e As RoutedEventArgs)
         Dim TB As Primitives.ToggleButton = sender
         Dim TheBeChecked = CType(TB.DataContext, XElement)
+        ' Loading a chapter that is already published checks the toggle too; nothing is asked or
+        ' written then.
+        If CBool(TheBeChecked.@Publish) Then Exit Sub
         Dim Vov As XElement = VolumeListBox.SelectedItem
         If (Vov.Elements.First.Equals(TheBeChecked)) Then   '如果是第一章则正常更新
             TB.GetBindingExpression(Primitives.ToggleButton.IsCheckedProperty).UpdateSource()

@@ -46,6 +46,8 @@ Public Class RandomNameToolWindow
     End Sub
 
     Private Sub Button_Click_2(sender As Object, e As RoutedEventArgs)
+        ' SetText refuses an empty string.
+        If EditBox.Text = "" Then Exit Sub
         My.Computer.Clipboard.SetText(EditBox.Text)
     End Sub
 
@@ -118,6 +120,14 @@ Public Class RandomNameToolWindow
         Dim f As New Data.Binding("Elements[{http://www.Author.com/randomnamed}Select_Char_AtValue]/Value")
         f.Mode = Data.BindingMode.TwoWay
         Slider1.SetBinding(NumericUpDown.ValueProperty, f)
+
+        ' Each option control binds to the element of its own name.
+        For Each o As Primitives.ToggleButton In {ChinessButton, EnglishButton_1, CheckSexy_1, CheckSexy_2, CheckSexy_3, checkbox_UsePopu, checkBox_RadomReplace,
+                                                 Checkbox_ToTraditionalChiness, Checkbox_SetMaxValueOrMinValue, Q_Length, O_Length, checkBox, radioButton}
+            Dim t As New Data.Binding("Elements[{http://www.Author.com/randomnamed}" & o.Name & "]/Value")
+            t.Mode = Data.BindingMode.TwoWay
+            o.SetBinding(Primitives.ToggleButton.IsCheckedProperty, t)
+        Next
     End Sub
 
 
