@@ -14,8 +14,8 @@ Public Class RecordIndexSelector
         Dim data = B.DataContext
         DataContext = data
         SelectedItem = CType(data, XElement)
-        ' The SelectionChanged raised here has index -1, which the handler ignores, so
-        ' SelectedItem stays on the ancestor.
+        ' The SelectionChanged raised here has index -1, for which the handler sets SelectedItem
+        ' to the DataContext, the same ancestor.
         ItemListbox.SelectedIndex = -1
         e.Handled = True
     End Sub
@@ -71,20 +71,21 @@ Public Class RecordIndexSelector
                 DataContext = data
             End If
             SelectedItem = data
+        Else
+            ' A cleared selection, as when the selected folder is deleted or moved away, falls
+            ' back to the level shown.
+            SelectedItem = CurrentParentItem
         End If
         e.Handled = True
     End Sub
 
     Private Sub RecordIndexSelector_DataContextChanged(sender As Object, e As System.Windows.DependencyPropertyChangedEventArgs) Handles Me.DataContextChanged
-        ' This only seeds SelectedItem from the initial DataContext. After loading, the click
-        ' handlers set it themselves.
-        If Not IsLoaded Then
-            Dim dt As Object = DataContext
-            If (Not IsNothing(dt)) AndAlso (TypeOf dt Is XElement) Then
-                Dim x As XElement = CType(dt, XElement)
-                If x.Name = Namespaces.RecordsIndex_Namespace.GetName("i") Then
-                    SelectedItem = x
-                End If
+        ' SelectedItem follows every DataContext, including those a window sets after loading.
+        Dim dt As Object = DataContext
+        If (Not IsNothing(dt)) AndAlso (TypeOf dt Is XElement) Then
+            Dim x As XElement = CType(dt, XElement)
+            If x.Name = Namespaces.RecordsIndex_Namespace.GetName("i") Then
+                SelectedItem = x
             End If
         End If
     End Sub
