@@ -103,10 +103,10 @@ Partial Public Class RecordFillModeEdit : Inherits UserControl
             DialoadFunction.MsgBox("系统出错，添加失败。", False, False)
             Exit Sub
         End If
-        ' Unlike AddToIndex, no SucceedToAddRecordsIndex event is raised after a record is added.
         My.Application.Project.CreatNewRecord(tempText, CurrentParentItem, -1, Me.TextBox1.Text)
         Me.TextBox1.Text = ""
         Me.TitelTextBox1.Text = ""
+        RaiseEvent SucceedToAddRecordsIndex(Me, New EventArgs())
     End Sub
 
     Private Sub TextBox1_KeyUp_1(sender As Object, e As KeyEventArgs)

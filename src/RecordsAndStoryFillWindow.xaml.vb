@@ -270,4 +270,8 @@ Public Class RecordsAndStoryFillWindow
         Me.StoryList.SelectedGroupe(-2)
     End Sub
 
+    Private Sub StoryFiller_SucceedToAddStory(sender As Object, e As EventArgs) Handles StoryFiller.SucceedToAddStory
+        Me.StoryList.ItemListBox.GetBindingExpression(ItemsControl.ItemsSourceProperty).UpdateTarget()
+    End Sub
+
 End Class

@@ -75,6 +75,7 @@ Public Class StoryFillMoeEditor
     End Property
 
     Public Event SucceedToAddStoryIndex(ByVal sender As Object, ByVal e As EventArgs)
+    Public Event SucceedToAddStory(ByVal sender As Object, ByVal e As EventArgs)
     Private Sub AddToIndex()
         Dim Text As String = Me.AddIndexTextBox.Text
         ' An empty name keeps the input panel open and only shows a message.
@@ -141,6 +142,7 @@ Public Class StoryFillMoeEditor
         Else
             TextBox1.Text = ""
             TitelTextBox1.Text = ""
+            RaiseEvent SucceedToAddStory(Me, New EventArgs())
         End If
     End Sub
 
