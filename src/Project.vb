@@ -692,9 +692,9 @@ Public Class Project
         Dim l As Integer = xe.Elements.Count
 
         ' instr is the position among the group's children to insert before. Example: with 3
-        ' children, instr 1 makes the new entry the second child. instr 0, a negative value, or 3
-        ' or more appends it instead.
-        If instr > 0 AndAlso instr < l Then
+        ' children, instr 1 makes the new entry the second child and instr 0 the first. A negative
+        ' value, or 3 or more, appends it instead.
+        If instr >= 0 AndAlso instr < l Then
             xe.Elements().ElementAt(instr).AddBeforeSelf(x1)
         Else
             xe.Add(x1)
@@ -860,7 +860,7 @@ Public Class Project
         x1 = CreatRecordIndexXelement(id, Titel)
         Dim l As Integer = xe.Elements.Count
 
-        If instr > 0 AndAlso instr < l Then
+        If instr >= 0 AndAlso instr < l Then
             xe.Elements().ElementAt(instr).AddBeforeSelf(x1)
         Else
             xe.Add(x1)

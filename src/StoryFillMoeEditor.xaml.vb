@@ -132,8 +132,9 @@ Public Class StoryFillMoeEditor
                 End If
             Next
         End If
-        ' With the selected story as the third child (Index 2), R2 gives 2 and R3 gives 3.
-        If R3.IsChecked Then
+        ' With the selected story as the third child (Index 2), R2 gives 2 and R3 gives 3. With no
+        ' selected story found, Index stays -1, which appends.
+        If R3.IsChecked AndAlso Index > -1 Then
             Index += 1
         End If
         Dim Success As Integer = My.Application.Project.CreatNewStory(Title, CurrentParentItem, Index, TextBox1.Text)
