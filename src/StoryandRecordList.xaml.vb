@@ -331,6 +331,7 @@ Public Class StoryandRecordList
         If l < 5 Then
             Me.RecordIndexSelector.DataContext = p
         End If
+        Me.RecordIndexSelector.ReloadData()
     End Sub
 
     Private Sub Button_Click_7(sender As Object, e As RoutedEventArgs)
