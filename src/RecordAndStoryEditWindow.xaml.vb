@@ -363,6 +363,7 @@ Public Class RecordAndStoryEditWindow
                             tMover.Remove()
                             cAfterElement.Add(tMover)
                         Next
+                        Me.RecordItemListBox.GetBindingExpression(ItemsControl.ItemsSourceProperty).UpdateTarget()
                     End If
                 End If
 
@@ -637,6 +638,7 @@ Public Class RecordAndStoryEditWindow
             For Each item In cList
                 item.Remove()
             Next
+            Me.RecordItemListBox.GetBindingExpression(ItemsControl.ItemsSourceProperty).UpdateTarget()
         End If
     End Sub
 
