@@ -231,14 +231,14 @@ Public Class StoryEdit
 
         Dim Path As String = IO.Path.Combine(FileDir, "info.manux")
         If Not IO.File.Exists(Path) Then
-            Dim x As New XElement(System.Xml.Linq.XName.[Get]("Story", "http://www.author.com/record")) '创建新目录
+            Dim x As New XElement(System.Xml.Linq.XName.[Get]("Story", "http://www.author.com/story")) '创建新目录
             ' Declaring the namespace as default makes the saved file write child elements without
             ' a prefix.
-            x.Add(New XAttribute(System.Xml.Linq.XName.[Get]("xmlns", ""), "http://www.author.com/record"))
-            x.Add(New XElement(System.Xml.Linq.XName.[Get]("Titel", "http://www.author.com/record"), "故事" & CStr(ID)))
-            x.Add(New XElement(System.Xml.Linq.XName.[Get]("Images", "http://www.author.com/record"), ""))
-            x.Add(New XElement(System.Xml.Linq.XName.[Get]("Detail", "http://www.author.com/record"), "故事在打开过程中遇到不存在的错误，可能是因为您意外地删除了档案却没有保存项目，或者是您直接在文件资源管理器中删除了项目文件夹的内容。现在为您创建了新的故事文件。"))
-            x.Add(New XElement(System.Xml.Linq.XName.[Get]("MainLine", "http://www.author.com/record"), ""))
+            x.Add(New XAttribute(System.Xml.Linq.XName.[Get]("xmlns", ""), "http://www.author.com/story"))
+            x.Add(New XElement(System.Xml.Linq.XName.[Get]("Titel", "http://www.author.com/story"), "故事" & CStr(ID)))
+            x.Add(New XElement(System.Xml.Linq.XName.[Get]("Images", "http://www.author.com/story"), ""))
+            x.Add(New XElement(System.Xml.Linq.XName.[Get]("Detail", "http://www.author.com/story"), "故事在打开过程中遇到不存在的错误，可能是因为您意外地删除了档案却没有保存项目，或者是您直接在文件资源管理器中删除了项目文件夹的内容。现在为您创建了新的故事文件。"))
+            x.Add(New XElement(System.Xml.Linq.XName.[Get]("MainLine", "http://www.author.com/story"), ""))
             x.Save(Path)
         End If
 
