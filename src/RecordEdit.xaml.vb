@@ -253,6 +253,7 @@ Public Class RecordEdit
 	''' IndexXES_Changed.
 	''' </summary>
 	Private Sub TextBox_TextChanged_1(sender As Object, e As TextChangedEventArgs)
+		_HaveSaved = False
 		Dim text = DirectCast(sender, TextBox).Text
 		IndexXES.@n = text
 	End Sub
