@@ -414,14 +414,14 @@ Public Class Project
     '检查文件夹是否符合建立工程的条件
     Public Shared Function ISProjectPath(ByVal Path As String) As Boolean
         If Not IO.Directory.Exists(Path) Then Return False
-        Dim FILES As String() = {"StoryIndex.manux", "Publish.manux", "RecordIndex.manux", "NotesIndex.manux"}
+        Dim FILES As String() = {"StoryIndex.manux", "Publish.manux", "RecordsIndex.manux", "NotesIndex.manux"}
         Dim f As Boolean = True
         For Each p As String In FILES
-            f = f Or IO.File.Exists(IO.Path.Combine(Path, p))
+            f = f And IO.File.Exists(IO.Path.Combine(Path, p))
         Next
         Dim dir As String() = {"Stories", "Records", "Notes", "Publish"}
         For Each p As String In dir
-            f = f Or IO.Directory.Exists(IO.Path.Combine(Path, p))
+            f = f And IO.Directory.Exists(IO.Path.Combine(Path, p))
         Next
         Return f
     End Function
