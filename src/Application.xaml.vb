@@ -156,7 +156,10 @@ Public Class Application
                 End If
             End If
         Next
-        CType(My.Application.MainWindow, MainWindow).WhenProjectClose()
+        Dim mw = TryCast(My.Application.MainWindow, MainWindow)
+        If Not IsNothing(mw) Then
+            mw.WhenProjectClose()
+        End If
     End Sub
 
     Private Sub _Project_ProjectClosing(sender As Object, e As EventArgs) Handles _Project.ProjectClosing
