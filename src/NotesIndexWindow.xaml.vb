@@ -69,39 +69,8 @@ Public Class NotesIndexWindow
     End Sub
 #End Region
 
-    Private _FullScreen As Boolean
-    Friend Property FullScreen As Boolean
-        Get
-            Return _FullScreen
-        End Get
-        Set(value As Boolean)
-            If _FullScreen <> value Then
-                _FullScreen = value
-                If value Then
-                    If WindowState = Windows.WindowState.Maximized Then
-                        WindowState = Windows.WindowState.Normal
-                    End If
-                    Me.WindowStyle = Windows.WindowStyle.None
-                    Me.ResizeMode = Windows.ResizeMode.NoResize
-                    WindowState = Windows.WindowState.Maximized
-                Else
-                    Me.WindowStyle = Windows.WindowStyle.SingleBorderWindow
-                    Me.ResizeMode = Windows.ResizeMode.CanResizeWithGrip
-                    WindowState = Windows.WindowState.Normal
-                End If
-            End If
-        End Set
-    End Property
-
-    Private Sub NotesIndexWindow_StateChanged(sender As Object, e As EventArgs) Handles Me.StateChanged
-        If Me.WindowState = Windows.WindowState.Maximized AndAlso Not FullScreen AndAlso My.Settings.MainWindowFullScreen Then
-            FullScreen = True
-        End If
-    End Sub
-
     Public Sub New()
         InitializeComponent()
-        Me.FullScreen = My.Settings.MainWindowFullScreen
         DataContext = My.Application.Project.NotesIndexXESources
         My.Application.SetFont(Me)
     End Sub
