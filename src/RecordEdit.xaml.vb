@@ -365,6 +365,7 @@ Public Class RecordEdit
 							Save()
 						Case AskSaveResault.Cancel
 							e.Cancel = True
+							Return
 					End Select
 				Case SaveState.Save
 					Save()

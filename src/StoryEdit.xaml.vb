@@ -333,6 +333,7 @@ Public Class StoryEdit
                     Select Case R
                         Case AskSaveResault.Cancel
                             e.Cancel = True
+                            Return
                         Case AskSaveResault.Save
                             Me.Save()
                     End Select
