@@ -420,7 +420,7 @@ Public Class RecordEdit
 		Dim aa = InfoXES.Elements(XName.Get("Detail", "http://www.author.com/record")).First
 		Dim dtstring = aa.Value
 
-		saver.AddLine(dtstring, RtfFormat.Text)
+		WriteLinesString(saver, dtstring)
 		If PropertyXES.HasElements Then
 			saver.AddLine("相关描述", RtfFormat.ScendTitel)
 			For Each item In PropertyXES.Elements
