@@ -326,8 +326,8 @@ Public Class Project
 #Region "VolumeChapter"
 
     ''' <summary>
-    ''' The old value is read before writing. Chapters are renumbered only when this turns from
-    ''' False to True while AutoChapter is on.
+    ''' The old value is read before writing. Chapters are renumbered when this changes while
+    ''' AutoChapter is on.
     ''' </summary>
     Property VolumeChapter As Boolean
         Get
@@ -336,26 +336,15 @@ Public Class Project
         Set(value As Boolean)
             Dim f As Boolean = VolumeChapter
             XESources.Elements(Namespaces.Project_Namespace.GetName("VolumeChapter")).First.SetValue(value)
-            If Not f Then
-                If value Then
-                    If AutoChapter Then
-                        '要求往下设置
-                        For Each p As XElement In PublishXESources.Elements
-                            ' Numbers the Chapter children of each top-level Publish child
-                            ' separately. Example: volumes with 3 and 2 chapters get Nu 1, 2, 3
-                            ' and 1, 2.
-                            Me.ReChapter(p)
-                        Next
-                    End If
-                End If
+            If f <> value AndAlso AutoChapter Then
+                Me.ReChapterByOption()
             End If
         End Set
     End Property
 
 #End Region
     ''' <summary>
-    ''' Turning this from False to True numbers all chapters in document order across volumes.
-    ''' Example: 3 and 2 chapters get Nu 1 to 5.
+    ''' Turning this from False to True renumbers the chapters as VolumeChapter says.
     ''' </summary>
     Property AutoChapter As Boolean
         Get
@@ -364,10 +353,8 @@ Public Class Project
         Set(value As Boolean)
             Dim f As Boolean = AutoChapter
             XESources.Elements(Namespaces.Project_Namespace.GetName("AutoChapter")).First.SetValue(value)
-            If Not f Then
-                If value Then
-                    Me.ReChapter()
-                End If
+            If Not f AndAlso value Then
+                Me.ReChapterByOption()
             End If
         End Set
     End Property
@@ -972,6 +959,19 @@ Public Class Project
             Return b.Count
         End Get
     End Property
+    ''' <summary>
+    ''' With VolumeChapter each volume is numbered from 1 (3 and 2 chapters get Nu 1, 2, 3 and
+    ''' 1, 2); without it, numbering runs in document order across volumes (Nu 1 to 5).
+    ''' </summary>
+    Private Sub ReChapterByOption()
+        If VolumeChapter Then
+            For Each p As XElement In PublishXESources.Elements
+                Me.ReChapter(p)
+            Next
+        Else
+            Me.ReChapter()
+        End If
+    End Sub
     '重新更新序号
     Private Sub ReChapter()
         With Me.PublishXESources
