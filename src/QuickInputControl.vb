@@ -40,6 +40,15 @@ Public Class QuickInputControl
     Private Sub UserControl_Loaded_1(sender As Object, e As RoutedEventArgs)
         ButtonText.Text = "F" & Me.IDKey
         ReLoadInputValue()
+        AddHandler My.Application.Project.QuickStringChanged, AddressOf Project_QuickStringChanged
+    End Sub
+
+    Private Sub UserControl_Unloaded_1(sender As Object, e As RoutedEventArgs)
+        RemoveHandler My.Application.Project.QuickStringChanged, AddressOf Project_QuickStringChanged
+    End Sub
+
+    Private Sub Project_QuickStringChanged(sender As Object, e As QuickInputChangedEventArgs)
+        If e.Key = Me.IDKey Then ReLoadInputValue()
     End Sub
 
     Friend Sub ReLoadInputValue()
