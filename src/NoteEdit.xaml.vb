@@ -75,17 +75,19 @@ Public Class NoteEdit
     End Sub
 
     Private Sub T0_KeyUp_1(sender As Object, e As KeyEventArgs)
+        ' F10 comes as a system key: e.Key is then Key.System and the key is in e.SystemKey.
+        Dim pressedKey As Key = If(e.Key = Key.System, e.SystemKey, e.Key)
         ' T1 shares this handler, so sender is whichever box raised the key.
         If TypeOf sender Is TextBox AndAlso ((e.KeyboardDevice.IsKeyDown(Key.LeftCtrl) Or e.KeyboardDevice.IsKeyDown(Key.RightCtrl))) Then
             If e.Key = Key.S Then
                 Me.Save()
-            ElseIf (e.Key >= Key.F1 AndAlso e.Key <= Key.F10) Then
+            ElseIf (pressedKey >= Key.F1 AndAlso pressedKey <= Key.F10) Then
                 ' F1..F10 map to slots 1..10: Ctrl+F3 stores the selection in slot 3, and plain F3
                 ' inserts it.
-                My.Application.Project.SetQuickInputKey(e.Key - Key.F1 + 1, CType(sender, TextBox).SelectedText)
+                My.Application.Project.SetQuickInputKey(pressedKey - Key.F1 + 1, CType(sender, TextBox).SelectedText)
             End If
-        ElseIf (e.Key >= Key.F1 AndAlso e.Key <= Key.F10) Then
-            My.Application.Project.InstrQuickInput(e.Key - Key.F1 + 1, CType(sender, TextBox))
+        ElseIf (pressedKey >= Key.F1 AndAlso pressedKey <= Key.F10) Then
+            My.Application.Project.InstrQuickInput(pressedKey - Key.F1 + 1, CType(sender, TextBox))
         End If
     End Sub
 #End Region

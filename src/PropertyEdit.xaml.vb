@@ -61,12 +61,14 @@ Partial Public Class PropertyEdit
     End Sub
 
     Private Sub Textbox_KeyUp_1(sender As System.Object, e As System.Windows.Input.KeyEventArgs)
+        ' F10 comes as a system key: e.Key is then Key.System and the key is in e.SystemKey.
+        Dim pressedKey As Key = If(e.Key = Key.System, e.SystemKey, e.Key)
         If TypeOf sender Is TextBox AndAlso (e.KeyboardDevice.IsKeyDown(Key.LeftCtrl) Or e.KeyboardDevice.IsKeyDown(Key.RightCtrl)) Then
             ' Ctrl+F1..F10 stores the selection in slot 1..10, so Ctrl+F3 uses slot 3. Without
             ' Ctrl, the same keys insert that slot's snippet.
-            If e.Key >= Key.F1 AndAlso e.Key <= Key.F10 Then My.Application.Project.SetQuickInputKey(CByte(e.Key - Key.F1 + 1), DirectCast(sender, TextBox).SelectedText)
+            If pressedKey >= Key.F1 AndAlso pressedKey <= Key.F10 Then My.Application.Project.SetQuickInputKey(CByte(pressedKey - Key.F1 + 1), DirectCast(sender, TextBox).SelectedText)
         Else
-            If e.Key >= Key.F1 AndAlso e.Key <= Key.F10 Then My.Application.Project.InstrQuickInput(CByte(e.Key - Key.F1 + 1), DirectCast(sender, TextBox))
+            If pressedKey >= Key.F1 AndAlso pressedKey <= Key.F10 Then My.Application.Project.InstrQuickInput(CByte(pressedKey - Key.F1 + 1), DirectCast(sender, TextBox))
         End If
     End Sub
 

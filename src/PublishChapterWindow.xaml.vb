@@ -86,19 +86,21 @@ Public Class PublishChapterWindow
     End Sub
 
     Private Sub T0_KeyUp_1(sender As Object, e As KeyEventArgs)
+        ' F10 comes as a system key: e.Key is then Key.System and the key is in e.SystemKey.
+        Dim pressedKey As Key = If(e.Key = Key.System, e.SystemKey, e.Key)
         '//////////////////////////////////////////////////////////////////////////////////////////////////////QuickInput
         If TypeOf sender Is TextBox AndAlso (e.KeyboardDevice.IsKeyDown(Key.LeftCtrl) Or e.KeyboardDevice.IsKeyDown(Key.RightCtrl)) Then
             If e.Key = Key.S Then
                 Save()
-            ElseIf e.Key >= Key.F1 AndAlso e.Key <= Key.F10 Then
+            ElseIf pressedKey >= Key.F1 AndAlso pressedKey <= Key.F10 Then
                 ' Ctrl+F1 to Ctrl+F10 store the selected text in slots 1 to 10. For example,
                 ' Ctrl+F3 gives 3.
-                My.Application.Project.SetQuickInputKey(e.Key - Key.F1 + 1, CType(sender, TextBox).SelectedText)
+                My.Application.Project.SetQuickInputKey(pressedKey - Key.F1 + 1, CType(sender, TextBox).SelectedText)
             End If
         Else
-            If e.Key >= Key.F1 AndAlso e.Key <= Key.F10 Then
+            If pressedKey >= Key.F1 AndAlso pressedKey <= Key.F10 Then
                 ' Without Ctrl, the same keys insert the stored snippet into the focused box.
-                My.Application.Project.InstrQuickInput(e.Key - Key.F1 + 1, CType(sender, TextBox))
+                My.Application.Project.InstrQuickInput(pressedKey - Key.F1 + 1, CType(sender, TextBox))
             End If
         End If
     End Sub

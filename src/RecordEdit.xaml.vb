@@ -375,17 +375,19 @@ Public Class RecordEdit
 	End Sub
 
 	Private Sub Textbox_KeyUp_1(sender As Object, e As KeyEventArgs)
+		' F10 comes as a system key: e.Key is then Key.System and the key is in e.SystemKey.
+		Dim pressedKey As Key = If(e.Key = Key.System, e.SystemKey, e.Key)
 		' Only the left Ctrl key counts here, unlike PropertyEditBox_KeyUp_1.
 		If TypeOf sender Is TextBox AndAlso e.KeyboardDevice.IsKeyDown(Key.LeftCtrl) Then
 			If e.Key = Key.S Then
 				Save()
-			ElseIf e.Key >= Key.F1 AndAlso e.Key <= Key.F10 Then
+			ElseIf pressedKey >= Key.F1 AndAlso pressedKey <= Key.F10 Then
 				' Key.F1 is 90, so subtracting 89 maps F1 to F10 onto slots 1 to 10.
-				My.Application.Project.SetQuickInputKey(CByte(e.Key - 89), DirectCast(sender, TextBox).SelectedText)
+				My.Application.Project.SetQuickInputKey(CByte(pressedKey - 89), DirectCast(sender, TextBox).SelectedText)
 			End If
 		Else
-			If e.Key >= Key.F1 AndAlso e.Key <= Key.F10 Then
-				My.Application.Project.InstrQuickInput(CByte(e.Key - 89), sender)
+			If pressedKey >= Key.F1 AndAlso pressedKey <= Key.F10 Then
+				My.Application.Project.InstrQuickInput(CByte(pressedKey - 89), sender)
 			End If
 		End If
 	End Sub

@@ -110,17 +110,19 @@ Partial Public Class RecordFillModeEdit : Inherits UserControl
     End Sub
 
     Private Sub TextBox1_KeyUp_1(sender As Object, e As KeyEventArgs)
-        ' F1 to F10 are consecutive Key values, so e.Key - Key.F1 + 1 gives 1 to 10, matching
+        ' F10 comes as a system key: e.Key is then Key.System and the key is in e.SystemKey.
+        Dim pressedKey As Key = If(e.Key = Key.System, e.SystemKey, e.Key)
+        ' F1 to F10 are consecutive Key values, so pressedKey - Key.F1 + 1 gives 1 to 10, matching
         ' IDKey. For example, F3 gives 3.
-        If e.Key >= Key.F1 And e.Key <= Key.F10 Then
+        If pressedKey >= Key.F1 And pressedKey <= Key.F10 Then
             ' This handler serves both the title box and the content box, so sender is always a
             ' TextBox.
             Dim tempControl As TextBox = sender
             If e.KeyboardDevice.IsKeyDown(Key.LeftCtrl) Or e.KeyboardDevice.IsKeyDown(Key.RightCtrl) Then
                 ' With nothing selected, an empty string is stored for that key.
-                My.Application.Project.SetQuickInputKey(e.Key - Key.F1 + 1, tempControl.SelectedText)
+                My.Application.Project.SetQuickInputKey(pressedKey - Key.F1 + 1, tempControl.SelectedText)
             Else
-                My.Application.Project.InstrQuickInput(e.Key - Key.F1 + 1, tempControl)
+                My.Application.Project.InstrQuickInput(pressedKey - Key.F1 + 1, tempControl)
             End If
         End If
     End Sub

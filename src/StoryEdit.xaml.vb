@@ -345,18 +345,20 @@ Public Class StoryEdit
     End Sub
 
     Private Sub TextBox_KeyUp_1(sender As Object, e As System.Windows.Input.KeyEventArgs)
+        ' F10 comes as a system key: e.Key is then Key.System and the key is in e.SystemKey.
+        Dim pressedKey As Input.Key = If(e.Key = Input.Key.System, e.SystemKey, e.Key)
         ' Ctrl+S saves. Ctrl+F1 to Ctrl+F10 store the selection in quick-input slots 1 to 10, so
         ' Ctrl+F3 gives slot 3. This relies on F1 to F10 being consecutive Key values.
         If TypeOf (sender) Is TextBox AndAlso (e.KeyboardDevice.IsKeyDown(Input.Key.LeftCtrl) Or e.KeyboardDevice.IsKeyDown(Input.Key.RightCtrl)) Then
             If e.Key = Input.Key.S Then
                 Me.Save()
-            ElseIf e.Key >= Input.Key.F1 AndAlso e.Key <= Input.Key.F10 Then
-                My.Application.Project.SetQuickInputKey(e.Key - Input.Key.F1 + 1, DirectCast(sender, TextBox).SelectedText)
+            ElseIf pressedKey >= Input.Key.F1 AndAlso pressedKey <= Input.Key.F10 Then
+                My.Application.Project.SetQuickInputKey(pressedKey - Input.Key.F1 + 1, DirectCast(sender, TextBox).SelectedText)
             End If
         Else
             ' Without Ctrl, F1 to F10 insert the matching slot into the sender.
-            If e.Key >= Input.Key.F1 AndAlso e.Key <= Input.Key.F10 Then
-                My.Application.Project.InstrQuickInput(e.Key - Input.Key.F1 + 1, sender)
+            If pressedKey >= Input.Key.F1 AndAlso pressedKey <= Input.Key.F10 Then
+                My.Application.Project.InstrQuickInput(pressedKey - Input.Key.F1 + 1, sender)
             End If
         End If
     End Sub

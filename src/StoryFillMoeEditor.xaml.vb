@@ -154,17 +154,19 @@ Public Class StoryFillMoeEditor
     End Sub
 
     Private Sub TextBox1_KeyUp_1(ByVal sender As System.Object, ByVal e As System.Windows.Input.KeyEventArgs)
+        ' F10 comes as a system key: e.Key is then Key.System and the key is in e.SystemKey.
+        Dim pressedKey As Input.Key = If(e.Key = Input.Key.System, e.SystemKey, e.Key)
         ' The F1 to F10 keys are consecutive in the Key enum and F1 is 90, so subtracting 89 gives
         ' slots 1 to 10. Both text boxes share this handler, so the slot is read from or written
         ' to whichever box raised the event.
-        If e.Key >= Input.Key.F1 And e.Key <= Input.Key.F10 Then
+        If pressedKey >= Input.Key.F1 And pressedKey <= Input.Key.F10 Then
             Dim k As TextBox = sender
             ' Ctrl still held at key-up stores the selected text in the slot; a plain F-key
             ' inserts the stored text.
             If e.KeyboardDevice.IsKeyDown(Input.Key.LeftCtrl) Or e.KeyboardDevice.IsKeyDown(Input.Key.RightCtrl) Then
-                My.Application.Project.SetQuickInputKey(CByte(e.Key - 89), k.SelectedText)
+                My.Application.Project.SetQuickInputKey(CByte(pressedKey - 89), k.SelectedText)
             Else
-                My.Application.Project.InstrQuickInput(CByte(e.Key - 89), k)
+                My.Application.Project.InstrQuickInput(CByte(pressedKey - 89), k)
             End If
         End If
 

@@ -160,17 +160,19 @@ Partial Public Class VersionEdit
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
     Private Sub TextBox1_KeyUp_1(sender As Object, e As System.Windows.Input.KeyEventArgs)
+        ' F10 comes as a system key: e.Key is then Key.System and the key is in e.SystemKey.
+        Dim pressedKey As Key = If(e.Key = Key.System, e.SystemKey, e.Key)
 
         Dim s As TextBox = sender
         If s.IsReadOnly Then Return
         ' Relies on Key.F1 through Key.F10 being consecutive enum values. F1 maps to slot 1 and
         ' F10 to slot 10. Ctrl with the key stores the selected text, and the key alone inserts
         ' the stored text.
-        If e.Key >= Key.F1 And e.Key <= Key.F10 Then
+        If pressedKey >= Key.F1 And pressedKey <= Key.F10 Then
             If e.KeyboardDevice.IsKeyDown(Key.LeftCtrl) Or e.KeyboardDevice.IsKeyDown(Key.RightCtrl) Then
-                My.Application.Project.SetQuickInputKey(CByte(e.Key - Key.F1 + 1), s.SelectedText)
+                My.Application.Project.SetQuickInputKey(CByte(pressedKey - Key.F1 + 1), s.SelectedText)
             Else
-                My.Application.Project.InstrQuickInput(CByte(e.Key - Key.F1 + 1), s)
+                My.Application.Project.InstrQuickInput(CByte(pressedKey - Key.F1 + 1), s)
             End If
         End If
     End Sub
