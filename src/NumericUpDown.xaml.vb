@@ -19,14 +19,15 @@ Public Class NumericUpDown
 
     ''' <summary>
     ''' The text is rewritten only when its number differs from the new Value. Typed text such as
-    ''' "07" is left as is when Value becomes 7.
+    ''' "07" is left as is when Value becomes 7. The text is compared as a Double, so a number
+    ''' beyond Integer's range is replaced too.
     ''' </summary>
     Private Shared Sub ValueChangedCallBack(ByVal d As DependencyObject, ByVal e As DependencyPropertyChangedEventArgs)
         Dim upDown As NumericUpDown = d
         Dim text As String = upDown.TextBox1.Text
         If (IsNumeric(text)) Then
             Dim newValue As Object = e.NewValue
-            If (CInt(text) <> newValue) Then
+            If (CDbl(text) <> newValue) Then
                 upDown.TextBox1.Text = newValue
             End If
         Else
@@ -137,11 +138,14 @@ Public Class NumericUpDown
     End Sub
     Private Sub DecreaseButton_Click_1(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
         RemoveFocuse()
+        ' Typed text is committed first, so the step starts from the number shown.
+        TextBox1_LostKeyboardFocus_1(TextBox1, Nothing)
         Value = Value - 1
     End Sub
 
     Private Sub IncreaseButton_Click_1(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
         RemoveFocuse()
+        TextBox1_LostKeyboardFocus_1(TextBox1, Nothing)
         Value = Value + 1
     End Sub
 
@@ -156,27 +160,34 @@ Public Class NumericUpDown
     End Sub
 
     ''' <summary>
-    ''' Typed text reaches Value only here or on Enter. Coercion then clamps it to the limits.
+    ''' Typed text reaches Value here, on Enter, or before a step. It is clamped to the limits as a
+    ''' Double, so a number beyond Integer's range gives MaxValue or MinValue. Text that still
+    ''' differs from Value afterwards, such as 150 typed while Value is already at a maximum of
+    ''' 100, is replaced by Value.
     ''' </summary>
     Private Sub TextBox1_LostKeyboardFocus_1(ByVal sender As System.Object, ByVal e As System.Windows.Input.KeyboardFocusChangedEventArgs)
         Dim intValue As Integer
         Dim box As TextBox = sender
         Dim newValue As String = box.Text
         If (IsNumeric(newValue)) Then
-            intValue = box.Text
+            intValue = Math.Max(MinValue, Math.Min(MaxValue, CDbl(newValue)))
             Me.Value = intValue
+            If (CDbl(newValue) <> Me.Value) Then box.Text = Me.Value
         End If
     End Sub
 
     Private Sub UserControl_KeyUp_1(ByVal sender As System.Object, ByVal e As System.Windows.Input.KeyEventArgs)
         Dim intValue As Integer
         Dim newValue As String
-        ' Arrow keys step by one, and coercion stops the step at either limit.
+        ' Arrow keys step by one from the typed number, and coercion stops the step at either
+        ' limit.
         If (e.Key = Key.Up) Then
+            TextBox1_LostKeyboardFocus_1(TextBox1, Nothing)
             Me.Value = Me.Value + 1
             Return
         End If
         If (e.Key = Key.Down) Then
+            TextBox1_LostKeyboardFocus_1(TextBox1, Nothing)
             Me.Value = Me.Value - 1
             Return
         End If
@@ -184,8 +195,9 @@ Public Class NumericUpDown
         If (e.Key = Key.Enter AndAlso TypeOf e.Source Is TextBox) Then
             newValue = Me.TextBox1.Text
             If (IsNumeric(newValue)) Then
-                intValue = Me.TextBox1.Text
+                intValue = Math.Max(MinValue, Math.Min(MaxValue, CDbl(newValue)))
                 Me.Value = intValue
+                If (CDbl(newValue) <> Me.Value) Then Me.TextBox1.Text = Me.Value
             End If
         End If
     End Sub
