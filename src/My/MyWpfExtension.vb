@@ -96,9 +96,14 @@ Namespace My
                         s_WindowBeingCreated = New Global.System.Collections.Hashtable
                     End If
                     ' The type is recorded before the constructor runs, so re-entry during
-                    ' construction is caught above.
+                    ' construction is caught above. It is removed once the constructor ends, so
+                    ' a later read after the instance is set to Nothing creates a new window.
                     s_WindowBeingCreated.Add(GetType(T), Nothing)
-                    Return New T()
+                    Try
+                        Return New T()
+                    Finally
+                        s_WindowBeingCreated.Remove(GetType(T))
+                    End Try
                 Else
                     ' An existing instance is returned unchanged, so repeated reads give the same
                     ' window.
