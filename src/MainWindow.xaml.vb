@@ -122,7 +122,9 @@ Partial Public Class MainWindow
             path = h.Elements(History_Namespace.GetName("Path")).First.Value
             s = My.Application.Project.OpenAProject(path)
         Catch ex As Exception
-            Return
+            ' A broken entry or a failed open is reported as an unexpected error, and the list is
+            ' enabled again below.
+            s = OpenState.OpenFalse
         End Try
         Select Case s
             Case OpenState.HaveOpenAnProject
