@@ -4,9 +4,8 @@ Imports System.Text
 Public Class RtfSaver
     Private CurrentText As String
     ''' <summary>
-    ''' Appends one paragraph whose RTF control words come from Format. The text goes in unescaped,
-    ''' so a backslash or brace in s is read as RTF markup. A Format not handled below gets no
-    ''' paragraph prefix.
+    ''' Appends one paragraph whose RTF control words come from Format. A backslash or brace in s
+    ''' is escaped, so it shows as text. A Format not handled below gets no paragraph prefix.
     ''' </summary>
     Public Sub AddLine(s As String, Format As RtfFormat)
         Dim Head As String = ""
@@ -24,9 +23,15 @@ Public Class RtfSaver
             Case RtfFormat.Bolid
                 Head = "\pard\b0\b\fs24 "
         End Select
-        Head += s & "\par" & vbCrLf
+        Head += EscapeText(s) & "\par" & vbCrLf
         CurrentText += Head
     End Sub
+    ''' <summary>
+    ''' Escapes the three characters that RTF reads as markup: "a\b{c}" becomes "a\\b\{c\}".
+    ''' </summary>
+    Friend Shared Function EscapeText(s As String) As String
+        Return If(s, "").Replace("\", "\\").Replace("{", "\{").Replace("}", "\}")
+    End Function
     Private ReadOnly Property CurrentRtf As String
         Get
             ' The header declares code page 936 and a GB font charset (134), which matches the

@@ -46,11 +46,17 @@ Public Class asynchronousRTFS
     End Sub
     ''' <summary>
     ''' Runs after DoWork ends, whether or not DoWork threw. The open paragraph and the document
-    ''' group are closed either way.
+    ''' group are closed either way. If DoWork threw, the truncated temporary file is deleted and
+    ''' the error is shown, so no target file is made.
     ''' </summary>
     Private Sub BackgroundWorker1_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BackgroundWorker1.RunWorkerCompleted
         If Not LineEnd Then EndLine()
         Writer.Write("}")
+        If e.Error IsNot Nothing Then
+            Writer.Close() : File.Delete(LSPath)
+            MsgBox("导出失败：" & e.Error.Message)
+            Return
+        End If
         ' RenameFile takes a bare name, so the file keeps the temporary file's folder.
         Writer.Close() : My.Computer.FileSystem.RenameFile(LSPath, System.IO.Path.GetFileName(Path))
     End Sub
@@ -76,7 +82,7 @@ Public Class asynchronousRTFS
             Case RtfFormat.bolid
                 F = "\pard\b0\b\fs24 "
         End Select
-        Writer.WriteLine(F & s & "\par") : LineEnd = True
+        Writer.WriteLine(F & RtfSaver.EscapeText(s) & "\par") : LineEnd = True
     End Sub
     Private Sub NewLine(ByVal s As String, ByVal Format As RtfFormat)
         If Not LineEnd Then Exit Sub
@@ -96,14 +102,14 @@ Public Class asynchronousRTFS
                 F = "\pard\sl276\slmult1\qc\b\fs32 "
         End Select
         ' Leaves the paragraph open for AppenToLine until EndLine closes it.
-        Writer.Write(F & s) : LineEnd = False
+        Writer.Write(F & RtfSaver.EscapeText(s)) : LineEnd = False
     End Sub
     Private Sub AppenToLine(ByVal s As String, Optional ByVal fs As Integer = -1)
         If LineEnd Then Exit Sub
         If fs = -1 Then
-            Writer.Write(s)
+            Writer.Write(RtfSaver.EscapeText(s))
         Else
-            Writer.Write(" \fs" & s & " ")
+            Writer.Write(" \fs" & fs & " " & RtfSaver.EscapeText(s))
         End If
     End Sub
     Private Sub EndLine()

@@ -13,6 +13,8 @@ Public Class RtfSaverTests
             r.AddLine("正文", RtfFormat.Text)
             r.AddLine("第一章", RtfFormat.CenterTitel)
             r.AddLine("加粗", RtfFormat.Bolid)
+            ' Backslashes and braces in the text are escaped, so they are not read as markup.
+            r.AddLine("{a\b}", RtfFormat.Text)
             ' Any extension other than a lower-case ".rtf" is replaced.
             r.Save(Path.Combine(dir, "book.RTF"))
             Dim text As String = File.ReadAllText(Path.Combine(dir, "book.rtf"), Encoding.GetEncoding("GB2312"))
@@ -23,7 +25,8 @@ Public Class RtfSaverTests
                             "\pard\sl276\slmult1\b\fs48 小标题\par" & vbCrLf &
                             "\pard\b0\sl276\slmult1\fs24 正文\par" & vbCrLf &
                             "\pard\sl276\slmult1\b\fs32 第一章\par" & vbCrLf &
-                            "\pard\b0\b\fs24 加粗\par" & vbCrLf & "}", text)
+                            "\pard\b0\b\fs24 加粗\par" & vbCrLf &
+                            "\pard\b0\sl276\slmult1\fs24 \{a\\b\}\par" & vbCrLf & "}", text)
         Finally
             Directory.Delete(dir, True)
         End Try
