@@ -92,7 +92,8 @@ Public Class CreatProjectWindow
             CType(T1.BorderBrush, SolidColorBrush).BeginAnimation(SolidColorBrush.ColorProperty, Nothing)
         Catch ex As Exception
         End Try
-        ConfirmButton.IsEnabled = True
+        ' A valid name enables the button only when the folder is valid too.
+        ConfirmButton.IsEnabled = IO.Directory.Exists(T2.Text)
     End Sub
 
     Private Sub TextBox_TextChanged_2(sender As Object, e As TextChangedEventArgs)
@@ -112,7 +113,8 @@ Public Class CreatProjectWindow
             CType(T2.BorderBrush, SolidColorBrush).BeginAnimation(SolidColorBrush.ColorProperty, Nothing)
         Catch ex As Exception
         End Try
-        ConfirmButton.IsEnabled = True
+        ' A valid folder leaves the button to the name check, which enables it only for a valid name.
+        TextBox_TextChanged_1(T1, Nothing)
     End Sub
 
     Private Sub Button_Click_2(sender As Object, e As RoutedEventArgs)

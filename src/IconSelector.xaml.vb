@@ -154,6 +154,9 @@ Public Class IconSelector
         If File.Exists(filepath) AndAlso
            LCase(Path.GetExtension(filepath)) = ".ico" Then
             SetImage(filepath)
+        Else
+            ' A missing or non-icon path shows no preview, as the path box does.
+            CoverImage.Source = Nothing
         End If
     End Sub
 

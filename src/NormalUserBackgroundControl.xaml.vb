@@ -185,6 +185,10 @@ Public Class NormalUserBackgroundControl
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
+                ' Stops the minute timer and detaches the settings handler, so nothing keeps
+                ' updating the disposed control.
+                Timer.Dispose()
+                SettingClass = Nothing
             End If
         End If
         Me.disposedValue = True

@@ -101,8 +101,8 @@ Public Class NovelStatistics
     Private Sub DataBackgroundWorker_DoWork(sender As Object, e As DoWorkEventArgs) Handles DataBackgroundWorker.DoWork
         Dim p As Project = e.Argument
         Dim args As New NovelStatisticsBackgroundWorkerargs
-        ' Any failure ends the count early, but the result is still set below, so the window shows
-        ' whatever was counted before it with no error shown.
+        ' Any failure ends the count early and is thrown on, so the completion handler shows its
+        ' error message instead of partial counts.
         Try
             If p.HaveOpened Then
                 Dim xe As XElement
@@ -136,7 +136,7 @@ Public Class NovelStatistics
                 args.ChapterTextCount = args.PublishCount + args.UnpublishCount
             End If
         Catch ex As Exception
-
+            Throw
         End Try
         e.Result = args
     End Sub
@@ -168,6 +168,7 @@ Public Class NovelStatistics
             Me.Dispatcher.Invoke(
                 Sub()
                     DialoadFunction.MsgBox("统计出错", False, False)
+                    LoadingButton1.IsEnabled = False
                 End Sub)
         End Try
     End Sub

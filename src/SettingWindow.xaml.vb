@@ -74,8 +74,9 @@ Partial Public Class SettingWindow
 
     End Sub
     Private Sub FirstLoadFont()
-        ' The combo box starts with only the saved font. The full list is built the first time the
-        ' drop-down opens.
+        ' The combo box starts with only the saved font. The full list is built the next time the
+        ' drop-down opens, also after a reset has put the single font back.
+        Me._LoadFont = False
         Dim collect As New Collection(Of System.Windows.Media.FontFamily)
         Dim fontFamily As String = My.Settings.FontFamily
         Dim _FontFamily As System.Windows.Media.FontFamily = Nothing
@@ -316,8 +317,8 @@ Partial Public Class SettingWindow
     Private Sub ComboBox_DropDownOpened_1(sender As Object, e As EventArgs)
         Dim cbx As ComboBox = CType(sender, ComboBox)
 
-        ' Runs only once. It lists only fonts with a zh-cn family name, so the saved font may not
-        ' be among them.
+        ' Runs once after each FirstLoadFont. It lists only fonts with a zh-cn family name, so the
+        ' saved font may not be among them.
         If Not Me._LoadFont Then
             Dim previousSelection As Object = cbx.SelectedItem
             Dim collect As ICollection(Of System.Windows.Media.FontFamily) = System.Windows.Media.Fonts.SystemFontFamilies
