@@ -141,9 +141,9 @@ Public Class PublishChapterWindow
     ''' </summary>
     Public Function Close(SaveState As SaveState) As Boolean Implements FileEdiWindow.Close
         If Not HasSaved Then
-            savestate = SaveState
+            Me.savestate = SaveState
         Else
-            savestate = Author.SaveState.NoSave
+            Me.savestate = Author.SaveState.NoSave
         End If
         MyBase.Close()
         ' Closed runs before MyBase.Close returns, so this is False only when Window_Closing
