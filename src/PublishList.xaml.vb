@@ -256,6 +256,8 @@ Public Class PublishList
             ' Removing V leaves the elements before it at the same indices, so this is the old
             ' predecessor.
             XESources.Elements.ElementAt(LOC).AddBeforeSelf(V)
+            ' Numbering across the book follows the new volume order.
+            ReChapterNumber(V)
             ' Reselect, because removing the element drops the selection.
             VolumeListBox.SelectedItem = V
         End If
@@ -270,6 +272,7 @@ Public Class PublishList
             Dim TV = XESources.Elements.ElementAt(LOC + 1)
             V.Remove()
             TV.AddAfterSelf(V)
+            ReChapterNumber(V)
             VolumeListBox.SelectedItem = V
         End If
     End Sub
