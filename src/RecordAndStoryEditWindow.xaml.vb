@@ -222,7 +222,9 @@ Public Class RecordAndStoryEditWindow
             End If
         End If
         ' Reached only on the pass that really closes, so the project drops this window's entry
-        ' exactly once.
+        ' exactly once. A folder move still pending is cancelled, so the folder goes back to its
+        ' parent.
+        RecordIndexMoveCancel_Sub()
         My.Application.Project.RemoveWindowFromCollection(FileCode)
     End Sub
     Private WithEvents CloseingTimer As Timer
@@ -588,6 +590,7 @@ Public Class RecordAndStoryEditWindow
     Private Sub Button_Click_9(sender As Object, e As RoutedEventArgs)
         If IsDoingMoveItem Then Exit Sub
         Dim cCurrentItem As XElement = RecordIndexSelector.SelectedItem
+        If IsNothing(cCurrentItem) Then Exit Sub
         Dim cNewTitle As String = InputBox("将目录【" & cCurrentItem.@n.ToString & "】重命名为：", "", 25)
         If cNewTitle = "" Then Exit Sub
         cCurrentItem.@n = cNewTitle
@@ -672,8 +675,10 @@ Public Class RecordAndStoryEditWindow
         ' At least one volume must always remain.
         If cParentItem.Elements.Count > 1 Then
             If MsgBox("您确实要删除这一个卷吗？", True, False) Then
-                Dim cTargetItem As XElement = cParentItem.Elements.First
+                ' The first volume is taken after the removal, so deleting the first volume
+                ' selects the next one.
                 cItem.Remove()
+                Dim cTargetItem As XElement = cParentItem.Elements.First
                 StoryGroupeListBox.SelectedItem = cTargetItem
             End If
         Else
