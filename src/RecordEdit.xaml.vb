@@ -19,6 +19,9 @@ Public Class RecordEdit
 			If _FullScreen = value Then
 				Return
 			End If
+			' Set before WindowState changes, so the StateChanged handler that this raises sees the
+			' new value and does not enter the setter again.
+			_FullScreen = value
 			If value = True Then
 				' Setting Maximized on an already maximized window is no state change, so step
 				' through Minimized first to make the assignment below a real change under the new
@@ -34,7 +37,6 @@ Public Class RecordEdit
 				ResizeMode = Windows.ResizeMode.CanResizeWithGrip
 				WindowState = Windows.WindowState.Normal
 			End If
-			_FullScreen = value
 		End Set
 	End Property
 	Private Sub NotesIndexWindow_StateChanged(sender As Object, e As EventArgs) Handles Me.StateChanged
