@@ -167,6 +167,9 @@ Public Class RecordsListInFillWindow
         Dim CacluateCount As Integer = _DoubleClickClickTime + 1
         If CacluateCount = 1 Then
             _DoubleClickClickTime = CacluateCount
+            ' Restarted, so a timer still running from an earlier click gives this click a full
+            ' 500 ms.
+            DoubleClickTimer.Stop()
             DoubleClickTimer.Start()
         ElseIf CacluateCount > 1 Then
             _DoubleClickClickTime = 0
@@ -180,8 +183,12 @@ Public Class RecordsListInFillWindow
     End Function
 
     Private Sub DoubleClickTimer_Elapsed(sender As Object, e As System.Timers.ElapsedEventArgs) Handles DoubleClickTimer.Elapsed
-        _DoubleClickClickTime = 0
-        DisableDouble = False
+        ' Elapsed runs on a pool thread, so the reset is done on the UI thread, where the clicks
+        ' are counted.
+        Dispatcher.Invoke(Sub()
+                              _DoubleClickClickTime = 0
+                              DisableDouble = False
+                          End Sub)
     End Sub
 
     Private Sub Border_MouseLeftButtonUp_2(sender As Object, e As System.Windows.Input.MouseButtonEventArgs)
@@ -198,7 +205,9 @@ Public Class RecordsListInFillWindow
     End Sub
 
     Private Sub UserControl_Loaded_1(sender As Object, e As System.Windows.RoutedEventArgs)
-        DoubleClickTimer = New System.Timers.Timer
+        ' One timer serves every load. It does not repeat: each click restarts it.
+        If Not IsNothing(DoubleClickTimer) Then Return
+        DoubleClickTimer = New System.Timers.Timer With {.AutoReset = False}
         ' This is the double-click window. The timer exists only after Loaded.
         DoubleClickTimer.Interval = 500
     End Sub

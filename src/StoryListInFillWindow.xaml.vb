@@ -150,6 +150,8 @@ Public Class StoryListInFillWindow
                     ItemHeight = ItemCount * 28
                 Else
                     DialoadFunction.MsgBox("您现在没有其它的故事卷了哟！开发者建议您为您的故事分卷，以便更好的管理您的故事。", False, False)
+                    ' Nothing opened, so the list counts as closed and a later click tries again.
+                    _ShowGroupeList = False
                     Exit Property
                 End If
 
@@ -221,7 +223,7 @@ Public Class StoryListInFillWindow
     Friend Sub SelectedGroupe(i As Integer)
         If i = -1 Then
             i = 0
-        ElseIf i = -2 Or i > GroupeListBox.Items.Count Then
+        ElseIf i = -2 Or i >= GroupeListBox.Items.Count Then
             i = GroupeListBox.Items.Count - 1
         End If
         GroupeListBox.SelectedIndex = i
@@ -240,6 +242,9 @@ Public Class StoryListInFillWindow
 
         If getClick = 1 Then
             _DoubleClickClickTime = getClick
+            ' Restarted, so a timer still running from an earlier click gives this click a full
+            ' 500 ms.
+            DoubleClickTimer.Stop()
             DoubleClickTimer.Start()
         ElseIf getClick > 1 Then
             _DoubleClickClickTime = 0
@@ -252,17 +257,21 @@ Public Class StoryListInFillWindow
     End Function
 
     ''' <summary>
-    ''' Runs on a thread-pool thread, not the UI thread, so it only resets fields. Clearing
-    ''' DisableDouble here means an entry opened by a double-click cannot be opened again until a
-    ''' full interval passes.
+    ''' Runs on a thread-pool thread, so the reset is done on the UI thread, where the clicks are
+    ''' counted. Clearing DisableDouble here means an entry opened by a double-click cannot be
+    ''' opened again until a full interval passes.
     ''' </summary>
     Private Sub DoubleClickTimer_Elapsed(sender As Object, e As ElapsedEventArgs) Handles DoubleClickTimer.Elapsed
-        _DoubleClickClickTime = 0
-        DisableDouble = False
+        Dispatcher.Invoke(Sub()
+                              _DoubleClickClickTime = 0
+                              DisableDouble = False
+                          End Sub)
     End Sub
 
     Private Sub UserControl_Loaded_1(sender As Object, e As RoutedEventArgs)
-        ' DoubleClickTimer exists only from here on, and DoubleClickClickTime relies on it.
-        DoubleClickTimer = New Timer With {.Interval = 500}
+        ' DoubleClickTimer exists only from here on, and DoubleClickClickTime relies on it. One
+        ' timer serves every load. It does not repeat: each click restarts it.
+        If Not IsNothing(DoubleClickTimer) Then Return
+        DoubleClickTimer = New Timer With {.Interval = 500, .AutoReset = False}
     End Sub
 End Class
