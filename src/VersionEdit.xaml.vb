@@ -51,7 +51,7 @@ Partial Public Class VersionEdit
     Public Property ReadOnlyMost As Boolean
         Set(value As Boolean)
             _ReadOnlyMost = value
-            TextBox1.IsReadOnly = True
+            TextBox1.IsReadOnly = value
         End Set
         Get
             Return _ReadOnlyMost
@@ -119,7 +119,8 @@ Partial Public Class VersionEdit
 
         Next
         onum = ComboboxDiaload("请选择作为基础版本的版本！", 1, c)
-        If onum = -1 Or onum = 0 Then
+        ' With no versions yet, the latest version is empty too.
+        If onum = -1 Or onum = 0 Or Not xes.Elements(Version_Namespace + "v").Any Then
             Return ""
         ElseIf onum = 1 Then
             Return xes.Elements(Version_Namespace + "v").Last.Value
@@ -431,8 +432,11 @@ Public Class ChapterIntegerToStringConversion
             Case 3
                 Dim l3 As String = nums(2)
                 Dim n As Integer = CInt(l3.ToString)
+                Dim t As Integer = CInt(nums(1).ToString)
 
-                r = l(CInt(nums(0).ToString)) & "百" & l(CInt(nums(1).ToString)) & "十" & If(n = 0, "", l(n))
+                ' A zero tens digit gives "零" before a units digit and nothing at all before a
+                ' zero: 105 becomes "百零五" and 200 becomes "二百".
+                r = l(CInt(nums(0).ToString)) & "百" & If(t = 0, If(n = 0, "", "零"), l(t) & "十") & If(n = 0, "", l(n))
                 If r.First = "一" Then
                     r = Mid(r, 2)
                 End If
