@@ -10,8 +10,8 @@ Public Class RecordAndStoryEditWindow
     Inherits Window
     Implements FileEdiWindow
     ''' <summary>
-    ''' SaveState is ignored; this window holds no unsaved state (HasSaved is always True and Save
-    ''' does nothing), so closing always reports success.
+    ''' SaveState is ignored; the only unsaved state is a pending folder move, which closing
+    ''' cancels, so closing always reports success.
     ''' </summary>
     Public Function Close(SaveState As SaveState) As Boolean Implements FileEdiWindow.Close
         MyBase.Close
@@ -38,7 +38,8 @@ Public Class RecordAndStoryEditWindow
 
     Public ReadOnly Property HasSaved As Boolean Implements FileEdiWindow.HasSaved
         Get
-            Return True
+            ' A folder being moved is detached from the records index until the move ends.
+            Return IsNothing(RecordInMoveElement)
         End Get
     End Property
 
@@ -49,7 +50,9 @@ Public Class RecordAndStoryEditWindow
     End Property
 
     Public Sub Save() Implements FileEdiWindow.Save
-
+        ' A project save cancels a pending folder move, so the index is written with the folder in
+        ' its old place.
+        RecordIndexMoveCancel_Sub()
     End Sub
 
     Public Sub TryAct() Implements FileEdiWindow.TryAct
@@ -375,6 +378,8 @@ Public Class RecordAndStoryEditWindow
         hidenDarkBord()
     End Sub
     Private Sub Button_Click_6(sender As Object, e As RoutedEventArgs)
+        ' A folder move still pending would be dropped by this move's confirm or cancel.
+        If IsDoingMoveItem Then Exit Sub
         Dim cList As New List(Of XElement)
         For Each item In RecordItemListBox.Items
             ' Checked state lives only in each row's template ToggleButton, not in the data, so
@@ -406,6 +411,7 @@ Public Class RecordAndStoryEditWindow
         End If
     End Sub
     Private Sub Button_Click_7(sender As Object, e As RoutedEventArgs)
+        If IsDoingMoveItem Then Exit Sub
         Dim cList As New List(Of XElement)
         For Each item In StoryItemListBox.Items
             Dim cListBoxItem As ListBoxItem = StoryItemListBox.ItemContainerGenerator.ContainerFromItem(item)
