@@ -50,13 +50,16 @@ Partial Public Class PropertyEdit
     Private Sub Button_Click_8(sender As System.Object, e As System.Windows.RoutedEventArgs)
         Dim NewXE As New XElement(Namespaces.Property_Namespace.GetName("P"), New XAttribute("Name", "描述标题"))
         XESources.Add(NewXE)
+        ' Adding or removing a description changes no text box, so the editor is told here that
+        ' the record is no longer saved.
+        RaiseEvent TextBoxTextChanged(Me, Nothing)
     End Sub
 
     Private Sub Button_Click_9(sender As System.Object, e As System.Windows.RoutedEventArgs)
         Dim SelectXE As XElement = PropertyListBox.SelectedItem
         If Not IsNothing(SelectXE) Then
             ' Nothing is removed unless an item is selected and the prompt is confirmed.
-            If DialoadFunction.MsgBox("确认要删除名为【" & SelectXE.@Name.ToString & "】的描述吗？", True, False) Then SelectXE.Remove()
+            If DialoadFunction.MsgBox("确认要删除名为【" & SelectXE.@Name.ToString & "】的描述吗？", True, False) Then SelectXE.Remove() : RaiseEvent TextBoxTextChanged(Me, Nothing)
         End If
     End Sub
 

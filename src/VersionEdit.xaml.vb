@@ -72,6 +72,7 @@ Partial Public Class VersionEdit
         ' Explicit, so a rename is only written here.
         If s.Text <> "" Then
             s.GetBindingExpression(TextBox.TextProperty).UpdateSource()
+            HaveSave = False
         Else
             s.GetBindingExpression(TextBox.TextProperty).UpdateTarget()
         End If
