@@ -240,7 +240,10 @@ Public Class NovelStatistics
             ' Empty entries are not opened but are still removed.
             If s.Value = "" Then
             Else
-                My.Application.Project.OpenEditWindow(s).TryAct()
+                ' An entry whose story, record or chapter was deleted gives no window and is only
+                ' removed.
+                Dim w = My.Application.Project.OpenEditWindow(s)
+                If Not IsNothing(w) Then w.TryAct()
             End If
             Removelist.Add(s)
         End While
