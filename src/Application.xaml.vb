@@ -210,7 +210,10 @@ Public Class Application
 
     Friend Sub SetAuthor()
         Dim s As New SettingWindow
-        s.ShowDialog()
+        ' Reset writes the defaults into My.Settings at once. Saving first lets a cancelled or
+        ' closed dialog reload what was there before it opened.
+        My.Settings.Save()
+        If Not s.ShowDialog().GetValueOrDefault() Then My.Settings.Reload()
         s.Close()
 
         CType(Me.FindResource("BackgroundStyle"), BackgroundStyle).StyleChanged()

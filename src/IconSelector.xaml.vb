@@ -54,7 +54,7 @@ Public Class IconSelector
             File.Copy(defalutpath, coverpath)
         ElseIf R3.IsChecked = True Then
             newpath = PathTextBox.Text
-            ' An invalid custom path copies nothing, but the dialog still closes with True.
+            ' An invalid custom path copies nothing and keeps the dialog open.
             If File.Exists(newpath) AndAlso
                LCase(Path.GetExtension(newpath)) = ".ico" Then
 
@@ -68,6 +68,9 @@ Public Class IconSelector
                     File.Delete(coverpath)
                 End If
                 File.Copy(newpath, coverpath)
+            Else
+                MsgBox("请选择有效的.ico文件！")
+                Exit Sub
             End If
         End If
         Me.DialogResult = True

@@ -346,9 +346,12 @@ Partial Public Class MainWindow
         Dim titel As String = xDocument.Elements(XName.Get("Titel", "http://www.author.com/project")).First.Value
         Dim shell As New IWshRuntimeLibrary.IWshShell_Class
         Dim urlAddress As Object = shell.SpecialFolders.Item("Desktop")
-        ' The shortcut is named after the novel title. An existing shortcut with that name is
-        ' deleted first so the new one replaces it.
-        Dim Path As String = CStr(urlAddress) & "\" & titel & ".lnk"
+        ' The shortcut is named after the novel title, with characters that a file name may not hold
+        ' replaced by "_". An existing shortcut with that name is deleted first so the new one
+        ' replaces it.
+        Dim fileName As String = titel
+        For Each c As Char In IO.Path.GetInvalidFileNameChars : fileName = fileName.Replace(c, "_"c) : Next
+        Dim Path As String = CStr(urlAddress) & "\" & fileName & ".lnk"
         If System.IO.File.Exists(Path) Then
             System.IO.File.Delete(Path)
         End If
