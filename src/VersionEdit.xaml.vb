@@ -71,8 +71,9 @@ Partial Public Class VersionEdit
         ' An empty name is rejected by reloading the stored name from the source. The binding is
         ' Explicit, so a rename is only written here.
         If s.Text <> "" Then
+            ' A changed name marks the story unsaved.
+            If s.Text <> CType(s.DataContext, XElement).@n Then HaveSave = False
             s.GetBindingExpression(TextBox.TextProperty).UpdateSource()
-            HaveSave = False
         Else
             s.GetBindingExpression(TextBox.TextProperty).UpdateTarget()
         End If
