@@ -177,8 +177,6 @@ Public Class NumericUpDown
     End Sub
 
     Private Sub UserControl_KeyUp_1(ByVal sender As System.Object, ByVal e As System.Windows.Input.KeyEventArgs)
-        Dim intValue As Integer
-        Dim newValue As String
         ' Arrow keys step by one from the typed number, and coercion stops the step at either
         ' limit.
         If (e.Key = Key.Up) Then
@@ -193,12 +191,7 @@ Public Class NumericUpDown
         End If
         ' Enter commits the typed number only when the key came from a TextBox.
         If (e.Key = Key.Enter AndAlso TypeOf e.Source Is TextBox) Then
-            newValue = Me.TextBox1.Text
-            If (IsNumeric(newValue)) Then
-                intValue = Math.Max(MinValue, Math.Min(MaxValue, CDbl(newValue)))
-                Me.Value = intValue
-                If (CDbl(newValue) <> Me.Value) Then Me.TextBox1.Text = Me.Value
-            End If
+            TextBox1_LostKeyboardFocus_1(TextBox1, Nothing)
         End If
     End Sub
 End Class
