@@ -4,6 +4,7 @@ Imports System.Windows.Input
 Imports System.Windows.Media
 Imports System.Windows.Threading
 Imports Microsoft.Win32
+Imports FontFamily = System.Windows.Media.FontFamily
 Partial Public Class MainWindow
 
     Dim _FullScreen As Boolean

@@ -1,5 +1,0 @@
-Imports FontFamily = System.Windows.Media.FontFamily
-
-Partial Public Class MainWindow
-
-End Class
