@@ -39,7 +39,7 @@ Public Class HelpWindow
     ''' The wheel scrolls horizontally. For example, one notch down (Delta -120) moves the offset
     ''' 120 to the right.
     ''' </summary>
-    Private Sub MainGrid_MouseWheel_1(sender As Object, e As Input.MouseWheelEventArgs)
+    Private Sub MainStackPanel_MouseWheel(sender As Object, e As Input.MouseWheelEventArgs)
         MainScrollView.ScrollToHorizontalOffset(MainScrollView.HorizontalOffset - e.Delta)
     End Sub
 
@@ -47,7 +47,7 @@ Public Class HelpWindow
     ''' The help closes as soon as it loses focus, like a popup. Close can throw if the window is
     ''' already closing, and that is ignored.
     ''' </summary>
-    Private Sub HelpWindow_Activated(sender As Object, e As EventArgs) Handles Me.Deactivated
+    Private Sub HelpWindow_Deactivated(sender As Object, e As EventArgs) Handles Me.Deactivated
         Try
             Me.Close()
         Catch ex As Exception

@@ -1,15 +1,15 @@
 Imports System.Windows
 
 Public Class MyMessageBox
-    Sub New(msg1 As String, b As Boolean, y As Boolean)
+    Sub New(message As String, showCancel As Boolean, yesNo As Boolean)
         InitializeComponent()
-        MessageText.Text = msg1
-        If Not b Then
+        MessageText.Text = message
+        If Not showCancel Then
             ' Hidden, not Collapsed, keeps OK in its own column.
             CancelButton.Visibility = Visibility.Hidden
         End If
         ' Yes/No only relabels the buttons; the results stay True and False.
-        If y Then
+        If yesNo Then
             CancelButton.Content = "否"
             ConfirmButton.Content = "是"
         End If

@@ -131,20 +131,19 @@ Public Class NumericUpDown
     ''' </summary>
     Private Sub TextBox1_TextChanged_1(ByVal sender As Object, ByVal e As System.Windows.Controls.TextChangedEventArgs)
         Dim box As TextBox = sender
-        Dim newValue As String = box.Text
-        If (Not IsNumeric(newValue)) Then
+        If (Not IsNumeric(box.Text)) Then
             box.Text = Me.Value
         End If
     End Sub
     Private Sub DecreaseButton_Click_1(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
-        RemoveFocuse()
+        FocusTextBox()
         ' Typed text is committed first, so the step starts from the number shown.
         TextBox1_LostKeyboardFocus_1(TextBox1, Nothing)
         Value = Value - 1
     End Sub
 
     Private Sub IncreaseButton_Click_1(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
-        RemoveFocuse()
+        FocusTextBox()
         TextBox1_LostKeyboardFocus_1(TextBox1, Nothing)
         Value = Value + 1
     End Sub
@@ -153,7 +152,7 @@ Public Class NumericUpDown
     ''' The repeat buttons are not focusable, so a click leaves focus where it was. This moves
     ''' keyboard focus into TextBox1.
     ''' </summary>
-    Private Sub RemoveFocuse()
+    Private Sub FocusTextBox()
         MainGrid.Focusable = True
         TextBox1.Focus()
         MainGrid.Focusable = False
@@ -166,12 +165,10 @@ Public Class NumericUpDown
     ''' 100, is replaced by Value.
     ''' </summary>
     Private Sub TextBox1_LostKeyboardFocus_1(ByVal sender As System.Object, ByVal e As System.Windows.Input.KeyboardFocusChangedEventArgs)
-        Dim intValue As Integer
         Dim box As TextBox = sender
         Dim newValue As String = box.Text
         If (IsNumeric(newValue)) Then
-            intValue = Math.Max(MinValue, Math.Min(MaxValue, CDbl(newValue)))
-            Me.Value = intValue
+            Me.Value = Math.Max(MinValue, Math.Min(MaxValue, CDbl(newValue)))
             If (CDbl(newValue) <> Me.Value) Then box.Text = Me.Value
         End If
     End Sub

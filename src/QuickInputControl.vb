@@ -59,7 +59,7 @@ Public Class QuickInputControl
         Catch ex As Exception
             tempText = ""
         End Try
-        TextBlock.Text = tempText
+        SnippetText.Text = tempText
         EditTextBox.Text = tempText
     End Sub
 

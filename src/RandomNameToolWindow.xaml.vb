@@ -31,17 +31,15 @@ Public Class RandomNameToolWindow
         ' Settings are written back to the file before each generation, so the last values used
         ' are the ones loaded next time.
         xe.Save(IO.Path.Combine(My.Application.Info.DirectoryPath, "Resources\Names\LastNamed.xml"))
-        Dim rd As New Named.RandomArgs(xe)
-        Dim kl = Named.Name.RandomInput(rd)
+        Dim args As New Named.RandomArgs(xe)
         '界面控件值，寄存到
-        NameList.DataContext = kl
+        NameList.DataContext = Named.Name.RandomInput(args)
 
     End Sub
 
     Private Sub NameList_SelectionChanged_1(sender As Object, e As SelectionChangedEventArgs)
-        Dim ke As Object = NameList.SelectedItem
         ' The list items are cast straight to String.
-        EditBox.Text = CType(ke, String)
+        EditBox.Text = CType(NameList.SelectedItem, String)
         e.Handled = True
     End Sub
 
@@ -75,58 +73,59 @@ Public Class RandomNameToolWindow
     End Sub
 
     Private Sub Window_Loaded_1(sender As Object, e As RoutedEventArgs)
-        NumericUpDown_1.MaxValue = 80
-        NumericUpDown_1.MinValue = 1
+        CountUpDown.MaxValue = 80
+        CountUpDown.MinValue = 1
         ' The path indexes Elements by namespace-qualified name, so the XML child elements must
         ' use this namespace or the binding finds nothing.
-        Dim s As New Data.Binding("Elements[{http://www.Author.com/randomnamed}Count]/Value")
-        s.Mode = Data.BindingMode.TwoWay
-        NumericUpDown_1.SetBinding(NumericUpDown.ValueProperty, s)
+        Dim countBinding As New Data.Binding("Elements[{http://www.Author.com/randomnamed}Count]/Value")
+        countBinding.Mode = Data.BindingMode.TwoWay
+        CountUpDown.SetBinding(NumericUpDown.ValueProperty, countBinding)
 
-        NumericUpDown_2.MaxValue = 50
-        NumericUpDown_2.MinValue = 1
-        Dim p As New Data.Binding("Elements[{http://www.Author.com/randomnamed}RepVal]/Value")
-        p.Mode = Data.BindingMode.TwoWay
-        NumericUpDown_2.SetBinding(NumericUpDown.ValueProperty, p)
+        RepValUpDown.MaxValue = 50
+        RepValUpDown.MinValue = 1
+        Dim repValBinding As New Data.Binding("Elements[{http://www.Author.com/randomnamed}RepVal]/Value")
+        repValBinding.Mode = Data.BindingMode.TwoWay
+        RepValUpDown.SetBinding(NumericUpDown.ValueProperty, repValBinding)
 
-        MaxValue.MaxValue = 5
-        Dim a As New Data.Binding("Value")
-        a.ElementName = "MinValue"
-        a.Mode = Data.BindingMode.OneWay
-        ' The lower limit of MaxValue follows MinValue's value, and the upper limit of MinValue
-        ' follows MaxValue's value, so the minimum cannot pass the maximum within 1 to 5.
-        MaxValue.SetBinding(NumericUpDown.MinValueProperty, a)
-        Dim b As New Data.Binding("Elements[{http://www.Author.com/randomnamed}MaxV]/Value")
-        b.Mode = Data.BindingMode.TwoWay
-        MaxValue.SetBinding(NumericUpDown.ValueProperty, b)
+        MaxLengthUpDown.MaxValue = 5
+        Dim minLengthLimitBinding As New Data.Binding("Value")
+        minLengthLimitBinding.ElementName = "MinLengthUpDown"
+        minLengthLimitBinding.Mode = Data.BindingMode.OneWay
+        ' The lower limit of MaxLengthUpDown follows MinLengthUpDown's value, and the upper limit of
+        ' MinLengthUpDown follows MaxLengthUpDown's value, so the minimum cannot pass the maximum
+        ' within 1 to 5.
+        MaxLengthUpDown.SetBinding(NumericUpDown.MinValueProperty, minLengthLimitBinding)
+        Dim maxLengthBinding As New Data.Binding("Elements[{http://www.Author.com/randomnamed}MaxV]/Value")
+        maxLengthBinding.Mode = Data.BindingMode.TwoWay
+        MaxLengthUpDown.SetBinding(NumericUpDown.ValueProperty, maxLengthBinding)
 
-        MinValue.MinValue = 1
-        Dim c As New Data.Binding("Value")
-        c.ElementName = "MaxValue"
-        c.Mode = Data.BindingMode.OneWay
-        MinValue.SetBinding(NumericUpDown.MaxValueProperty, c)
-        Dim d As New Data.Binding("Elements[{http://www.Author.com/randomnamed}MinV]/Value")
-        d.Mode = Data.BindingMode.TwoWay
-        MinValue.SetBinding(NumericUpDown.ValueProperty, d)
+        MinLengthUpDown.MinValue = 1
+        Dim maxLengthLimitBinding As New Data.Binding("Value")
+        maxLengthLimitBinding.ElementName = "MaxLengthUpDown"
+        maxLengthLimitBinding.Mode = Data.BindingMode.OneWay
+        MinLengthUpDown.SetBinding(NumericUpDown.MaxValueProperty, maxLengthLimitBinding)
+        Dim minLengthBinding As New Data.Binding("Elements[{http://www.Author.com/randomnamed}MinV]/Value")
+        minLengthBinding.Mode = Data.BindingMode.TwoWay
+        MinLengthUpDown.SetBinding(NumericUpDown.ValueProperty, minLengthBinding)
 
-        TheValue.MaxValue = 5
-        TheValue.MinValue = 1
-        Dim v As New Data.Binding("Elements[{http://www.Author.com/randomnamed}Val]/Value")
-        v.Mode = Data.BindingMode.TwoWay
-        TheValue.SetBinding(NumericUpDown.ValueProperty, v)
+        FixedLengthUpDown.MaxValue = 5
+        FixedLengthUpDown.MinValue = 1
+        Dim fixedLengthBinding As New Data.Binding("Elements[{http://www.Author.com/randomnamed}Val]/Value")
+        fixedLengthBinding.Mode = Data.BindingMode.TwoWay
+        FixedLengthUpDown.SetBinding(NumericUpDown.ValueProperty, fixedLengthBinding)
 
-        Slider1.MaxValue = 5
-        Slider1.MinValue = 1
-        Dim f As New Data.Binding("Elements[{http://www.Author.com/randomnamed}Select_Char_AtValue]/Value")
-        f.Mode = Data.BindingMode.TwoWay
-        Slider1.SetBinding(NumericUpDown.ValueProperty, f)
+        SelectCharAtUpDown.MaxValue = 5
+        SelectCharAtUpDown.MinValue = 1
+        Dim selectCharAtBinding As New Data.Binding("Elements[{http://www.Author.com/randomnamed}Select_Char_AtValue]/Value")
+        selectCharAtBinding.Mode = Data.BindingMode.TwoWay
+        SelectCharAtUpDown.SetBinding(NumericUpDown.ValueProperty, selectCharAtBinding)
 
         ' Each option control binds to the element of its own name.
         For Each o As Primitives.ToggleButton In {ChinessButton, EnglishButton_1, CheckSexy_1, CheckSexy_2, CheckSexy_3, checkbox_UsePopu, checkBox_RadomReplace,
                                                  Checkbox_ToTraditionalChiness, Checkbox_SetMaxValueOrMinValue, Q_Length, O_Length, checkBox, radioButton}
-            Dim t As New Data.Binding("Elements[{http://www.Author.com/randomnamed}" & o.Name & "]/Value")
-            t.Mode = Data.BindingMode.TwoWay
-            o.SetBinding(Primitives.ToggleButton.IsCheckedProperty, t)
+            Dim optionBinding As New Data.Binding("Elements[{http://www.Author.com/randomnamed}" & o.Name & "]/Value")
+            optionBinding.Mode = Data.BindingMode.TwoWay
+            o.SetBinding(Primitives.ToggleButton.IsCheckedProperty, optionBinding)
         Next
     End Sub
 

@@ -103,18 +103,18 @@ Public Class TileListStyle
 		' An index past the last AppColorStyle, or below zero, falls back to the first scheme.
 		' With three schemes, a setting of 5 or -1 gives 0, and 2 gives 2. The resource needs at
 		' least one AppColorStyle; with none, ElementAt(0) throws.
-		If (Resource.Elements(XName.Get("AppColorStyle", "")).Count - 1) < Index Then Index = 0 Else If Index < 0 Then Index = 0
-		Dim Storage = Resource.Elements(XName.Get("AppColorStyle", "")).ElementAt(Index)
+		If (Resource.Elements("AppColorStyle").Count - 1) < Index Then Index = 0 Else If Index < 0 Then Index = 0
+		Dim Storage = Resource.Elements("AppColorStyle").ElementAt(Index)
 
 		' Each name must appear in the chosen AppColorStyle, or First throws. Its text must be a
 		' colour ColorConverter accepts, such as a named colour or #AARRGGBB, or the conversion
 		' throws. A throw leaves the fields read before it already replaced.
-		_TLItemBackground = MyConvert.ConvertFromInvariantString(Storage.Elements(XName.Get("TLItemBackground", "")).First.Value)
-		_TLItemSelectBackground = MyConvert.ConvertFromInvariantString(Storage.Elements(XName.Get("TLItemSelectBackground", "")).First.Value)
-		_TLItemMouseOverBackground = MyConvert.ConvertFromInvariantString(Storage.Elements(XName.Get("TLItemMouseOverBackground", "")).First.Value)
-		_TLItemForeGround = MyConvert.ConvertFromInvariantString(Storage.Elements(XName.Get("TLItemForeGround", "")).First.Value)
-		_TLItemSelectForeground = MyConvert.ConvertFromInvariantString(Storage.Elements(XName.Get("TLItemSelectForeground", "")).First.Value)
-		_TLItemMouseOverForeground = MyConvert.ConvertFromInvariantString(Storage.Elements(XName.Get("TLItemMouseOverForeground", "")).First.Value)
+		_TLItemBackground = MyConvert.ConvertFromInvariantString(Storage.Elements("TLItemBackground").First.Value)
+		_TLItemSelectBackground = MyConvert.ConvertFromInvariantString(Storage.Elements("TLItemSelectBackground").First.Value)
+		_TLItemMouseOverBackground = MyConvert.ConvertFromInvariantString(Storage.Elements("TLItemMouseOverBackground").First.Value)
+		_TLItemForeGround = MyConvert.ConvertFromInvariantString(Storage.Elements("TLItemForeGround").First.Value)
+		_TLItemSelectForeground = MyConvert.ConvertFromInvariantString(Storage.Elements("TLItemSelectForeground").First.Value)
+		_TLItemMouseOverForeground = MyConvert.ConvertFromInvariantString(Storage.Elements("TLItemMouseOverForeground").First.Value)
 	End Sub
 
 	''' <summary> Executing reload and Fire the property changed event to update an aktiv style </summary>

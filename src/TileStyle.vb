@@ -92,16 +92,16 @@ Public Class TileStyle
 		Dim Index As Integer = My.Settings.TileStyle
 		' This reads the same TileStyle setting as the other style classes, so tiles, lists and
 		' text boxes all pick the same scheme. An out-of-range or negative index selects scheme 0.
-		If (Resource.Elements(XName.Get("AppColorStyle", "")).Count - 1) < Index Then Index = 0 Else If Index < 0 Then Index = 0
-		Dim Storage = Resource.Elements(XName.Get("AppColorStyle", "")).ElementAt(Index)
+		If (Resource.Elements("AppColorStyle").Count - 1) < Index Then Index = 0 Else If Index < 0 Then Index = 0
+		Dim Storage = Resource.Elements("AppColorStyle").ElementAt(Index)
 
 		' A missing element or a colour text the converter rejects throws here, leaving the fields
 		' read before it already changed.
-		_TileBackground1 = MyConvert.ConvertFromInvariantString(Storage.Elements(XName.Get("TileBackground1", "")).First.Value)
-		_TileBackground2 = MyConvert.ConvertFromInvariantString(Storage.Elements(XName.Get("TileBackground2", "")).First.Value)
-		_ContentTileBackground = MyConvert.ConvertFromInvariantString(Storage.Elements(XName.Get("ContentTileBackground", "")).First.Value)
-		_TileForeground = MyConvert.ConvertFromInvariantString(Storage.Elements(XName.Get("TileForeground", "")).First.Value)
-		_DarkForeground = MyConvert.ConvertFromInvariantString(Storage.Elements(XName.Get("DarkForeground", "")).First.Value)
+		_TileBackground1 = MyConvert.ConvertFromInvariantString(Storage.Elements("TileBackground1").First.Value)
+		_TileBackground2 = MyConvert.ConvertFromInvariantString(Storage.Elements("TileBackground2").First.Value)
+		_ContentTileBackground = MyConvert.ConvertFromInvariantString(Storage.Elements("ContentTileBackground").First.Value)
+		_TileForeground = MyConvert.ConvertFromInvariantString(Storage.Elements("TileForeground").First.Value)
+		_DarkForeground = MyConvert.ConvertFromInvariantString(Storage.Elements("DarkForeground").First.Value)
 	End Sub
     ''' <summary> Executing reload and Fire the property changed event to update an aktiv style </summary>
     Friend Sub StyleChanged()

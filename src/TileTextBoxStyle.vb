@@ -74,15 +74,15 @@ Public Class TileTextBoxStyle
 		' An index past the last AppColorStyle, or below zero, selects scheme 0. The same
 		' TileStyle setting is used as for tiles and lists. If the resource holds no
 		' AppColorStyle, ElementAt(0) throws.
-		If (Resource.Elements(XName.Get("AppColorStyle", "")).Count - 1) < Index Then Index = 0 Else If Index < 0 Then Index = 0
-		Dim Storage = Resource.Elements(XName.Get("AppColorStyle", "")).ElementAt(Index)
+		If (Resource.Elements("AppColorStyle").Count - 1) < Index Then Index = 0 Else If Index < 0 Then Index = 0
+		Dim Storage = Resource.Elements("AppColorStyle").ElementAt(Index)
 
 		' Every name below must exist in the chosen scheme and hold a colour text ColorConverter
 		' accepts; otherwise this throws.
-		_TileTextboxBackground = MyConvert.ConvertFromInvariantString(Storage.Elements(XName.Get("TileTextboxBackground", "")).First.Value)
-		_TileTextboxSelectBrush = MyConvert.ConvertFromInvariantString(Storage.Elements(XName.Get("TileTextboxSelectBrush", "")).First.Value)
-		_TileTextboxForeground = MyConvert.ConvertFromInvariantString(Storage.Elements(XName.Get("TileTextboxForeground", "")).First.Value)
-		_TileTextboxBorderBrush = MyConvert.ConvertFromInvariantString(Storage.Elements(XName.Get("TileTextboxBorderBrush", "")).First.Value)
+		_TileTextboxBackground = MyConvert.ConvertFromInvariantString(Storage.Elements("TileTextboxBackground").First.Value)
+		_TileTextboxSelectBrush = MyConvert.ConvertFromInvariantString(Storage.Elements("TileTextboxSelectBrush").First.Value)
+		_TileTextboxForeground = MyConvert.ConvertFromInvariantString(Storage.Elements("TileTextboxForeground").First.Value)
+		_TileTextboxBorderBrush = MyConvert.ConvertFromInvariantString(Storage.Elements("TileTextboxBorderBrush").First.Value)
 
 	End Sub
 
