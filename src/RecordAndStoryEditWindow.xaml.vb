@@ -100,7 +100,7 @@ Public Class RecordAndStoryEditWindow
     End Property
     Private _FullScreen As Boolean
 
-    Private Sub NotesIndexWindow_StateChanged(sender As Object, e As EventArgs) Handles Me.StateChanged
+    Private Sub RecordAndStoryEditWindow_StateChanged(sender As Object, e As EventArgs) Handles Me.StateChanged
         If Me.WindowState = Windows.WindowState.Maximized Then
             ' A user maximize while the full-screen setting is on switches into full-screen mode.
             If Not FullScreen AndAlso My.Settings.MainWindowFullScreen Then
@@ -122,24 +122,24 @@ Public Class RecordAndStoryEditWindow
             Return _ShowRecordOrStory
         End Get
         Private Set(value As Boolean)
-            Const cTrans As Double = 0
+            Const cClosedWidth As Double = 0
             Dim cDura As New Duration(System.TimeSpan.FromSeconds(0.3))
-            Dim cRecordsWidth As New DoubleAnimation(cTrans, cDura)
-            Dim cStoryWidth As New DoubleAnimation(GoldenWidth, cDura)
-            Dim cOpacity As New DoubleAnimation(1, cDura)
+            Dim cCloseAnimation As New DoubleAnimation(cClosedWidth, cDura)
+            Dim cOpenAnimation As New DoubleAnimation(GoldenWidth, cDura)
+            Dim cShowAnimation As New DoubleAnimation(1, cDura)
             _ShowRecordOrStory = value
             If value Then
-                RecordsListGrid.BeginAnimation(FrameworkElement.WidthProperty, cRecordsWidth)
+                RecordsListGrid.BeginAnimation(FrameworkElement.WidthProperty, cCloseAnimation)
                 ' The zero-target width animation doubles as the fade-out, so the hidden side
                 ' animates both width and opacity to 0.
-                RecordMainGrid.BeginAnimation(UIElement.OpacityProperty, cRecordsWidth)
-                StoryListGrid.BeginAnimation(FrameworkElement.WidthProperty, cStoryWidth)
-                StoryMainGrid.BeginAnimation(UIElement.OpacityProperty, cOpacity)
+                RecordMainGrid.BeginAnimation(UIElement.OpacityProperty, cCloseAnimation)
+                StoryListGrid.BeginAnimation(FrameworkElement.WidthProperty, cOpenAnimation)
+                StoryMainGrid.BeginAnimation(UIElement.OpacityProperty, cShowAnimation)
             Else
-                RecordsListGrid.BeginAnimation(FrameworkElement.WidthProperty, cStoryWidth)
-                RecordMainGrid.BeginAnimation(UIElement.OpacityProperty, cOpacity)
-                StoryListGrid.BeginAnimation(FrameworkElement.WidthProperty, cRecordsWidth)
-                StoryMainGrid.BeginAnimation(UIElement.OpacityProperty, cRecordsWidth)
+                RecordsListGrid.BeginAnimation(FrameworkElement.WidthProperty, cOpenAnimation)
+                RecordMainGrid.BeginAnimation(UIElement.OpacityProperty, cShowAnimation)
+                StoryListGrid.BeginAnimation(FrameworkElement.WidthProperty, cCloseAnimation)
+                StoryMainGrid.BeginAnimation(UIElement.OpacityProperty, cCloseAnimation)
             End If
             _LastMovingTime = Now
         End Set
@@ -152,18 +152,18 @@ Public Class RecordAndStoryEditWindow
         ' The open list takes the golden-ratio share of the window, e.g. 1000 px wide gives 618
         ' px.
         GoldenWidth = MainGrid.ActualWidth * 0.618
-        Const cTrans As Double = 0
+        Const cClosedWidth As Double = 0
         ' Zero-duration animations are used because earlier animations hold WidthProperty. A plain
         ' Width assignment would stay hidden under the held animated value.
         Dim cDura As New Duration(Timespan.FromSeconds(0))
-        Dim cRecordsWidth As New DoubleAnimation(cTrans, cDura)
-        Dim cStoryWidth As New DoubleAnimation(GoldenWidth, cDura)
+        Dim cCloseAnimation As New DoubleAnimation(cClosedWidth, cDura)
+        Dim cOpenAnimation As New DoubleAnimation(GoldenWidth, cDura)
         If ShowRecordOrStory Then
-            RecordsListGrid.BeginAnimation(FrameworkElement.WidthProperty, cRecordsWidth)
-            StoryListGrid.BeginAnimation(FrameworkElement.WidthProperty, cStoryWidth)
+            RecordsListGrid.BeginAnimation(FrameworkElement.WidthProperty, cCloseAnimation)
+            StoryListGrid.BeginAnimation(FrameworkElement.WidthProperty, cOpenAnimation)
         Else
-            RecordsListGrid.BeginAnimation(FrameworkElement.WidthProperty, cStoryWidth)
-            StoryListGrid.BeginAnimation(FrameworkElement.WidthProperty, cRecordsWidth)
+            RecordsListGrid.BeginAnimation(FrameworkElement.WidthProperty, cOpenAnimation)
+            StoryListGrid.BeginAnimation(FrameworkElement.WidthProperty, cCloseAnimation)
         End If
 
     End Sub
@@ -265,7 +265,7 @@ Public Class RecordAndStoryEditWindow
     Private _MainMenuShow As Boolean
 
     Private MoveItems As List(Of XElement)
-    Private BeforeItems As XElement
+    Private MoveItemsParent As XElement
     Private RecordInMoveElement As XElement
     Private RecordIndexMoveParent As XElement
 
@@ -321,22 +321,22 @@ Public Class RecordAndStoryEditWindow
             If Not child Is Nothing AndAlso TypeOf child Is childItem Then
                 Return CType(child, childItem)
             Else
-                Dim par As childItem = FindVisualChild(Of childItem)(child)
-                If Not par Is Nothing Then Return par
+                Dim found As childItem = FindVisualChild(Of childItem)(child)
+                If Not found Is Nothing Then Return found
             End If
         Next
         Return Nothing
     End Function
 
     Private Sub StoryMoveConfirm_Click_1(sender As Object, e As RoutedEventArgs)
-        If Not (IsNothing(MoveItems) OrElse IsNothing(BeforeItems)) Then
-            If BeforeItems.Name.Namespace Is Namespaces.StoryIndex_Namespace Then
+        If Not (IsNothing(MoveItems) OrElse IsNothing(MoveItemsParent)) Then
+            If MoveItemsParent.Name.Namespace Is Namespaces.StoryIndex_Namespace Then
                 Dim cAfterItem = StoryGroupeListBox.SelectedItem
                 ' Only a volume ("g" element) is accepted as the destination; anything else ends
                 ' the move without changes.
                 If Not IsNothing(cAfterItem) AndAlso TypeOf cAfterItem Is XElement AndAlso DirectCast(cAfterItem, XElement).Name Is Namespaces.StoryIndex_Namespace.GetName("g") Then
                     Dim cAfterElement As XElement = DirectCast(cAfterItem, XElement)
-                    If BeforeItems.Equals(cAfterElement) Then
+                    If MoveItemsParent.Equals(cAfterElement) Then
                         MsgBox("不能够移动到同一个卷下哦！", False, False)
                     Else
                         ' Each story is detached and appended, so the moved stories end up last in
@@ -355,13 +355,13 @@ Public Class RecordAndStoryEditWindow
     End Sub
 
     Private Sub RecordMoveConfirm_Click_1(sender As Object, e As RoutedEventArgs)
-        If Not (IsNothing(MoveItems) OrElse IsNothing(BeforeItems)) Then
-            If BeforeItems.Name.Namespace Is Namespaces.RecordsIndex_Namespace Then
+        If Not (IsNothing(MoveItems) OrElse IsNothing(MoveItemsParent)) Then
+            If MoveItemsParent.Name.Namespace Is Namespaces.RecordsIndex_Namespace Then
                 Dim cAfterItem = RecordIndexSelector.SelectedItem
                 ' Only a folder ("i" element) is accepted as the destination.
                 If Not IsNothing(cAfterItem) AndAlso TypeOf cAfterItem Is XElement AndAlso cAfterItem.Name Is Namespaces.RecordsIndex_Namespace.GetName("i") Then
                     Dim cAfterElement As XElement = cAfterItem
-                    If BeforeItems.Equals(cAfterElement) Then
+                    If MoveItemsParent.Equals(cAfterElement) Then
                         MsgBox("不能够移动到同一个索引目录下哦！", False, False)
                     Else
                         For Each tMover As XElement In MoveItems
@@ -393,12 +393,12 @@ Public Class RecordAndStoryEditWindow
             End If
         Next
         If cList.Count > 0 Then
-            Const cTrans As Double = 0.809
+            Const cShadeRatio As Double = 0.809
             Dim cDura As New Duration(Timespan.FromSeconds(0.2))
             ' Shades all but the left part of the window, e.g. 1000 px wide leaves 191 px visible
             ' and shades 809 px.
-            Dim cStoryWidth As New DoubleAnimation(MainGrid.ActualWidth * cTrans, cDura)
-            RightDarkBoard.BeginAnimation(FrameworkElement.WidthProperty, cStoryWidth)
+            Dim cRightShade As New DoubleAnimation(MainGrid.ActualWidth * cShadeRatio, cDura)
+            RightDarkBoard.BeginAnimation(FrameworkElement.WidthProperty, cRightShade)
             RecordMoveCancel.Visibility = Windows.Visibility.Visible
             RecordMoveConfirm.Visibility = Windows.Visibility.Visible
             StoryMoveCancel.Visibility = Windows.Visibility.Hidden
@@ -407,7 +407,7 @@ Public Class RecordAndStoryEditWindow
             RecordIndexMoveConfirm.Visibility = Windows.Visibility.Hidden
             MoveItems = cList
             ' The source folder is remembered so Confirm can reject a move into the same folder.
-            BeforeItems = RecordIndexSelector.SelectedItem
+            MoveItemsParent = RecordIndexSelector.SelectedItem
         End If
     End Sub
     Private Sub Button_Click_7(sender As Object, e As RoutedEventArgs)
@@ -425,13 +425,13 @@ Public Class RecordAndStoryEditWindow
         If cList.Count > 0 Then
             ' With a 1000 px window, 618 px is shaded on the right and 191 px on the left, leaving
             ' a 191 px band visible.
-            Const cRightTrans As Double = 0.618
-            Const cLeftTrans As Double = 0.191
+            Const cRightShadeRatio As Double = 0.618
+            Const cLeftShadeRatio As Double = 0.191
             Dim cDura As New Duration(Timespan.FromSeconds(0.2))
-            Dim cStoryWidth As New DoubleAnimation(MainGrid.ActualWidth * cRightTrans, cDura)
-            Dim cRecordWidth As New DoubleAnimation(MainGrid.ActualWidth * cLeftTrans, cDura)
-            RightDarkBoard.BeginAnimation(FrameworkElement.WidthProperty, cStoryWidth)
-            LeftDarkBoard.BeginAnimation(FrameworkElement.WidthProperty, cRecordWidth)
+            Dim cRightShade As New DoubleAnimation(MainGrid.ActualWidth * cRightShadeRatio, cDura)
+            Dim cLeftShade As New DoubleAnimation(MainGrid.ActualWidth * cLeftShadeRatio, cDura)
+            RightDarkBoard.BeginAnimation(FrameworkElement.WidthProperty, cRightShade)
+            LeftDarkBoard.BeginAnimation(FrameworkElement.WidthProperty, cLeftShade)
             RecordMoveCancel.Visibility = Windows.Visibility.Hidden
             RecordMoveConfirm.Visibility = Windows.Visibility.Hidden
             StoryMoveCancel.Visibility = Windows.Visibility.Visible
@@ -440,7 +440,7 @@ Public Class RecordAndStoryEditWindow
             RecordIndexMoveConfirm.Visibility = Windows.Visibility.Hidden
             MoveItems = cList
             ' The source volume is remembered so Confirm can reject a move into the same volume.
-            BeforeItems = StoryGroupeListBox.SelectedItem
+            MoveItemsParent = StoryGroupeListBox.SelectedItem
         End If
     End Sub
 
@@ -465,7 +465,7 @@ Public Class RecordAndStoryEditWindow
         RecordIndexMoveCancel.Visibility = Windows.Visibility.Hidden
         RecordIndexMoveConfirm.Visibility = Windows.Visibility.Hidden
         MoveItems = Nothing
-        BeforeItems = Nothing
+        MoveItemsParent = Nothing
         RecordInMoveElement = Nothing
         RecordIndexMoveParent = Nothing
     End Sub
@@ -482,10 +482,10 @@ Public Class RecordAndStoryEditWindow
             MsgBox("根目录无法：1、移动，2、删除。如果您看它不爽，只能够对它重命名！", False, False)
             Exit Sub
         End If
-        Const cTrans As Double = 0.809
+        Const cShadeRatio As Double = 0.809
         Dim cDura As New Duration(Timespan.FromSeconds(0.2))
-        Dim cStoryWidth As New DoubleAnimation(MainGrid.ActualWidth * cTrans, cDura)
-        RightDarkBoard.BeginAnimation(FrameworkElement.WidthProperty, cStoryWidth)
+        Dim cRightShade As New DoubleAnimation(MainGrid.ActualWidth * cShadeRatio, cDura)
+        RightDarkBoard.BeginAnimation(FrameworkElement.WidthProperty, cRightShade)
         RecordMoveCancel.Visibility = Windows.Visibility.Hidden
         RecordMoveConfirm.Visibility = Windows.Visibility.Hidden
         StoryMoveCancel.Visibility = Windows.Visibility.Hidden
@@ -565,7 +565,7 @@ Public Class RecordAndStoryEditWindow
             ' four, so every confirm or cancel path ends the pending state.
             Return Not (IsNothing(RecordInMoveElement) And
                 IsNothing(RecordIndexMoveParent) And
-                IsNothing(BeforeItems) And
+                IsNothing(MoveItemsParent) And
                 IsNothing(MoveItems))
         End Get
     End Property
@@ -582,9 +582,9 @@ Public Class RecordAndStoryEditWindow
         ' At the depth limit the new folder goes into the parent currently shown, so depth never
         ' exceeds 5.
         If cLevel >= 5 Then cCurrentItem = RecordIndexSelector.CurrentParentItem
-        Dim cNewItem As String = InputBox("请输入新目录的标题：", "", 25)
-        If cNewItem = "" Then Exit Sub
-        My.Application.Project.AddNewRecordIndexGroupe(cNewItem, cCurrentItem)
+        Dim cNewTitle As String = InputBox("请输入新目录的标题：", "", 25)
+        If cNewTitle = "" Then Exit Sub
+        My.Application.Project.AddNewRecordIndexGroupe(cNewTitle, cCurrentItem)
         ' The selector only navigates into the chosen folder when that folder actually received
         ' the child.
         If cLevel < 5 Then
@@ -606,11 +606,11 @@ Public Class RecordAndStoryEditWindow
         If IsDoingMoveItem Then Exit Sub
         Dim cCurrentItem As XElement = RecordIndexSelector.SelectedItem
         If Not IsNothing(cCurrentItem) Then
-            Dim cLevel As Integer = cCurrentItem.@i
+            Dim cId As Integer = cCurrentItem.@i
             Dim cParentItem As XElement = cCurrentItem.Parent
-            ' Same root rule as for moving: level 0 or a direct child of RecordsIndex cannot be
+            ' Same root rule as for moving: i = 0 or a direct child of RecordsIndex cannot be
             ' deleted.
-            If cLevel = 0 OrElse cParentItem.Name.LocalName = "RecordsIndex" Then
+            If cId = 0 OrElse cParentItem.Name.LocalName = "RecordsIndex" Then
                 MsgBox("无法删除根目录！", False, False)
                 Exit Sub
             End If
@@ -624,9 +624,9 @@ Public Class RecordAndStoryEditWindow
     End Sub
 
     Private Sub Button_Click_12(sender As Object, e As RoutedEventArgs)
-        Dim cNewItem As String = InputBox("请输入新档案的标题：", "", 25)
-        If cNewItem = "" Then Exit Sub
-        My.Application.Project.CreatNewRecord(cNewItem, RecordIndexSelector.SelectedItem, -1, "")
+        Dim cNewTitle As String = InputBox("请输入新档案的标题：", "", 25)
+        If cNewTitle = "" Then Exit Sub
+        My.Application.Project.CreatNewRecord(cNewTitle, RecordIndexSelector.SelectedItem, -1, "")
         ' The bound list is re-read so the new record appears in it.
         Me.RecordItemListBox.GetBindingExpression(ItemsControl.ItemsSourceProperty).UpdateTarget()
     End Sub
@@ -652,9 +652,9 @@ Public Class RecordAndStoryEditWindow
     End Sub
 
     Private Sub Button_Click_14(sender As Object, e As RoutedEventArgs)
-        Dim cNewItem As String = InputBox("请输入新卷的标题：", "", 25)
-        If cNewItem = "" Then Exit Sub
-        My.Application.Project.AddNewStoryIndexGroupe(cNewItem)
+        Dim cNewTitle As String = InputBox("请输入新卷的标题：", "", 25)
+        If cNewTitle = "" Then Exit Sub
+        My.Application.Project.AddNewStoryIndexGroupe(cNewTitle)
         ' Selects the last volume in the list.
         StoryGroupeListBox.SelectedIndex = StoryGroupeListBox.Items.Count - 1
     End Sub
@@ -722,11 +722,11 @@ Public Class RecordAndStoryEditWindow
     End Sub
 
     Private Sub Button_Click_19(sender As Object, e As RoutedEventArgs)
-        Dim cList As XElement = StoryGroupeListBox.SelectedItem
-        If Not IsNothing(cList) Then
-            Dim cNewItem As String = InputBox("请输入新故事的标题：", "", 25)
-            If cNewItem = "" Then Exit Sub
-            My.Application.Project.CreatNewStory(cNewItem, cList.@i.ToString, -1, "")
+        Dim cVolume As XElement = StoryGroupeListBox.SelectedItem
+        If Not IsNothing(cVolume) Then
+            Dim cNewTitle As String = InputBox("请输入新故事的标题：", "", 25)
+            If cNewTitle = "" Then Exit Sub
+            My.Application.Project.CreatNewStory(cNewTitle, cVolume.@i.ToString, -1, "")
         End If
     End Sub
 
@@ -814,27 +814,27 @@ Public Class RecordAndStoryEditWindow
         cI = cIndexs.Last
         ' A run already at the bottom cannot move down.
         If cI = itemCount - 1 Then Exit Sub
-        Dim cPrevious As XElement = StoryItemListBox.Items(cI + 1)
-        Dim cLastOneCurrent As XElement = cList.First
+        Dim cNext As XElement = StoryItemListBox.Items(cI + 1)
+        Dim cFirstOneCurrent As XElement = cList.First
         ' The story just below the run is moved before the run's first story, e.g. A [B C] D
         ' becomes A D B C.
-        cPrevious.Remove()
-        cLastOneCurrent.AddBeforeSelf(cPrevious)
+        cNext.Remove()
+        cFirstOneCurrent.AddBeforeSelf(cNext)
     End Sub
 
 
     Private Sub TextBlock_MouseLeftButtonUp_1(sender As Object, e As Input.MouseButtonEventArgs)
         Dim cElement As XElement = DirectCast(DirectCast(sender, FrameworkElement).DataContext, XElement)
-        Dim cLevel As Integer = cElement.@i
+        Dim cId As Integer = cElement.@i
         ' The record's i attribute forms the editor code, e.g. i = 12 opens "FR12".
-        My.Application.Project.OpenEditWindow("FR" & cLevel.ToString).TryAct
+        My.Application.Project.OpenEditWindow("FR" & cId.ToString).TryAct
     End Sub
 
     Private Sub TextBlock_MouseLeftButtonUp_2(sender As Object, e As Input.MouseButtonEventArgs)
         Dim cElement As XElement = DirectCast(DirectCast(sender, FrameworkElement).DataContext, XElement)
-        Dim cLevel As Integer = cElement.@i
+        Dim cId As Integer = cElement.@i
         ' Same scheme for stories, e.g. i = 12 opens "FS12".
-        My.Application.Project.OpenEditWindow("FS" & cLevel.ToString).TryAct
+        My.Application.Project.OpenEditWindow("FS" & cId.ToString).TryAct
     End Sub
 
 End Class
