@@ -357,10 +357,9 @@ Public Class RecordAndStoryEditWindow
     Private Sub RecordMoveConfirm_Click_1(sender As Object, e As RoutedEventArgs)
         If Not (IsNothing(MoveItems) OrElse IsNothing(MoveItemsParent)) Then
             If MoveItemsParent.Name.Namespace Is Namespaces.RecordsIndex_Namespace Then
-                Dim cAfterItem = RecordIndexSelector.SelectedItem
+                Dim cAfterElement As XElement = RecordIndexSelector.SelectedItem
                 ' Only a folder ("i" element) is accepted as the destination.
-                If Not IsNothing(cAfterItem) AndAlso TypeOf cAfterItem Is XElement AndAlso cAfterItem.Name Is Namespaces.RecordsIndex_Namespace.GetName("i") Then
-                    Dim cAfterElement As XElement = cAfterItem
+                If Not IsNothing(cAfterElement) AndAlso TypeOf cAfterElement Is XElement AndAlso cAfterElement.Name Is Namespaces.RecordsIndex_Namespace.GetName("i") Then
                     If MoveItemsParent.Equals(cAfterElement) Then
                         MsgBox("不能够移动到同一个索引目录下哦！", False, False)
                     Else
@@ -684,8 +683,7 @@ Public Class RecordAndStoryEditWindow
                 ' The first volume is taken after the removal, so deleting the first volume
                 ' selects the next one.
                 cItem.Remove()
-                Dim cTargetItem As XElement = cParentItem.Elements.First
-                StoryGroupeListBox.SelectedItem = cTargetItem
+                StoryGroupeListBox.SelectedItem = cParentItem.Elements.First
             End If
         Else
             MsgBox("您必须至少保留一个卷！", False, False)
