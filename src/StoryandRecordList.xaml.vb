@@ -85,7 +85,7 @@ Public Class StoryandRecordList
     ''' setting asks for it. Setting FullScreen itself maximizes the window again, but by then the
     ''' flag is already true, so this does not recurse.
     ''' </summary>
-    Private Sub NotesIndexWindow_StateChanged(sender As Object, e As EventArgs) Handles Me.StateChanged
+    Private Sub StoryandRecordList_StateChanged(sender As Object, e As EventArgs) Handles Me.StateChanged
         If WindowState = WindowState.Maximized Then
             If FullScreen = True OrElse My.Settings.MainWindowFullScreen = False Then
             Else
@@ -108,11 +108,9 @@ Public Class StoryandRecordList
             Return Me._ShowRecordOrStory
         End Get
         Private Set(ByVal value As Boolean)
-            Dim closewidth As Double = 0
-            Dim closeanimation As New Animation.DoubleAnimation(closewidth, New Duration(TimeSpan.FromSeconds(0.3)))
+            Dim closeanimation As New Animation.DoubleAnimation(0, New Duration(TimeSpan.FromSeconds(0.3)))
             ' GoldenWidth stays 0 until the first SizeChanged.
-            Dim openwidth As Double = GoldenWidth
-            Dim openanimation As New Animation.DoubleAnimation(openwidth, New Duration(TimeSpan.FromSeconds(0.3)))
+            Dim openanimation As New Animation.DoubleAnimation(GoldenWidth, New Duration(TimeSpan.FromSeconds(0.3)))
             Dim showanimation As New Animation.DoubleAnimation(1, New Duration(TimeSpan.FromSeconds(0.3)))
             _ShowRecordOrStory = value
             If value = True Then
@@ -135,10 +133,8 @@ Public Class StoryandRecordList
         ' zero-duration animations snap both columns at once, because the running animations hold
         ' Width and a plain assignment would not show.
         GoldenWidth = MainGrid.ActualWidth * 0.618
-        Dim closewidth As Double = 0
-        Dim closeanimation As New Animation.DoubleAnimation(closewidth, New Duration(TimeSpan.FromSeconds(0)))
-        Dim openwidth As Double = GoldenWidth
-        Dim openanimation As New Animation.DoubleAnimation(openwidth, New Duration(TimeSpan.FromSeconds(0)))
+        Dim closeanimation As New Animation.DoubleAnimation(0, New Duration(TimeSpan.FromSeconds(0)))
+        Dim openanimation As New Animation.DoubleAnimation(GoldenWidth, New Duration(TimeSpan.FromSeconds(0)))
         If ShowRecordOrStory = True Then
             Me.RecordsListGrid.BeginAnimation(FrameworkElement.WidthProperty, closeanimation)
             Me.StoryListGrid.BeginAnimation(FrameworkElement.WidthProperty, openanimation)
@@ -287,49 +283,49 @@ Public Class StoryandRecordList
     End Sub
 
     Private Sub Button_Click_10(sender As Object, e As RoutedEventArgs)
-        Dim sl As XElement = My.Application.Project.StoryIndexXESources
+        Dim cStoryIndex As XElement = My.Application.Project.StoryIndexXESources
         ' Export is skipped when there is no story index or the save dialog returns an empty path.
-        If IsNothing(sl) Then Exit Sub
+        If IsNothing(cStoryIndex) Then Exit Sub
         Dim path As String = DialoadFunction.GetRtfSavePath()
         If path = "" Then
             Exit Sub
         End If
-        Dim r As New asynchronousRTFS(RTFType.StoryLine, sl)
-        r.StartSave(path)
+        Dim cSaver As New asynchronousRTFS(RTFType.StoryLine, cStoryIndex)
+        cSaver.StartSave(path)
     End Sub
 
     Private Sub Grid_MouseLeftButtonUp_1(sender As Object, e As MouseButtonEventArgs)
-        Dim re As XElement = CType(CType(sender, Grid).DataContext, XElement)
-        Dim record As Integer = CInt(re.@i)
+        Dim cElement As XElement = CType(CType(sender, Grid).DataContext, XElement)
+        Dim recordId As Integer = CInt(cElement.@i)
         ' The edit window code is "FR" plus the attribute i, so i="12" opens "FR12". A non-numeric
         ' value makes CInt throw.
-        My.Application.Project.OpenEditWindow("FR" & record).TryAct()
+        My.Application.Project.OpenEditWindow("FR" & recordId).TryAct()
     End Sub
 
     Private Sub Grid_MouseLeftButtonUp_2(sender As Object, e As MouseButtonEventArgs)
-        Dim re As XElement = CType(CType(sender, Grid).DataContext, XElement)
-        Dim story As Integer = CInt(re.@i)
-        My.Application.Project.OpenEditWindow("FS" & story).TryAct()
+        Dim cElement As XElement = CType(CType(sender, Grid).DataContext, XElement)
+        Dim storyId As Integer = CInt(cElement.@i)
+        My.Application.Project.OpenEditWindow("FS" & storyId).TryAct()
     End Sub
 
     Private Sub Button_Click_6(sender As Object, e As RoutedEventArgs)
-        Dim p As XElement = Me.RecordIndexSelector.SelectedItem
-        Dim l As Byte
+        Dim cParentItem As XElement = Me.RecordIndexSelector.SelectedItem
+        Dim cLevel As Byte
         Try
             ' If the level cannot be found, for example when nothing is selected, no folder is
             ' added.
-            l = My.Application.Project.GetRecordIndexLevel(p)
+            cLevel = My.Application.Project.GetRecordIndexLevel(cParentItem)
         Catch ex As Exception
             Exit Sub
         End Try
         ' At level 5 or deeper, the new folder goes to the current parent instead, which caps the
-        ' depth. The selector only moves into p while below that cap.
-        If l >= 5 Then p = Me.RecordIndexSelector.CurrentParentItem
-        Dim n As String = DialoadFunction.InputBox("请输入新目录的标题：", "", 25)
-        If n = "" Then Exit Sub
-        My.Application.Project.AddNewRecordIndexGroupe(n, p)
-        If l < 5 Then
-            Me.RecordIndexSelector.DataContext = p
+        ' depth. The selector only moves into cParentItem while below that cap.
+        If cLevel >= 5 Then cParentItem = Me.RecordIndexSelector.CurrentParentItem
+        Dim cNewTitle As String = DialoadFunction.InputBox("请输入新目录的标题：", "", 25)
+        If cNewTitle = "" Then Exit Sub
+        My.Application.Project.AddNewRecordIndexGroupe(cNewTitle, cParentItem)
+        If cLevel < 5 Then
+            Me.RecordIndexSelector.DataContext = cParentItem
         End If
         Me.RecordIndexSelector.ReloadData()
     End Sub
@@ -351,12 +347,12 @@ Public Class StoryandRecordList
     End Sub
 
     Private Sub Button_Click_9(sender As Object, e As RoutedEventArgs)
-        Dim g As XElement = Me.StoryGroupeListBox.SelectedItem
+        Dim cVolume As XElement = Me.StoryGroupeListBox.SelectedItem
         ' With no volume selected, the button does nothing.
-        If Not IsNothing(g) Then
+        If Not IsNothing(cVolume) Then
             Dim tite As String = DialoadFunction.InputBox("请输入新故事的标题：", "", 25)
             If tite = "" Then Exit Sub
-            My.Application.Project.CreatNewStory(tite, g.@i.ToString(), -1, "")
+            My.Application.Project.CreatNewStory(tite, cVolume.@i.ToString(), -1, "")
             StoryItemListBox.GetBindingExpression(ItemsControl.ItemsSourceProperty).UpdateTarget()
         End If
 
