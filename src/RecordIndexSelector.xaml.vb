@@ -10,8 +10,7 @@ Public Class RecordIndexSelector
     ''' lists rebind to its children, and it also becomes SelectedItem.
     ''' </summary>
     Private Sub Border_MouseLeftButtonUp_1(sender As Object, e As System.Windows.Input.MouseButtonEventArgs)
-        Dim B As Border = CType(sender, Border)
-        Dim data = B.DataContext
+        Dim data = CType(sender, Border).DataContext
         DataContext = data
         SelectedItem = CType(data, XElement)
         ' The SelectionChanged raised here has index -1, for which the handler sets SelectedItem
@@ -24,7 +23,7 @@ Public Class RecordIndexSelector
     ''' Read-only, so only this control sets it. The callback turns each actual change into a
     ''' bubbling SelectedItemChanged.
     ''' </summary>
-    Private Shared ReadOnly SelectedItemProperty _
+    Private Shared ReadOnly SelectedItemPropertyKey _
         As DependencyPropertyKey = DependencyProperty.RegisterReadOnly("SelectedItem", _
         GetType(XElement), GetType(RecordIndexSelector),
         New PropertyMetadata(Nothing, AddressOf SelectedItemChangedCallback))
@@ -33,17 +32,17 @@ Public Class RecordIndexSelector
         GetType(RoutedPropertyChangedEventHandler(Of XElement)), GetType(RecordIndexSelector))
     Public Property SelectedItem As XElement
         Get
-            Return GetValue(SelectedItemProperty.DependencyProperty)
+            Return GetValue(SelectedItemPropertyKey.DependencyProperty)
         End Get
         Private Set(ByVal value As XElement)
-            SetValue(SelectedItemProperty, value)
+            SetValue(SelectedItemPropertyKey, value)
         End Set
     End Property
     Private Shared Sub SelectedItemChangedCallback( _
         ByVal obj As DependencyObject, _
         ByVal args As DependencyPropertyChangedEventArgs)
-        Dim rplbox As RecordIndexSelector = CType(obj, RecordIndexSelector)
-        rplbox.RaiseEvent( _
+        Dim instance As RecordIndexSelector = CType(obj, RecordIndexSelector)
+        instance.RaiseEvent( _
             New RoutedPropertyChangedEventArgs(Of XElement)( _
                 CType(args.OldValue, XElement), CType(args.NewValue, XElement), _
                 SelectedItemChangedEvent))
