@@ -16,7 +16,6 @@ Public Class RecordsItemListSourcesGettor
         Dim element = DirectCast(value, XElement)
         Dim ns = RecordsIndex_Namespace
         If element.Name.Namespace = ns AndAlso element.Name.LocalName = "i" Then
-            Dim result As New List(Of XElement)
             Dim FIsShow = My.Settings.ShowDisposeRecords
             If FIsShow Then Return element.Elements(ns.GetName("r"))
 
@@ -43,7 +42,6 @@ Public Class StoryItemsListGottor
         Dim element = DirectCast(value, XElement)
         Dim ns = StoryIndex_Namespace
         If element.Name.Namespace = ns AndAlso element.Name.LocalName = "g" Then
-            Dim result As New List(Of XElement)
             Dim FBIsShow = My.Settings.ShowBranchStory
             Dim FDIsShow = My.Settings.ShowDisposeStory
             ' With one flag on, the other attribute only has to differ from t, so a missing
