@@ -20,13 +20,9 @@ Public Class StoryEditWindowReadOnlyTextShow
             ' Height animates to 50 or 0 over 0.3 seconds and holds there, overriding the
             ' Height="0" set in XAML.
             If value Then
-                Dim Taime As New Duration(TimeSpan.FromSeconds(0.3))
-                Dim Any As New DoubleAnimation(50, Taime)
-                MainMenu.BeginAnimation(FrameworkElement.HeightProperty, Any)
+                MainMenu.BeginAnimation(FrameworkElement.HeightProperty, New DoubleAnimation(50, New Duration(TimeSpan.FromSeconds(0.3))))
             Else
-                Dim Táime As New Duration(TimeSpan.FromSeconds(0.3))
-                Dim Anim As New DoubleAnimation(0, Táime)
-                MainMenu.BeginAnimation(FrameworkElement.HeightProperty, Anim)
+                MainMenu.BeginAnimation(FrameworkElement.HeightProperty, New DoubleAnimation(0, New Duration(TimeSpan.FromSeconds(0.3))))
             End If
             _MainMenuShow = value
         End Set
