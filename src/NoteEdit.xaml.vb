@@ -20,11 +20,11 @@ Public Class NoteEdit
         If (x.Name.Namespace = Namespaces.Notes_Namespace AndAlso x.Name.LocalName = "N") Then
             ' NoteID goes first, because FilePath and FileCode are built from it.
             NoteID = x.@ID
-            T0.Text = x.Value
+            TitleTextBox.Text = x.Value
             If System.IO.File.Exists(Me.FilePath) Then
-                T1.Text = System.IO.File.ReadAllText(Me.FilePath)
+                ContentTextBox.Text = System.IO.File.ReadAllText(Me.FilePath)
             End If
-            ' Title is set after T0 is filled, since FileHeaderText reads T0.Text.
+            ' Title is set after TitleTextBox is filled, since FileHeaderText reads TitleTextBox.Text.
             Me.Title = Me.FileHeaderText
             xes = x
             ' Marked saved only after both boxes are filled, because their TextChanged handlers
@@ -66,18 +66,18 @@ Public Class NoteEdit
         My.Application.Project.RemoveWindowFromCollection(Me.FileCode)
     End Sub
 
-    Private Sub T0_TextChanged_1(sender As Object, e As TextChangedEventArgs)
+    Private Sub TitleTextBox_TextChanged_1(sender As Object, e As TextChangedEventArgs)
         _HaveSaved = False
     End Sub
 
-    Private Sub T1_TextChanged_1(sender As Object, e As TextChangedEventArgs)
+    Private Sub ContentTextBox_TextChanged_1(sender As Object, e As TextChangedEventArgs)
         _HaveSaved = False
     End Sub
 
-    Private Sub T0_KeyUp_1(sender As Object, e As KeyEventArgs)
+    Private Sub TextBox_KeyUp_1(sender As Object, e As KeyEventArgs)
         ' F10 comes as a system key: e.Key is then Key.System and the key is in e.SystemKey.
         Dim pressedKey As Key = If(e.Key = Key.System, e.SystemKey, e.Key)
-        ' T1 shares this handler, so sender is whichever box raised the key.
+        ' TitleTextBox and ContentTextBox share this handler, so sender is whichever box raised the key.
         If TypeOf sender Is TextBox AndAlso ((e.KeyboardDevice.IsKeyDown(Key.LeftCtrl) Or e.KeyboardDevice.IsKeyDown(Key.RightCtrl))) Then
             If e.Key = Key.S Then
                 Me.Save()
@@ -117,7 +117,7 @@ Public Class NoteEdit
 
     Public ReadOnly Property FileHeaderText As String Implements FileEdiWindow.FileHeaderText
         Get
-            Return "笔记 - " & T0.Text
+            Return "笔记 - " & TitleTextBox.Text
         End Get
     End Property
 
@@ -146,8 +146,8 @@ Public Class NoteEdit
 
 
     Public Sub Save() Implements FileEdiWindow.Save
-        System.IO.File.WriteAllText(Me.FilePath, T1.Text)
-        xes.Value = T0.Text
+        System.IO.File.WriteAllText(Me.FilePath, ContentTextBox.Text)
+        xes.Value = TitleTextBox.Text
         ' Ld records the save time with a 24-hour clock.
         xes.@Ld = Now.ToString("yyyy-MM-dd HH:mm:ss")
         _HaveSaved = True
@@ -178,19 +178,11 @@ Public Class NoteEdit
         End Get
         Set(value As Boolean)
             If value Then
-                Dim height = 50
-                Dim t = New System.Windows.Duration(TimeSpan.FromSeconds(0.3))
-                Dim da = New DoubleAnimation(height, t)
-
                 ' With no From value, the animation starts at the current height, so toggling
                 ' mid-slide reverses smoothly.
-                Me.MainMenu.BeginAnimation(Border.HeightProperty, da)
+                Me.MainMenu.BeginAnimation(Border.HeightProperty, New DoubleAnimation(50, New System.Windows.Duration(TimeSpan.FromSeconds(0.3))))
             Else
-                Dim height = 0
-                Dim t = New System.Windows.Duration(TimeSpan.FromSeconds(0.3))
-                Dim da = New DoubleAnimation(height, t)
-
-                Me.MainMenu.BeginAnimation(Border.HeightProperty, da)
+                Me.MainMenu.BeginAnimation(Border.HeightProperty, New DoubleAnimation(0, New System.Windows.Duration(TimeSpan.FromSeconds(0.3))))
             End If
             _MainMenuShow = value
         End Set
