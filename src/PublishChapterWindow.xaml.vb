@@ -14,23 +14,23 @@ Public Class PublishChapterWindow
         ' 在 InitializeComponent() 调用之后添加任何初始化。
         If x.Name.Namespace = Namespaces.publish_Namespace AndAlso x.Name.LocalName = "Chapter" Then
             PubID = x.@id
-            T0.Text = x.@Titel
+            ChapterTitleTextBox.Text = x.@Titel
             ' A missing chapter file is created empty, so later saves and reads have a file.
             If File.Exists(FilePath) Then
-                T1.Text = File.ReadAllText(FilePath)
+                ChapterTextBox.Text = File.ReadAllText(FilePath)
             Else
                 File.WriteAllText(FilePath, "")
             End If
             ' A published chapter opens read-only.
             If x.@Publish Then
-                T0.IsReadOnly = True
-                T1.IsReadOnly = True
+                ChapterTitleTextBox.IsReadOnly = True
+                ChapterTextBox.IsReadOnly = True
             End If
             xes = x
-            Me.Tx.Text = ChapterIntegerToStringConversion.Converting(xes.@Nu)
+            Me.ChapterNumberTextBox.Text = ChapterIntegerToStringConversion.Converting(xes.@Nu)
             Title = FileHeaderText
-            ' Filling T0 and T1 above raised TextChanged and cleared the flag, so a freshly loaded
-            ' chapter is marked saved again here.
+            ' Filling ChapterTitleTextBox and ChapterTextBox above raised TextChanged and cleared the
+            ' flag, so a freshly loaded chapter is marked saved again here.
             _HaveSaved = True
         Else
             Throw New Exception("章节整理器打开方式不正确！您将在三秒后穿越……3……2……1")
@@ -44,7 +44,7 @@ Public Class PublishChapterWindow
     End Property
     Public ReadOnly Property FileHeaderText As String Implements FileEdiWindow.FileHeaderText
         Get
-            Return "定稿 - " & Tx.Text & " " & T0.Text
+            Return "定稿 - " & ChapterNumberTextBox.Text & " " & ChapterTitleTextBox.Text
         End Get
     End Property
     Public ReadOnly Property FilePath As String Implements FileEdiWindow.FilePath
@@ -77,15 +77,15 @@ Public Class PublishChapterWindow
             Return _HaveSaved
         End Get
     End Property
-    Private Sub T0_TextChanged_1(sender As Object, e As TextChangedEventArgs)
+    Private Sub ChapterTitleTextBox_TextChanged_1(sender As Object, e As TextChangedEventArgs)
         _HaveSaved = False
     End Sub
 
-    Private Sub T1_TextChanged_1(sender As Object, e As TextChangedEventArgs)
+    Private Sub ChapterTextBox_TextChanged_1(sender As Object, e As TextChangedEventArgs)
         _HaveSaved = False
     End Sub
 
-    Private Sub T0_KeyUp_1(sender As Object, e As KeyEventArgs)
+    Private Sub TextBox_KeyUp_1(sender As Object, e As KeyEventArgs)
         ' F10 comes as a system key: e.Key is then Key.System and the key is in e.SystemKey.
         Dim pressedKey As Key = If(e.Key = Key.System, e.SystemKey, e.Key)
         '//////////////////////////////////////////////////////////////////////////////////////////////////////QuickInput
@@ -110,7 +110,7 @@ Public Class PublishChapterWindow
     ''' the number and title are refreshed either way.
     ''' </summary>
     Private Sub xes_Changed(sender As Object, e As XObjectChangeEventArgs) Handles xes.Changed
-        Tx.Text = ChapterIntegerToStringConversion.Converting(xes.@Nu.ToString)
+        ChapterNumberTextBox.Text = ChapterIntegerToStringConversion.Converting(xes.@Nu.ToString)
         Title = FileHeaderText
     End Sub
     Private savestate As SaveState = SaveState.AskUser
@@ -152,14 +152,14 @@ Public Class PublishChapterWindow
     End Function
     Private PubID As Integer
     Public Sub Save() Implements FileEdiWindow.Save
-        File.WriteAllText(FilePath, T1.Text)
-        xes.@Titel = T0.Text
+        File.WriteAllText(FilePath, ChapterTextBox.Text)
+        xes.@Titel = ChapterTitleTextBox.Text
         ' Counts every character, including spaces and line breaks.
-        xes.@Count = (From x As Char In T1.Text).Count
+        xes.@Count = (From x As Char In ChapterTextBox.Text).Count
         Title = FileHeaderText
         _HaveSaved = True
     End Sub
-#Region "左右呼吸推拉轨……大代码块"
+#Region "主工具栏显隐"
     Private _MainMenuShow As Boolean
     Private Property MainMenuShow As Boolean
         Get
@@ -167,11 +167,9 @@ Public Class PublishChapterWindow
         End Get
         Set(value As Boolean)
             If value Then
-                Dim da As New DoubleAnimation(50, New Duration(TimeSpan.FromSeconds(0.3)))
-                MainMenu.BeginAnimation(HeightProperty, da)
+                MainMenu.BeginAnimation(HeightProperty, New DoubleAnimation(50, New Duration(TimeSpan.FromSeconds(0.3))))
             Else
-                Dim da As New DoubleAnimation(0, New Duration(TimeSpan.FromSeconds(0.3)))
-                MainMenu.BeginAnimation(HeightProperty, da)
+                MainMenu.BeginAnimation(HeightProperty, New DoubleAnimation(0, New Duration(TimeSpan.FromSeconds(0.3))))
             End If
             _MainMenuShow = value
         End Set
@@ -194,10 +192,10 @@ Public Class PublishChapterWindow
             End If
         End If
         Dim strtext As String = ""
-        strtext &= Tx.Text & " " & T0.Text & vbCrLf
+        strtext &= ChapterNumberTextBox.Text & " " & ChapterTitleTextBox.Text & vbCrLf
         ' Splitting on both CR and LF with RemoveEmptyEntries drops blank lines. Each paragraph is
         ' trimmed and indented four spaces, so "a" CRLF CRLF " b" becomes "    a" and "    b".
-        For Each i In T1.Text.Split({Chr(10), Chr(13)}, StringSplitOptions.RemoveEmptyEntries)
+        For Each i In ChapterTextBox.Text.Split({Chr(10), Chr(13)}, StringSplitOptions.RemoveEmptyEntries)
             strtext &= "    " & Trim(i) & vbCrLf
         Next
         My.Computer.Clipboard.SetText(strtext)
@@ -216,8 +214,8 @@ Public Class PublishChapterWindow
         ' An empty path means the user cancelled the dialog.
         If Path = "" Then : Exit Sub : End If
         Dim srf As New RtfSaver
-        srf.AddLine(Tx.Text & " " & T0.Text, RtfFormat.GroupTitel)
-        For Each i In T1.Text.Split({Chr(10), Chr(13)}, StringSplitOptions.RemoveEmptyEntries)
+        srf.AddLine(ChapterNumberTextBox.Text & " " & ChapterTitleTextBox.Text, RtfFormat.GroupTitel)
+        For Each i In ChapterTextBox.Text.Split({Chr(10), Chr(13)}, StringSplitOptions.RemoveEmptyEntries)
             srf.AddLine("    " & Trim(i), RtfFormat.Text)
         Next
         srf.Save(Path)
