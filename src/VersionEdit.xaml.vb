@@ -96,10 +96,10 @@ Partial Public Class VersionEdit
         ElseIf vn = 100 Then
             MsgBox("一份稿件修改百次，这份认真实在让人汗颜！但出于技术原因，软件仅支持保留一百次的稿件修改记录，这将是您最后的一个稿件版本！", False, False)
         End If
-        Dim bs As String = BaseVersionSelect()
+        Dim baseText As String = BaseVersionSelect()
         ' The chosen base text becomes the new element's content, so a new version starts as a
         ' copy of that version. For example, vn = 27 gets the name "二十七改".
-        Dim x As New XElement(Version_Namespace + "v", New XAttribute("v", vn), New XAttribute("cd", Now.ToString("yyyy年MM月dd日HH时mm分")), New XAttribute("ld", Now.ToString), New XAttribute("n", GetChinessNumberName(vn)), bs)
+        Dim x As New XElement(Version_Namespace + "v", New XAttribute("v", vn), New XAttribute("cd", Now.ToString("yyyy年MM月dd日HH时mm分")), New XAttribute("ld", Now.ToString), New XAttribute("n", GetChinessNumberName(vn)), baseText)
         xes.Add(x)
         ' Selecting the new last item loads its text into TextBox1 through the SelectedItem.Value
         ' binding.
@@ -107,29 +107,29 @@ Partial Public Class VersionEdit
     End Sub
 
     Private Function BaseVersionSelect() As String
-        Dim onum As Integer
+        Dim choice As Integer
         ' Choice 0 is an empty version and choice 1 is the latest version. Choices 2 and up list
-        ' the existing versions in document order, so choice onum maps to element onum - 2.
-        Dim c(1) As String
+        ' the existing versions in document order, so choice n maps to element n - 2.
+        Dim choices(1) As String
         Dim i As Integer = 1
-        c(0) = "空版本"
-        c(1) = "最新的版本"
+        choices(0) = "空版本"
+        choices(1) = "最新的版本"
         For Each xe As XElement In From l In xes.Elements(Version_Namespace + "v")
             i += 1
-            ReDim Preserve c(i)
-            c(i) = xe.@n
+            ReDim Preserve choices(i)
+            choices(i) = xe.@n
 
         Next
-        onum = ComboboxDiaload("请选择作为基础版本的版本！", 1, c)
+        choice = ComboboxDiaload("请选择作为基础版本的版本！", 1, choices)
         ' With no versions yet, the latest version is empty too.
-        If onum = -1 Or onum = 0 Or Not xes.Elements(Version_Namespace + "v").Any Then
+        If choice = -1 Or choice = 0 Or Not xes.Elements(Version_Namespace + "v").Any Then
             Return ""
-        ElseIf onum = 1 Then
+        ElseIf choice = 1 Then
             Return xes.Elements(Version_Namespace + "v").Last.Value
         Else
             ' The XElement is converted to String here, which yields its Value, the same text as
             ' the Last.Value branch.
-            Return xes.Elements(Version_Namespace + "v").ElementAt(onum - 2)
+            Return xes.Elements(Version_Namespace + "v").ElementAt(choice - 2)
         End If
     End Function
 
@@ -245,14 +245,14 @@ Public Class BooleanToTopString
 
     Public Function Convert(ByVal value As Object, ByVal targetType As Type, _
             ByVal parameter As Object, ByVal culture As System.Globalization.CultureInfo) As Object Implements IValueConverter.Convert
-        Dim textString As Boolean = False
+        Dim isTop As Boolean = False
         Try
             ' A value that cannot be converted to Boolean is treated as False, which shows an
             ' empty string.
-            textString = CType(value, Boolean)
+            isTop = CType(value, Boolean)
         Catch ex As Exception
         End Try
-        If textString Then Return "【置顶】"
+        If isTop Then Return "【置顶】"
         Return ""
     End Function
 
@@ -338,31 +338,27 @@ Public Class ChapterIntegerToStringConversion
         If tlen > 4 Then
             ' The digits above the last four are converted recursively and followed by "万". For
             ' example, 10203 becomes "一万零二百零三".
-            Dim l6 As Integer = Left(t, tlen - 4)
-            r = r & ToChinessNormal(l6) & "万"
+            r = r & ToChinessNormal(Left(t, tlen - 4)) & "万"
             t = Right(t, 4)
         End If
         '分析到千百十个
         Dim tS As String = ""
         If t.Length = 4 Then
-            Dim l3 As String = t(0)
-            n = CInt(l3.ToString)
+            n = CInt(t(0).ToString)
             If Not n = 0 Then
                 tS = tS & l(n) & "千"
             End If
             t = Right(t, 3)
         End If
         If t.Length = 3 Then
-            Dim l3 As String = t(0)
-            n = CInt(l3.ToString)
+            n = CInt(t(0).ToString)
             If Not n = 0 Then
                 tS = tS & l(n) & "百"
             End If
             t = Right(t, 2)
         End If
         If t.Length = 2 Then
-            Dim l6 As String = t(0)
-            n = CInt(l6.ToString)
+            n = CInt(t(0).ToString)
             If Not n = 0 Then
                 ' Inserts "零" when the hundreds digit was zero after a thousands digit. For
                 ' example, 1020 becomes "一千零二十".
@@ -374,8 +370,7 @@ Public Class ChapterIntegerToStringConversion
             t = Right(t, 1)
         End If
         If t.Length = 1 Then
-            Dim l6 As String = t(0)
-            n = CInt(l6.ToString)
+            n = CInt(t(0).ToString)
             If Not n = 0 Then
                 ' Inserts "零" when the tens digit was zero. For example, 105 becomes "一百零五". 10
                 ' gives "一十" because nothing precedes the tens.
@@ -427,13 +422,11 @@ Public Class ChapterIntegerToStringConversion
             Case 1
                 r = l(CInt(nums))
             Case 2
-                Dim l6 As String = nums(1)
-                Dim n As Integer = CInt(l6.ToString)
+                Dim n As Integer = CInt(nums(1).ToString)
 
                 r = l(CInt(nums(0).ToString)) & "十" & If(n = 0, "", l(n))
             Case 3
-                Dim l3 As String = nums(2)
-                Dim n As Integer = CInt(l3.ToString)
+                Dim n As Integer = CInt(nums(2).ToString)
                 Dim t As Integer = CInt(nums(1).ToString)
 
                 ' A zero tens digit gives "零" before a units digit and nothing at all before a
@@ -512,10 +505,9 @@ Public Class ListboxSelectindexToEnabledBoolean
     Public Function Convert(ByVal value As Object, ByVal targetType As Type, _
             ByVal parameter As Object, ByVal culture As System.Globalization.CultureInfo) As Object Implements IValueConverter.Convert
         If TypeOf value Is Integer Then
-            Dim m = value
             ' SelectedIndex -1 means nothing is selected, so the bound control is disabled. A
             ' non-integer value also gives False.
-            If m = -1 Then
+            If value = -1 Then
                 Return False
             Else
                 Return True
@@ -541,10 +533,9 @@ Public Class ListboxSelectindexToDisabledBoolean
     Public Function Convert(ByVal value As Object, ByVal targetType As Type, _
             ByVal parameter As Object, ByVal culture As System.Globalization.CultureInfo) As Object Implements IValueConverter.Convert
         If TypeOf value Is Integer Then
-            Dim m = value
             ' This converter is the inverse of ListboxSelectindexToEnabledBoolean for -1, but a
             ' non-integer value still gives False.
-            If m = -1 Then
+            If value = -1 Then
                 Return True
             Else
                 Return False
@@ -571,22 +562,22 @@ Public Class RecordIndexXEPath
         ByVal parameter As Object, ByVal culture As System.Globalization.CultureInfo) As Object Implements IValueConverter.Convert
         Dim IsParameterOk As Integer = If(IsNothing(value), 0, If(TypeOf value Is XElement, 1, 0))
         If IsParameterOk Then
-            Dim g As XElement = value
+            Dim element As XElement = value
             ' Only elements named "i" in RecordsIndex_Namespace are accepted. Anything else,
             ' including Nothing, gives Nothing.
-            Dim IsXElementOk As Integer = If(g.Name.Namespace = RecordsIndex_Namespace, If(g.Name.LocalName = "i", 1, 0), 0)
+            Dim IsXElementOk As Integer = If(element.Name.Namespace = RecordsIndex_Namespace, If(element.Name.LocalName = "i", 1, 0), 0)
             If IsXElementOk Then
                 Dim l As New List(Of XElement)
-                Dim EnumG = g
+                Dim current = element
                 ' Walks up through the parents, inserting each at the front, so the list runs from
                 ' the top level down to the given element. The walk stops after an element whose i
                 ' attribute is 0, or when the parent is RecordsIndex. The RecordsIndex element
                 ' itself is never included.
                 Do
-                    l.Insert(0, EnumG)
-                    If CInt(EnumG.@i) = 0 Then Exit Do
-                    EnumG = EnumG.Parent
-                Loop While Not EnumG.Name.LocalName = "RecordsIndex"
+                    l.Insert(0, current)
+                    If CInt(current.@i) = 0 Then Exit Do
+                    current = current.Parent
+                Loop While Not current.Name.LocalName = "RecordsIndex"
                 Return l
             Else
                 Return Nothing

@@ -10,8 +10,7 @@ Public Class VersionEditLastElementToFalse
             Dim v = DirectCast(value, XElement)
             ' Gives False only for the last child of the parent, whatever its name. Every other
             ' element gives True, and so does any non-XElement. The element must have a parent.
-            Dim l = v.Parent.Elements().Last
-            If v.Equals(l) Then Return False Else Return True
+            If v.Equals(v.Parent.Elements().Last) Then Return False Else Return True
         End If
         Return True
     End Function
