@@ -48,8 +48,7 @@ Partial Public Class PropertyEdit
     End Sub
 
     Private Sub Button_Click_8(sender As System.Object, e As System.Windows.RoutedEventArgs)
-        Dim NewXE As New XElement(Namespaces.Property_Namespace.GetName("P"), New XAttribute("Name", "描述标题"))
-        XESources.Add(NewXE)
+        XESources.Add(New XElement(Namespaces.Property_Namespace.GetName("P"), New XAttribute("Name", "描述标题")))
         ' Adding or removing a description changes no text box, so the editor is told here that
         ' the record is no longer saved.
         RaiseEvent TextBoxTextChanged(Me, Nothing)
