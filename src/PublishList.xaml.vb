@@ -111,7 +111,7 @@ Public Class PublishList
     ''' <summary>
     ''' 状态改变事件
     ''' </summary>
-    Private Sub NotesIndexWindow_StateChanged(sender As Object, e As EventArgs) Handles Me.StateChanged
+    Private Sub PublishList_StateChanged(sender As Object, e As EventArgs) Handles Me.StateChanged
         ' Maximizing by any means enters full screen when the full-screen setting is on.
         If Me.WindowState = Windows.WindowState.Maximized Then
             If Not FullScreen Then
@@ -148,8 +148,7 @@ Public Class PublishList
         If FullScreen Then
             If Not _ClosingAnimationEnabled Then
                 _ClosingAnimationEnabled = True
-                Dim a = New DoubleAnimation(0, New Duration(TimeSpan.FromSeconds(0.3)))
-                MainGrid.BeginAnimation(OpacityProperty, a)
+                MainGrid.BeginAnimation(OpacityProperty, New DoubleAnimation(0, New Duration(TimeSpan.FromSeconds(0.3))))
                 e.Cancel = True
                 '创建计时器
                 If IsNothing(CloseingTimer) Then
@@ -193,11 +192,9 @@ Public Class PublishList
             If value Then
                 ' The toolbar is shown at height 50 and hidden at 0. The Border clips its content
                 ' while it animates.
-                Dim a = New DoubleAnimation(50, New Duration(TimeSpan.FromSeconds(0.3)))
-                MainMenu.BeginAnimation(HeightProperty, a)
+                MainMenu.BeginAnimation(HeightProperty, New DoubleAnimation(50, New Duration(TimeSpan.FromSeconds(0.3))))
             Else
-                Dim a = New DoubleAnimation(0, New Duration(TimeSpan.FromSeconds(0.3)))
-                MainMenu.BeginAnimation(HeightProperty, a)
+                MainMenu.BeginAnimation(HeightProperty, New DoubleAnimation(0, New Duration(TimeSpan.FromSeconds(0.3))))
             End If
             _MainMenuShow = value
         End Set
@@ -269,9 +266,9 @@ Public Class PublishList
             Dim V As XElement = VolumeListBox.SelectedItem
             ' Take the next volume before removing V, because the removal shifts every index after
             ' LOC down by one.
-            Dim TV = XESources.Elements.ElementAt(LOC + 1)
+            Dim nextVolume = XESources.Elements.ElementAt(LOC + 1)
             V.Remove()
-            TV.AddAfterSelf(V)
+            nextVolume.AddAfterSelf(V)
             ReChapterNumber(V)
             VolumeListBox.SelectedItem = V
         End If
@@ -309,9 +306,9 @@ Public Class PublishList
         Dim LOC = ChapterListbox.SelectedIndex
         If LOC <> -1 And LOC < ChapterListbox.Items.Count - 1 Then
             Dim CE As XElement = ChapterListbox.SelectedItem
-            Dim TV = vEle.Elements.ElementAt(LOC + 1)
+            Dim nextChapter = vEle.Elements.ElementAt(LOC + 1)
             CE.Remove()
-            TV.AddAfterSelf(CE)
+            nextChapter.AddAfterSelf(CE)
             ReChapterNumber(vEle)
             ChapterListbox.SelectedItem = CE
         End If
@@ -321,17 +318,17 @@ Public Class PublishList
         Dim vEle As XElement = VolumeListBox.SelectedItem
         Dim LOC = ChapterListbox.SelectedIndex
         If LOC > 0 Then
-            Dim V As XElement = ChapterListbox.SelectedItem
+            Dim chapter As XElement = ChapterListbox.SelectedItem
             LOC = LOC - 1
-            V.Remove()
-            vEle.Elements.ElementAt(LOC).AddBeforeSelf(V)
+            chapter.Remove()
+            vEle.Elements.ElementAt(LOC).AddBeforeSelf(chapter)
             ReChapterNumber(vEle)
-            ChapterListbox.SelectedItem = V
+            ChapterListbox.SelectedItem = chapter
         End If
     End Sub
 
     Private Sub AddChapterButton_Click_1(sender As Object, e As RoutedEventArgs)
-        Dim C As XElement, ChaperIntId As Integer = 0, ReChaperNumber_All = False '标记是否需重建章节索引号
+        Dim C As XElement, ChaperNumber As Integer = 0, ReChaperNumber_All = False '标记是否需重建章节索引号
         Dim V As XElement = VolumeListBox.SelectedItem
         If IsNothing(V) Then
             Exit Sub
@@ -342,23 +339,22 @@ Public Class PublishList
         ' renumbered after the add.
         If My.Application.Project.AutoChapter Then
             If My.Application.Project.VolumeChapter Then
-                ChaperIntId = V.Elements.Count + 1
+                ChaperNumber = V.Elements.Count + 1
             Else
                 If VolumeListBox.SelectedIndex = VolumeListBox.Items.Count - 1 Then
-                    Dim AllChapter = From item In XESources.Descendants(XName.Get("Chapter", "http://www.author.com/publish")) Select item
-                    ChaperIntId = AllChapter.Count + 1
+                    ChaperNumber = XESources.Descendants(XName.Get("Chapter", "http://www.author.com/publish")).Count + 1
                 Else
                     ReChaperNumber_All = True
                 End If
             End If
         Else
-            ChaperIntId = 0
+            ChaperNumber = 0
         End If
         ' maxid lives on the root and only ever grows, so ids are not reused after a chapter is
         ' deleted.
         Dim maxid As Integer = CInt(XESources.@maxid) + 1 '找到当前最大id值
         XESources.@maxid = CStr(maxid) '设置最大id值
-        C = New XElement(Namespaces.publish_Namespace.GetName("Chapter"), New XAttribute("id", maxid), New XAttribute("Nu", ChaperIntId),
+        C = New XElement(Namespaces.publish_Namespace.GetName("Chapter"), New XAttribute("id", maxid), New XAttribute("Nu", ChaperNumber),
                          New XAttribute("Titel", ""), New XAttribute("Publish", False), New XAttribute("Count", 0))
         V.Add(C)
         If ReChaperNumber_All Then  '需重建章节索引号
@@ -369,9 +365,8 @@ Public Class PublishList
     End Sub
 
     Private Sub RenameVolumeButton_Click_1(sender As Object, e As RoutedEventArgs)
-        Dim vEle = VolumeListBox.SelectedItem
-        If Not IsNothing(vEle) Then
-            Dim V As XElement = vEle
+        Dim V As XElement = VolumeListBox.SelectedItem
+        If Not IsNothing(V) Then
             Dim tn As String = DialoadFunction.InputBox("请输入新的卷标题", V.@Name.ToString, 10)
             ' Empty input leaves the name unchanged.
             If tn <> "" Then
@@ -390,32 +385,32 @@ Public Class PublishList
     ''' </summary>
     Private Sub ToggleButton_Checked_1(sender As Object, e As RoutedEventArgs)
         Dim TB As Primitives.ToggleButton = sender
-        Dim TheBeChecked = CType(TB.DataContext, XElement)
+        Dim checkedChapter = CType(TB.DataContext, XElement)
         ' Loading a chapter that is already published checks the toggle too; nothing is asked or
         ' written then.
-        If CBool(TheBeChecked.@Publish) Then Exit Sub
-        Dim Vov As XElement = VolumeListBox.SelectedItem
-        If (Vov.Elements.First.Equals(TheBeChecked)) Then   '如果是第一章则正常更新
+        If CBool(checkedChapter.@Publish) Then Exit Sub
+        Dim volume As XElement = VolumeListBox.SelectedItem
+        If (volume.Elements.First.Equals(checkedChapter)) Then   '如果是第一章则正常更新
             TB.GetBindingExpression(Primitives.ToggleButton.IsCheckedProperty).UpdateSource()
         Else  '不是第一章
-            Dim Prev As XElement = Nothing
+            Dim firstUnpublished As XElement = Nothing
             ' Find the first chapter in the volume not yet marked published. The clicked chapter's
             ' own value has not been written yet, so it can be the one found.
-            For Each C In Vov.Elements
+            For Each C In volume.Elements
                 If Not CBool(C.@Publish) Then
-                    Prev = C
+                    firstUnpublished = C
                     Exit For
                 End If
             Next
             ' Every chapter, the clicked one included, is already published, so there is nothing
             ' to write.
-            If IsNothing(Prev) Then  '没找到上一章
+            If IsNothing(firstUnpublished) Then  '没找到上一章
                 TB.GetBindingExpression(Primitives.ToggleButton.IsCheckedProperty).UpdateTarget()
                 Exit Sub
             Else  '找到上一章
                 ' Publishing anything other than the first unpublished chapter would leave a gap,
                 ' so the user must confirm.
-                If Not TheBeChecked.Equals(Prev) Then  '当前不是第一个未发布的章节
+                If Not checkedChapter.Equals(firstUnpublished) Then  '当前不是第一个未发布的章节
                     If DialoadFunction.MsgBox("在您所选章节之前仍有章节未标记发布，是否标记当前所选章节？", True, True) Then
                         TB.GetBindingExpression(Primitives.ToggleButton.IsCheckedProperty).UpdateSource()
                     Else
@@ -457,7 +452,7 @@ Public Class PublishList
                     Next
                 End If
             Else
-                ReChapterNumber_AllVolume1() '全部维护
+                ReChapterNumber_AllVolume() '全部维护
             End If
         End If
     End Sub
@@ -478,7 +473,7 @@ Public Class PublishList
     ''' <summary>
     ''' 重建所有章节号
     ''' </summary>
-    Private Sub ReChapterNumber_AllVolume1()
+    Private Sub ReChapterNumber_AllVolume()
         Dim Countr As Integer = 0
         ' Descendants run in document order, so numbering continues across volumes. For example,
         ' if volume 1 has 3 chapters, volume 2 starts at 4.
@@ -497,23 +492,23 @@ Public Class PublishList
     ''' </summary>
     Private Function GetChinessNumberName(i As Integer) As String
         Dim arr = New String(9) {"零", "一", "二", "三", "四", "五", "六", "七", "八", "九"}
-        Dim result As String = "", Count As Double
+        Dim result As String = "", digit As Double
         If i > 100 Then  '不支持超过99的卷章节命名方法
             Return ""
         ElseIf i = 100 Then
             Return "第一百卷"
         End If
         If i < 0 Then Throw New Exception("系统出错！")
-        Count = Math.Floor(i / 10)
+        digit = Math.Floor(i / 10)
         ' Tens of 2–9 get a digit before "十", while a single ten is written as "十" alone.
-        If Count >= 2 Then
-            result = result + arr(Count) + "十"
-        ElseIf Count = 1 Then
+        If digit >= 2 Then
+            result = result + arr(digit) + "十"
+        ElseIf digit = 1 Then
             result += "十"
         End If
-        Count = i Mod 10
-        If Count > 0 Then
-            result = result + arr(Count)
+        digit = i Mod 10
+        If digit > 0 Then
+            result = result + arr(digit)
         End If
         result = "第" & result & "卷"
         Return result
