@@ -6,12 +6,12 @@ Imports System.Windows.Input
 Public Class StoryEdit
     Inherits Window
     Implements FileEdiWindow
-    Private savestate As SaveState = SaveState.AskUser 'HaveSecceedCloseWindow代表是否成功关闭
-    Private _HaveSecceedCloseWindow As Boolean 'HaveSaved代表是否已保存，IsLoad代表是否加载
+    Private savestate As SaveState = SaveState.AskUser
+    Private _HaveSecceedCloseWindow As Boolean 'HaveSecceedCloseWindow代表是否成功关闭
     Private Storyid As Integer
     Private _FileHeaderText As String
     Private _FilePath As String
-    Private _HaveSaved As Boolean
+    Private _HaveSaved As Boolean 'HaveSaved代表是否已保存
     ''' <summary>
     ''' With nothing unsaved, Closing must not prompt, so the caller's choice is replaced by NoSave.
     ''' The result is True only if Closed fired, meaning the close was not cancelled.
@@ -152,21 +152,21 @@ Public Class StoryEdit
             End If
         Next
         Me.MainGrid.Width = _CurrentGridWidth * 4
-        Dim a As New System.Windows.Media.Animation.DoubleAnimationUsingKeyFrames
+        Dim slide As New System.Windows.Media.Animation.DoubleAnimationUsingKeyFrames
         ' A zero-time keyframe jumps straight to the new offset on resize. It replaces any slide
         ' still running, so the page stays aligned.
-        a.KeyFrames.Add(New System.Windows.Media.Animation.DiscreteDoubleKeyFrame(Me.EditStates * _CurrentGridWidth, System.Windows.Media.Animation.KeyTime.FromTimeSpan(System.TimeSpan.FromSeconds(0))))
-        Me.WidthBorder.BeginAnimation(Border.WidthProperty, a)
+        slide.KeyFrames.Add(New System.Windows.Media.Animation.DiscreteDoubleKeyFrame(Me.EditStates * _CurrentGridWidth, System.Windows.Media.Animation.KeyTime.FromTimeSpan(System.TimeSpan.FromSeconds(0))))
+        Me.WidthBorder.BeginAnimation(Border.WidthProperty, slide)
     End Sub
     Private Sub Button_Click_4(sender As Object, e As RoutedEventArgs)
         ' Pages run from 0 to 3 in MainStackPanel order. These bounds keep the offset inside the
         ' four pages.
-        If Me.EditStates > 0 Then
+        If Me.EditStates > StoryEditEditStates.Infomation Then
             Me.EditStates -= 1
         End If
     End Sub
     Private Sub Button_Click_5(sender As Object, e As RoutedEventArgs)
-        If Me.EditStates < 3 Then
+        If Me.EditStates < StoryEditEditStates.propertis Then
             Me.EditStates += 1
         End If
     End Sub
@@ -176,10 +176,10 @@ Public Class StoryEdit
             Return _EditStates
         End Get
         Set(value As StoryEditEditStates)
-            Dim a As New System.Windows.Media.Animation.DoubleAnimationUsingKeyFrames
+            Dim slide As New System.Windows.Media.Animation.DoubleAnimationUsingKeyFrames
             ' A 0.3 second ease-out slide to value times the page width.
-            a.KeyFrames.Add(New System.Windows.Media.Animation.SplineDoubleKeyFrame(value * _CurrentGridWidth, System.Windows.Media.Animation.KeyTime.FromTimeSpan(System.TimeSpan.FromSeconds(0.3)), New System.Windows.Media.Animation.KeySpline(0, 0.75, 0.25, 1)))
-            Me.WidthBorder.BeginAnimation(Border.WidthProperty, a)
+            slide.KeyFrames.Add(New System.Windows.Media.Animation.SplineDoubleKeyFrame(value * _CurrentGridWidth, System.Windows.Media.Animation.KeyTime.FromTimeSpan(System.TimeSpan.FromSeconds(0.3)), New System.Windows.Media.Animation.KeySpline(0, 0.75, 0.25, 1)))
+            Me.WidthBorder.BeginAnimation(Border.WidthProperty, slide)
             _EditStates = value
             ' This can raise SelectedChanged. The handler only assigns back when the index
             ' differs, so the two do not loop.
@@ -205,9 +205,9 @@ Public Class StoryEdit
         End Set
     End Property
     Private Sub EditStatesShow_SelectedChanged(sender As Object, e As EventArgs) Handles EditStatesShow.SelectedChanged
-        Dim a = Me.EditStatesShow.SelectedIndex
-        If a <> EditStates Then
-            Me.EditStates = a
+        Dim selectedIndex = Me.EditStatesShow.SelectedIndex
+        If selectedIndex <> EditStates Then
+            Me.EditStates = selectedIndex
         End If
     End Sub
 
@@ -235,7 +235,7 @@ Public Class StoryEdit
             ' Declaring the namespace as default makes the saved file write child elements without
             ' a prefix.
             x.Add(New XAttribute(System.Xml.Linq.XName.[Get]("xmlns", ""), "http://www.author.com/story"))
-            x.Add(New XElement(System.Xml.Linq.XName.[Get]("Titel", "http://www.author.com/story"), "故事" & CStr(ID)))
+            x.Add(New XElement(System.Xml.Linq.XName.[Get]("Titel", "http://www.author.com/story"), "故事" & ID))
             x.Add(New XElement(System.Xml.Linq.XName.[Get]("Images", "http://www.author.com/story"), ""))
             x.Add(New XElement(System.Xml.Linq.XName.[Get]("Detail", "http://www.author.com/story"), "故事在打开过程中遇到不存在的错误，可能是因为您意外地删除了档案却没有保存项目，或者是您直接在文件资源管理器中删除了项目文件夹的内容。现在为您创建了新的故事文件。"))
             x.Add(New XElement(System.Xml.Linq.XName.[Get]("MainLine", "http://www.author.com/story"), ""))
@@ -314,7 +314,7 @@ Public Class StoryEdit
     Private ManuXes As XElement
     Private PropertyXes As XElement
 
-    Private Sub RecordEdit_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+    Private Sub StoryEdit_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         ' Filling the text boxes from their bindings raises TextChanged, and those handlers clear
         ' the flag. Resetting it once the window is loaded makes an untouched story count as
         ' saved.
@@ -329,8 +329,7 @@ Public Class StoryEdit
         If Not _HaveSaved Then
             Select Case Me.savestate
                 Case SaveState.AskUser
-                    Dim R = DialoadFunction.AskSave(Me.FileHeaderText)
-                    Select Case R
+                    Select Case DialoadFunction.AskSave(Me.FileHeaderText)
                         Case AskSaveResault.Cancel
                             e.Cancel = True
                             Return
@@ -393,13 +392,9 @@ Public Class StoryEdit
             ' The menu slides between height 0 and 50 over 0.3 seconds. The border clips its
             ' content while it is partly open.
             If value Then
-                Dim t = 50.0
-                Dim ani = New System.Windows.Media.Animation.DoubleAnimation(t, New Duration(System.TimeSpan.FromSeconds(0.3)))
-                Me.MainMenu.BeginAnimation(Border.HeightProperty, ani)
+                Me.MainMenu.BeginAnimation(Border.HeightProperty, New System.Windows.Media.Animation.DoubleAnimation(50.0, New Duration(System.TimeSpan.FromSeconds(0.3))))
             Else
-                Dim t = 0.0
-                Dim ani = New System.Windows.Media.Animation.DoubleAnimation(t, New Duration(System.TimeSpan.FromSeconds(0.3)))
-                Me.MainMenu.BeginAnimation(Border.HeightProperty, ani)
+                Me.MainMenu.BeginAnimation(Border.HeightProperty, New System.Windows.Media.Animation.DoubleAnimation(0.0, New Duration(System.TimeSpan.FromSeconds(0.3))))
             End If
             _MainMenuShow = value
         End Set
@@ -436,13 +431,11 @@ Public Class StoryEdit
         ' The title binding uses the default trigger, but the index entry and window title follow
         ' every keystroke.
         IndexXES.@n = DirectCast(sender, TextBox).Text
-        Me.SetFileHeaderText("故事 - " & IndexXES.@n.ToString)
+        Me.SetFileHeaderText("故事 - " & IndexXES.@n)
     End Sub
 
     Private Sub TextBox_LostKeyboardFocus_1(sender As Object, e As KeyboardFocusChangedEventArgs)
-        Dim t = DirectCast(sender, TextBox)
-        Dim be = t.GetBindingExpression(TextBox.TextProperty)
-        be.UpdateSource()
+        DirectCast(sender, TextBox).GetBindingExpression(TextBox.TextProperty).UpdateSource()
     End Sub
 
     Private Sub TextBox_TextChanged_2(sender As Object, e As TextChangedEventArgs)
@@ -454,9 +447,8 @@ Public Class StoryEdit
     End Sub
 
     Private Sub Button_Click_7(sender As Object, e As RoutedEventArgs)
-        Dim x As XElement
         ' First throws if the info document has no matching MainLine element.
-        x = Me.InfoXes.Elements(Namespaces.Story_Namespace.GetName("MainLine")).First
+        Dim x As XElement = Me.InfoXes.Elements(Namespaces.Story_Namespace.GetName("MainLine")).First
         Dim nw = New StoryEditWindowReadOnlyTextShow(x, Me.Title & " - 主线 - 只读展现")
         nw.Owner = Me
         nw.Show()
