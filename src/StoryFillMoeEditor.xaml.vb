@@ -12,37 +12,37 @@ Public Class StoryFillMoeEditor
             ' visible at 0.1 s and fades in from 0.1 s to 0.3 s. The animations hold their end
             ' values, which override the Collapsed set in XAML.
             If AddIndexState = True Then
-                Dim ShowButtonAniX As New DoubleAnimation(0, 1, New Duration(TimeSpan.FromSeconds(0.2)))
-                ShowButtonAniX.BeginTime = TimeSpan.FromSeconds(0.1)
-                Dim HideButtonAniX As New DoubleAnimation(1, 0, New Duration(TimeSpan.FromSeconds(0.2)))
+                Dim FadeInAnim As New DoubleAnimation(0, 1, New Duration(TimeSpan.FromSeconds(0.2)))
+                FadeInAnim.BeginTime = TimeSpan.FromSeconds(0.1)
+                Dim FadeOutAnim As New DoubleAnimation(1, 0, New Duration(TimeSpan.FromSeconds(0.2)))
 
-                Dim ShowButtonAniY As New ObjectAnimationUsingKeyFrames()
-                ShowButtonAniY.KeyFrames.Add(New DiscreteObjectKeyFrame(Visibility.Visible, KeyTime.FromTimeSpan(TimeSpan.FromSeconds(0.1))))
+                Dim ShowAnim As New ObjectAnimationUsingKeyFrames()
+                ShowAnim.KeyFrames.Add(New DiscreteObjectKeyFrame(Visibility.Visible, KeyTime.FromTimeSpan(TimeSpan.FromSeconds(0.1))))
 
-                Dim HideButtonAniY As New ObjectAnimationUsingKeyFrames()
-                HideButtonAniY.KeyFrames.Add(New DiscreteObjectKeyFrame(Visibility.Collapsed, KeyTime.FromTimeSpan(TimeSpan.FromSeconds(0.2))))
+                Dim CollapseAnim As New ObjectAnimationUsingKeyFrames()
+                CollapseAnim.KeyFrames.Add(New DiscreteObjectKeyFrame(Visibility.Collapsed, KeyTime.FromTimeSpan(TimeSpan.FromSeconds(0.2))))
 
-                AddIndexButton.BeginAnimation(UIElement.OpacityProperty, HideButtonAniX)
-                AddIndexButton.BeginAnimation(UIElement.VisibilityProperty, HideButtonAniY)
+                AddIndexButton.BeginAnimation(UIElement.OpacityProperty, FadeOutAnim)
+                AddIndexButton.BeginAnimation(UIElement.VisibilityProperty, CollapseAnim)
 
-                AddIndexBorder.BeginAnimation(UIElement.OpacityProperty, ShowButtonAniX)
-                AddIndexBorder.BeginAnimation(UIElement.VisibilityProperty, ShowButtonAniY)
+                AddIndexBorder.BeginAnimation(UIElement.OpacityProperty, FadeInAnim)
+                AddIndexBorder.BeginAnimation(UIElement.VisibilityProperty, ShowAnim)
             Else
-                Dim ShowButtonAniX As New DoubleAnimation(0, 1, New Duration(TimeSpan.FromSeconds(0.2)))
-                ShowButtonAniX.BeginTime = TimeSpan.FromSeconds(0.1)
-                Dim HideButtonAniX As New DoubleAnimation(1, 0, New Duration(TimeSpan.FromSeconds(0.2)))
+                Dim FadeInAnim As New DoubleAnimation(0, 1, New Duration(TimeSpan.FromSeconds(0.2)))
+                FadeInAnim.BeginTime = TimeSpan.FromSeconds(0.1)
+                Dim FadeOutAnim As New DoubleAnimation(1, 0, New Duration(TimeSpan.FromSeconds(0.2)))
 
-                Dim ShowButtonAniY As New ObjectAnimationUsingKeyFrames()
-                ShowButtonAniY.KeyFrames.Add(New DiscreteObjectKeyFrame(Visibility.Visible, KeyTime.FromTimeSpan(TimeSpan.FromSeconds(0.1))))
+                Dim ShowAnim As New ObjectAnimationUsingKeyFrames()
+                ShowAnim.KeyFrames.Add(New DiscreteObjectKeyFrame(Visibility.Visible, KeyTime.FromTimeSpan(TimeSpan.FromSeconds(0.1))))
 
-                Dim HideButtonAniY As New ObjectAnimationUsingKeyFrames()
-                HideButtonAniY.KeyFrames.Add(New DiscreteObjectKeyFrame(Visibility.Collapsed, KeyTime.FromTimeSpan(TimeSpan.FromSeconds(0.2))))
+                Dim CollapseAnim As New ObjectAnimationUsingKeyFrames()
+                CollapseAnim.KeyFrames.Add(New DiscreteObjectKeyFrame(Visibility.Collapsed, KeyTime.FromTimeSpan(TimeSpan.FromSeconds(0.2))))
 
-                AddIndexButton.BeginAnimation(UIElement.OpacityProperty, ShowButtonAniX)
-                AddIndexButton.BeginAnimation(UIElement.VisibilityProperty, ShowButtonAniY)
+                AddIndexButton.BeginAnimation(UIElement.OpacityProperty, FadeInAnim)
+                AddIndexButton.BeginAnimation(UIElement.VisibilityProperty, ShowAnim)
 
-                AddIndexBorder.BeginAnimation(UIElement.OpacityProperty, HideButtonAniX)
-                AddIndexBorder.BeginAnimation(UIElement.VisibilityProperty, HideButtonAniY)
+                AddIndexBorder.BeginAnimation(UIElement.OpacityProperty, FadeOutAnim)
+                AddIndexBorder.BeginAnimation(UIElement.VisibilityProperty, CollapseAnim)
 
             End If
         End Set
@@ -111,34 +111,35 @@ Public Class StoryFillMoeEditor
             Return
         End If
         Dim Index As Integer = -1
-        Dim CurrentIndex As XElement = CurrentSelectedItem
-        ' R2 or R3 asks for a position next to the selected story. With nothing selected, the
-        ' position search is skipped.
-        Dim Inque = R1.IsChecked = False
+        Dim SelectedStory As XElement = CurrentSelectedItem
+        ' InsertBeforeRadioButton or InsertAfterRadioButton asks for a position next to the
+        ' selected story. With nothing selected, the position search is skipped.
+        Dim InsertNearSelected = AppendRadioButton.IsChecked = False
 
-        If IsNothing(CurrentIndex) Then Inque = False
-        If Inque = True Then
-            Dim CurrentInt As Integer = -1
+        If IsNothing(SelectedStory) Then InsertNearSelected = False
+        If InsertNearSelected = True Then
+            Dim Position As Integer = -1
             ' Index is the position of the selected story among the direct children of
             ' CurrentParentItem. XElement.Equals compares references, so it must be the same
             ' instance. If no match is found, Index stays -1.
             For Each Node In CurrentParentItem.Elements
-                CurrentInt += 1
-                If Node.Equals(CurrentIndex) Then
-                    Index = CurrentInt
+                Position += 1
+                If Node.Equals(SelectedStory) Then
+                    Index = Position
                     Exit For
                 Else
                     Continue For
                 End If
             Next
         End If
-        ' With the selected story as the third child (Index 2), R2 gives 2 and R3 gives 3. With no
-        ' selected story found, Index stays -1, which appends.
-        If R3.IsChecked AndAlso Index > -1 Then
+        ' With the selected story as the third child (Index 2), InsertBeforeRadioButton gives 2
+        ' and InsertAfterRadioButton gives 3. With no selected story found, Index stays -1,
+        ' which appends.
+        If InsertAfterRadioButton.IsChecked AndAlso Index > -1 Then
             Index += 1
         End If
-        Dim Success As Integer = My.Application.Project.CreatNewStory(Title, CurrentParentItem, Index, TextBox1.Text)
-        If Success = -1 Then
+        Dim NewStoryId As Integer = My.Application.Project.CreatNewStory(Title, CurrentParentItem, Index, TextBox1.Text)
+        If NewStoryId = -1 Then
             DialoadFunction.MsgBox("系统出错，添加失败", False, False)
         Else
             TextBox1.Text = ""
@@ -156,17 +157,17 @@ Public Class StoryFillMoeEditor
     Private Sub TextBox1_KeyUp_1(ByVal sender As System.Object, ByVal e As System.Windows.Input.KeyEventArgs)
         ' F10 comes as a system key: e.Key is then Key.System and the key is in e.SystemKey.
         Dim pressedKey As Input.Key = If(e.Key = Input.Key.System, e.SystemKey, e.Key)
-        ' The F1 to F10 keys are consecutive in the Key enum and F1 is 90, so subtracting 89 gives
+        ' The F1 to F10 keys are consecutive in the Key enum, so pressedKey - Key.F1 + 1 gives
         ' slots 1 to 10. Both text boxes share this handler, so the slot is read from or written
         ' to whichever box raised the event.
         If pressedKey >= Input.Key.F1 And pressedKey <= Input.Key.F10 Then
-            Dim k As TextBox = sender
+            Dim box As TextBox = sender
             ' Ctrl still held at key-up stores the selected text in the slot; a plain F-key
             ' inserts the stored text.
             If e.KeyboardDevice.IsKeyDown(Input.Key.LeftCtrl) Or e.KeyboardDevice.IsKeyDown(Input.Key.RightCtrl) Then
-                My.Application.Project.SetQuickInputKey(CByte(pressedKey - 89), k.SelectedText)
+                My.Application.Project.SetQuickInputKey(CByte(pressedKey - Input.Key.F1 + 1), box.SelectedText)
             Else
-                My.Application.Project.InstrQuickInput(CByte(pressedKey - 89), k)
+                My.Application.Project.InstrQuickInput(CByte(pressedKey - Input.Key.F1 + 1), box)
             End If
         End If
 
