@@ -39,7 +39,7 @@ Public Class RecordEdit
 			End If
 		End Set
 	End Property
-	Private Sub NotesIndexWindow_StateChanged(sender As Object, e As EventArgs) Handles Me.StateChanged
+	Private Sub RecordEdit_StateChanged(sender As Object, e As EventArgs) Handles Me.StateChanged
 		' Any maximize, by the title bar or by TryAct, turns into full screen when the full screen
 		' setting is on.
 		If Me.WindowState = Windows.WindowState.Maximized AndAlso (Not FullScreen AndAlso My.Settings.MainWindowFullScreen) = True Then
@@ -256,8 +256,7 @@ Public Class RecordEdit
 	''' </summary>
 	Private Sub TextBox_TextChanged_1(sender As Object, e As TextChangedEventArgs)
 		_HaveSaved = False
-		Dim text = DirectCast(sender, TextBox).Text
-		IndexXES.@n = text
+		IndexXES.@n = DirectCast(sender, TextBox).Text
 	End Sub
 	Private Sub TextBox1_TextChanged_1(sender As Object, e As TextChangedEventArgs)
 		_HaveSaved = False
@@ -327,8 +326,7 @@ Public Class RecordEdit
 		Me.FullScreen = Not Me.FullScreen
 	End Sub
 	Private Sub Button_Click_4(sender As Object, e As RoutedEventArgs)
-		Dim editwin = My.Application.Project.OpenEditWindow("LL")
-		editwin.TryAct()
+		My.Application.Project.OpenEditWindow("LL").TryAct()
 	End Sub
 	Private Sub Button_Click_5(sender As Object, e As RoutedEventArgs)
 		My.Application.MainWindow.Activate()
@@ -351,8 +349,7 @@ Public Class RecordEdit
 	End Sub
 
 	Private Sub Button_Click_8(sender As Object, e As RoutedEventArgs)
-		Dim win = My.Application.Project.CreacNewNote()
-		win.TryAct()
+		My.Application.Project.CreacNewNote().TryAct()
 	End Sub
 
 	Private Sub Window_Closed(sender As Object, e As EventArgs) Handles Me.Closed
@@ -384,12 +381,13 @@ Public Class RecordEdit
 			If e.Key = Key.S Then
 				Save()
 			ElseIf pressedKey >= Key.F1 AndAlso pressedKey <= Key.F10 Then
-				' Key.F1 is 90, so subtracting 89 maps F1 to F10 onto slots 1 to 10.
-				My.Application.Project.SetQuickInputKey(CByte(pressedKey - 89), DirectCast(sender, TextBox).SelectedText)
+				' F1 to F10 are consecutive Key values, so pressedKey - Key.F1 + 1 maps them onto
+				' slots 1 to 10.
+				My.Application.Project.SetQuickInputKey(CByte(pressedKey - Key.F1 + 1), DirectCast(sender, TextBox).SelectedText)
 			End If
 		Else
 			If pressedKey >= Key.F1 AndAlso pressedKey <= Key.F10 Then
-				My.Application.Project.InstrQuickInput(CByte(pressedKey - 89), sender)
+				My.Application.Project.InstrQuickInput(CByte(pressedKey - Key.F1 + 1), sender)
 			End If
 		End If
 	End Sub
@@ -421,31 +419,28 @@ Public Class RecordEdit
 		Dim pretitel = My.Application.Project.GetNovelInformationSources().Elements(Namespaces.Project_Namespace.GetName("Titel")).First.Value
 		saver.AddLine(pretitel & "档案", RtfFormat.ScendTitel)
 		saver.AddLine(IndexXES.@n.ToString, RtfFormat.Titel)
-		Dim aa = InfoXES.Elements(XName.Get("Detail", "http://www.author.com/record")).First
-		Dim dtstring = aa.Value
-
-		WriteLinesString(saver, dtstring)
+		WriteLinesString(saver, InfoXES.Elements(XName.Get("Detail", "http://www.author.com/record")).First.Value)
 		If PropertyXES.HasElements Then
 			saver.AddLine("相关描述", RtfFormat.ScendTitel)
 			For Each item In PropertyXES.Elements
 				saver.AddLine(item.@Name.ToString, RtfFormat.GroupTitel)
-				WriteLinesString(saver, DirectCast(item, XElement).Value)
+				WriteLinesString(saver, item.Value)
 			Next
 		End If
 
 
 		saver.Save(path)
 	End Sub
-	Private Sub WriteLinesString(r As RtfSaver, s As String)
+	Private Sub WriteLinesString(saver As RtfSaver, text As String)
 
 
 		' Splitting on CR and LF separately with empty entries removed drops blank lines, e.g.
 		' "a\r\n\r\nb" gives "a" and "b", each written trimmed and indented by four spaces.
-		Dim lines = s.Split({ChrW(10), ChrW(13)}, StringSplitOptions.RemoveEmptyEntries)
+		Dim lines = text.Split({ChrW(10), ChrW(13)}, StringSplitOptions.RemoveEmptyEntries)
 
 		For Each item In lines
 
-			r.AddLine("    " & Trim(item), RtfFormat.Text)
+			saver.AddLine("    " & Trim(item), RtfFormat.Text)
 
 		Next
 
