@@ -98,7 +98,7 @@ Public Class RecordsAndStoryFillWindow
     End Property
     Private _FullScreen As Boolean
 
-    Private Sub NotesIndexWindow_StateChanged(sender As Object, e As EventArgs) Handles Me.StateChanged
+    Private Sub RecordsAndStoryFillWindow_StateChanged(sender As Object, e As EventArgs) Handles Me.StateChanged
         If Me.WindowState = System.Windows.WindowState.Maximized Then
             ' Maximizing through the system button goes straight to full screen when the saved
             ' setting asks for it.
@@ -132,10 +132,7 @@ Public Class RecordsAndStoryFillWindow
             If Me._ClosingAnimationEnabled = False Then    '动画尚未开始播放，将执行开始播放动画的操作
                 '动画尚未开始，将在这里启动动画
                 Me._ClosingAnimationEnabled = True
-                Dim To1 As Double = 0.0
-                Dim Timespan1 As Windows.Duration = New Windows.Duration(TimeSpan.FromSeconds(0.3))
-                Dim DA1 = New DoubleAnimation(To1, Timespan1)
-                Me.MainGrid.BeginAnimation(Label.OpacityProperty, DA1)
+                Me.MainGrid.BeginAnimation(UIElement.OpacityProperty, New DoubleAnimation(0.0, New Duration(TimeSpan.FromSeconds(0.3))))
                 e.Cancel = True
                 If IsNothing(Me.CloseingTimer) = True Then
                     Me.CloseingTimer = New System.Timers.Timer
@@ -178,15 +175,9 @@ Public Class RecordsAndStoryFillWindow
         End Get
         Set(value As Boolean)
             If value = True Then
-                Dim Toheight As Double = 50
-                Dim HeightDa As New Windows.Duration(TimeSpan.FromSeconds(0.3))
-                Dim DAheight As New DoubleAnimation(Toheight, HeightDa)
-                Me.MainMenu.BeginAnimation(Border.HeightProperty, DAheight)
+                Me.MainMenu.BeginAnimation(Border.HeightProperty, New DoubleAnimation(50, New Duration(TimeSpan.FromSeconds(0.3))))
             Else
-                Dim Toheight As Double = 0
-                Dim HeightDa As New Windows.Duration(TimeSpan.FromSeconds(0.3))
-                Dim DAheight As New DoubleAnimation(Toheight, HeightDa)
-                Me.MainMenu.BeginAnimation(Border.HeightProperty, DAheight)
+                Me.MainMenu.BeginAnimation(Border.HeightProperty, New DoubleAnimation(0, New Duration(TimeSpan.FromSeconds(0.3))))
             End If
             Me._MainMenuShow = value
         End Set
@@ -219,11 +210,11 @@ Public Class RecordsAndStoryFillWindow
         My.Application.Project.OpenEditWindow("LE").TryAct()
     End Sub
 
-    Private Sub MainMenuBordr_MouseLeave_1(sender As Object, e As System.Windows.Input.MouseEventArgs)
+    Private Sub MainMenu_MouseLeave_1(sender As Object, e As System.Windows.Input.MouseEventArgs)
         Me.MainMenuShow = False
     End Sub
 
-    Private Sub MainMenuBordr_MouseEnter_1(sender As Object, e As System.Windows.Input.MouseEventArgs)
+    Private Sub MainMenu_MouseEnter_1(sender As Object, e As System.Windows.Input.MouseEventArgs)
         Me.MainMenuShow = True
     End Sub
 
@@ -237,28 +228,28 @@ Public Class RecordsAndStoryFillWindow
 
     Private Sub Button_Click_7(sender As Object, e As RoutedEventArgs)
         '导出剧情线
-        Dim xec As XElement = My.Application.Project.StoryIndexXESources
-        If IsNothing(xec) = True Then Exit Sub
-        Dim savePat1h As String = Author.DialoadFunction.GetRtfSavePath
+        Dim storyIndex As XElement = My.Application.Project.StoryIndexXESources
+        If IsNothing(storyIndex) = True Then Exit Sub
+        Dim savePath As String = Author.DialoadFunction.GetRtfSavePath
         ' An empty path means the dialog was cancelled.
-        If savePat1h = "" Then Exit Sub
-        Dim fileS As New asynchronousRTFS(RTFType.StoryLine, xec)
-        fileS.StartSave(savePat1h)
+        If savePath = "" Then Exit Sub
+        Dim fileS As New asynchronousRTFS(RTFType.StoryLine, storyIndex)
+        fileS.StartSave(savePath)
     End Sub
 
     Private Sub Button_Click_8(sender As Object, e As RoutedEventArgs)
         '打开小工具 - 随机姓名生成器
-        Dim lop As RandomNameToolWindow = Nothing
+        Dim nameToolWindow As RandomNameToolWindow = Nothing
         ' Only one random-name window is kept; an open one is brought forward instead of creating
         ' another.
-        For Each RD As Object In My.Application.Windows
-            If TypeOf RD Is RandomNameToolWindow Then
-                CType(RD, RandomNameToolWindow).Activate()
+        For Each win As Object In My.Application.Windows
+            If TypeOf win Is RandomNameToolWindow Then
+                CType(win, RandomNameToolWindow).Activate()
                 Exit Sub
             End If
         Next
-        lop = New RandomNameToolWindow
-        lop.Show()
+        nameToolWindow = New RandomNameToolWindow
+        nameToolWindow.Show()
     End Sub
 
 
