@@ -15,8 +15,7 @@ Public Class RecordsListInFillWindow
     ''' Clicking an ancestor moves up a level and drops the record selection.
     ''' </summary>
     Private Sub Border_MouseLeftButtonUp_1(sender As Object, e As System.Windows.Input.MouseButtonEventArgs)
-        Dim B As Border = CType(sender, Border)
-        Dim data = B.DataContext
+        Dim data = CType(sender, Border).DataContext
         DataContext = data
         SelectedParent = CType(data, XElement)
         SelectedItem = Nothing
@@ -42,8 +41,8 @@ Public Class RecordsListInFillWindow
     Private Shared Sub SelectedItemChangedCallback( _
         ByVal obj As DependencyObject, _
         ByVal args As DependencyPropertyChangedEventArgs)
-        Dim rplbox As RecordsListInFillWindow = CType(obj, RecordsListInFillWindow)
-        rplbox.RaiseEvent( _
+        Dim instance As RecordsListInFillWindow = CType(obj, RecordsListInFillWindow)
+        instance.RaiseEvent( _
             New RoutedPropertyChangedEventArgs(Of XElement)( _
                 CType(args.OldValue, XElement), CType(args.NewValue, XElement), _
                 SelectedItemChangedEvent))
@@ -83,8 +82,8 @@ Public Class RecordsListInFillWindow
     Private Shared Sub SelectedParentChangedCallback( _
         ByVal obj As DependencyObject, _
         ByVal args As DependencyPropertyChangedEventArgs)
-        Dim rplbox As RecordsListInFillWindow = CType(obj, RecordsListInFillWindow)
-        rplbox.RaiseEvent( _
+        Dim instance As RecordsListInFillWindow = CType(obj, RecordsListInFillWindow)
+        instance.RaiseEvent( _
             New RoutedPropertyChangedEventArgs(Of XElement)( _
                 CType(args.OldValue, XElement), CType(args.NewValue, XElement), _
                 SelectedParentChangedEvent))
@@ -141,8 +140,7 @@ Public Class RecordsListInFillWindow
     End Sub
 
     Private Sub Grid_MouseLeftButtonUp_1(sender As Object, e As System.Windows.Input.MouseButtonEventArgs)
-        Dim B As Grid = CType(sender, Grid)
-        Dim data = B.DataContext
+        Dim data = CType(sender, Grid).DataContext
         ' Moves down into the clicked entry.
         DataContext = data
         SelectedParent = CType(data, XElement)
