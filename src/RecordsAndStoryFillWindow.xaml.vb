@@ -258,7 +258,7 @@ Public Class RecordsAndStoryFillWindow
     End Sub
 
     Private Sub StoryFiller_SucceedToAddStoryIndex(sender As Object, e As EventArgs) Handles StoryFiller.SucceedToAddStoryIndex
-        Me.StoryList.SelectedGroupe(-2)
+        Me.StoryList.SelectGroupe(-2)
     End Sub
 
     Private Sub StoryFiller_SucceedToAddStory(sender As Object, e As EventArgs) Handles StoryFiller.SucceedToAddStory

@@ -92,10 +92,9 @@ Public Class StoryListInFillWindow
     ''' more. The Try covers an empty list. The drop-down closes in either case.
     ''' </summary>
     Private Sub GroupeListBox_SelectionChanged_1(sender As Object, e As SelectionChangedEventArgs)
-        Dim SelectedItem As Object = GroupeListBox.SelectedItem
-        If Not IsNothing(SelectedItem) AndAlso TypeOf SelectedItem Is XElement Then
-            Dim SelectedItem_XElement As XElement = SelectedItem
-            CurrentGroupe = SelectedItem
+        Dim SelectedGroupeItem As Object = GroupeListBox.SelectedItem
+        If Not IsNothing(SelectedGroupeItem) AndAlso TypeOf SelectedGroupeItem Is XElement Then
+            CurrentGroupe = SelectedGroupeItem
         Else
             Try
                 GroupeListBox.SelectedIndex = 0
@@ -135,7 +134,7 @@ Public Class StoryListInFillWindow
             _ShowGroupeList = value
             If value = True Then
                 Dim ItemCount As Integer = GroupeListBox.Items.Count
-                Dim ItemHeight As Integer = 28
+                Dim ListHeight As Integer = 28
 
                 ' Each row is 28 high and at most 8 rows are shown. For example, 3 volumes open to
                 ' 84 and 12 volumes open to 224 with a scroll bar. With one volume or none, the
@@ -147,7 +146,7 @@ Public Class StoryListInFillWindow
                     Else
                         ScrollViewer.SetVerticalScrollBarVisibility(GroupeListBox, ScrollBarVisibility.Hidden)
                     End If
-                    ItemHeight = ItemCount * 28
+                    ListHeight = ItemCount * 28
                 Else
                     DialoadFunction.MsgBox("您现在没有其它的故事卷了哟！开发者建议您为您的故事分卷，以便更好的管理您的故事。", False, False)
                     ' Nothing opened, so the list counts as closed and a later click tries again.
@@ -157,37 +156,37 @@ Public Class StoryListInFillWindow
 
                 ' The header text fades out in 0.1 s. The list becomes visible at 0.1 s and fades
                 ' in until 0.3 s, while the height grows over 0.3 s.
-                Dim ListAnim1 As New DoubleAnimation(ItemHeight, New Duration(TimeSpan.FromSeconds(0.3)))
-                Dim ListAnim2 As New DoubleAnimation(1, 0, New Duration(TimeSpan.FromSeconds(0.1)))
-                Dim ListAnim3 As New DoubleAnimation(0, 1, New Duration(TimeSpan.FromSeconds(0.2))) With {.BeginTime = TimeSpan.FromSeconds(0.1)}
-                Dim ObjAnim As New ObjectAnimationUsingKeyFrames
-                Dim ObjAnim2 As New ObjectAnimationUsingKeyFrames
-                ObjAnim.KeyFrames.Add(New DiscreteObjectKeyFrame(Visibility.Visible, KeyTime.FromTimeSpan(TimeSpan.FromSeconds(0.1))))
+                Dim HeightAnim As New DoubleAnimation(ListHeight, New Duration(TimeSpan.FromSeconds(0.3)))
+                Dim HeaderFadeAnim As New DoubleAnimation(1, 0, New Duration(TimeSpan.FromSeconds(0.1)))
+                Dim ListFadeAnim As New DoubleAnimation(0, 1, New Duration(TimeSpan.FromSeconds(0.2))) With {.BeginTime = TimeSpan.FromSeconds(0.1)}
+                Dim ListVisibilityAnim As New ObjectAnimationUsingKeyFrames
+                Dim TriggerVisibilityAnim As New ObjectAnimationUsingKeyFrames
+                ListVisibilityAnim.KeyFrames.Add(New DiscreteObjectKeyFrame(Visibility.Visible, KeyTime.FromTimeSpan(TimeSpan.FromSeconds(0.1))))
                 ' The trigger border lies above the list in the Grid, so it is collapsed once the
                 ' list is open to let clicks reach the list.
-                ObjAnim2.KeyFrames.Add(New DiscreteObjectKeyFrame(Visibility.Collapsed, KeyTime.FromTimeSpan(TimeSpan.FromSeconds(0.3))))
-                GroupeSelectorBorder.BeginAnimation(FrameworkElement.HeightProperty, ListAnim1)
-                ShowingSelection.BeginAnimation(OpacityProperty, ListAnim2)
-                GroupeListBox.BeginAnimation(OpacityProperty, ListAnim3)
-                GroupeListBox.BeginAnimation(VisibilityProperty, ObjAnim)
-                SelectorTriggerBorder.BeginAnimation(VisibilityProperty, ObjAnim2)
-                ShowingSelection.BeginAnimation(VisibilityProperty, ObjAnim2)
+                TriggerVisibilityAnim.KeyFrames.Add(New DiscreteObjectKeyFrame(Visibility.Collapsed, KeyTime.FromTimeSpan(TimeSpan.FromSeconds(0.3))))
+                GroupeSelectorBorder.BeginAnimation(FrameworkElement.HeightProperty, HeightAnim)
+                ShowingSelection.BeginAnimation(OpacityProperty, HeaderFadeAnim)
+                GroupeListBox.BeginAnimation(OpacityProperty, ListFadeAnim)
+                GroupeListBox.BeginAnimation(VisibilityProperty, ListVisibilityAnim)
+                SelectorTriggerBorder.BeginAnimation(VisibilityProperty, TriggerVisibilityAnim)
+                ShowingSelection.BeginAnimation(VisibilityProperty, TriggerVisibilityAnim)
             Else
                 ' On closing, the list fades out and is hidden at 0.2 s. The trigger and header
                 ' come back at once, and the header text fades in from 0.2 s to 0.3 s.
-                Dim ListAnim1 As New DoubleAnimation(28, New Duration(TimeSpan.FromSeconds(0.3)))
-                Dim ListAnim2 As New DoubleAnimation(0, 1, New Duration(TimeSpan.FromSeconds(0.1))) With {.BeginTime = TimeSpan.FromSeconds(0.2)}
-                Dim ListAnim3 As New DoubleAnimation(1, 0, New Duration(TimeSpan.FromSeconds(0.2)))
-                Dim ObjAnim As New ObjectAnimationUsingKeyFrames
-                Dim ObjAnim2 As New ObjectAnimationUsingKeyFrames
-                ObjAnim.KeyFrames.Add(New DiscreteObjectKeyFrame(Visibility.Hidden, KeyTime.FromTimeSpan(TimeSpan.FromSeconds(0.2))))
-                ObjAnim2.KeyFrames.Add(New DiscreteObjectKeyFrame(Visibility.Visible, KeyTime.FromTimeSpan(TimeSpan.FromSeconds(0))))
-                GroupeSelectorBorder.BeginAnimation(FrameworkElement.HeightProperty, ListAnim1)
-                ShowingSelection.BeginAnimation(OpacityProperty, ListAnim2)
-                GroupeListBox.BeginAnimation(OpacityProperty, ListAnim3)
-                GroupeListBox.BeginAnimation(VisibilityProperty, ObjAnim)
-                SelectorTriggerBorder.BeginAnimation(VisibilityProperty, ObjAnim2)
-                ShowingSelection.BeginAnimation(VisibilityProperty, ObjAnim2)
+                Dim HeightAnim As New DoubleAnimation(28, New Duration(TimeSpan.FromSeconds(0.3)))
+                Dim HeaderFadeAnim As New DoubleAnimation(0, 1, New Duration(TimeSpan.FromSeconds(0.1))) With {.BeginTime = TimeSpan.FromSeconds(0.2)}
+                Dim ListFadeAnim As New DoubleAnimation(1, 0, New Duration(TimeSpan.FromSeconds(0.2)))
+                Dim ListVisibilityAnim As New ObjectAnimationUsingKeyFrames
+                Dim TriggerVisibilityAnim As New ObjectAnimationUsingKeyFrames
+                ListVisibilityAnim.KeyFrames.Add(New DiscreteObjectKeyFrame(Visibility.Hidden, KeyTime.FromTimeSpan(TimeSpan.FromSeconds(0.2))))
+                TriggerVisibilityAnim.KeyFrames.Add(New DiscreteObjectKeyFrame(Visibility.Visible, KeyTime.FromTimeSpan(TimeSpan.FromSeconds(0))))
+                GroupeSelectorBorder.BeginAnimation(FrameworkElement.HeightProperty, HeightAnim)
+                ShowingSelection.BeginAnimation(OpacityProperty, HeaderFadeAnim)
+                GroupeListBox.BeginAnimation(OpacityProperty, ListFadeAnim)
+                GroupeListBox.BeginAnimation(VisibilityProperty, ListVisibilityAnim)
+                SelectorTriggerBorder.BeginAnimation(VisibilityProperty, TriggerVisibilityAnim)
+                ShowingSelection.BeginAnimation(VisibilityProperty, TriggerVisibilityAnim)
             End If
         End Set
     End Property
@@ -220,13 +219,13 @@ Public Class StoryListInFillWindow
     ''' <summary>
     ''' -1 selects the first volume and -2 the last. With 5 volumes, -2 or 9 gives index 4.
     ''' </summary>
-    Friend Sub SelectedGroupe(i As Integer)
-        If i = -1 Then
-            i = 0
-        ElseIf i = -2 Or i >= GroupeListBox.Items.Count Then
-            i = GroupeListBox.Items.Count - 1
+    Friend Sub SelectGroupe(index As Integer)
+        If index = -1 Then
+            index = 0
+        ElseIf index = -2 Or index >= GroupeListBox.Items.Count Then
+            index = GroupeListBox.Items.Count - 1
         End If
-        GroupeListBox.SelectedIndex = i
+        GroupeListBox.SelectedIndex = index
     End Sub
 
     Private WithEvents DoubleClickTimer As Timer
