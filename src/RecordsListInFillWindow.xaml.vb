@@ -22,7 +22,7 @@ Public Class RecordsListInFillWindow
         e.Handled = True
     End Sub
 
-    Private Shared ReadOnly SelectedItemProperty _
+    Private Shared ReadOnly SelectedItemPropertyKey _
         As DependencyPropertyKey = DependencyProperty.RegisterReadOnly("SelectedItem", _
         GetType(XElement), GetType(RecordsListInFillWindow),
         New PropertyMetadata(Nothing, AddressOf SelectedItemChangedCallback))
@@ -32,10 +32,10 @@ Public Class RecordsListInFillWindow
 
     Public Property SelectedItem As XElement
         Get
-            Return GetValue(SelectedItemProperty.DependencyProperty)
+            Return GetValue(SelectedItemPropertyKey.DependencyProperty)
         End Get
         Private Set(ByVal value As XElement)
-            SetValue(SelectedItemProperty, value)
+            SetValue(SelectedItemPropertyKey, value)
         End Set
     End Property
     Private Shared Sub SelectedItemChangedCallback( _
@@ -64,7 +64,7 @@ Public Class RecordsListInFillWindow
     ''' The current level is tracked apart from the selected record, and each has its own bubbling
     ''' event.
     ''' </summary>
-    Private Shared ReadOnly SelectedParentProperty _
+    Private Shared ReadOnly SelectedParentPropertyKey _
         As DependencyPropertyKey = DependencyProperty.RegisterReadOnly("SelectedParent", _
         GetType(XElement), GetType(RecordsListInFillWindow),
         New PropertyMetadata(Nothing, AddressOf SelectedParentChangedCallback))
@@ -73,10 +73,10 @@ Public Class RecordsListInFillWindow
         GetType(RoutedPropertyChangedEventHandler(Of XElement)), GetType(RecordsListInFillWindow))
     Public Property SelectedParent As XElement
         Get
-            Return GetValue(SelectedParentProperty.DependencyProperty)
+            Return GetValue(SelectedParentPropertyKey.DependencyProperty)
         End Get
         Private Set(ByVal value As XElement)
-            SetValue(SelectedParentProperty, value)
+            SetValue(SelectedParentPropertyKey, value)
         End Set
     End Property
     Private Shared Sub SelectedParentChangedCallback( _

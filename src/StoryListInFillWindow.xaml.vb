@@ -14,15 +14,15 @@ Public Class StoryListInFillWindow
     ''' 依赖属性、路由事件
     ''' </summary>
     ''' <remarks></remarks>
-    Private Shared ReadOnly SelectedItemProperty As DependencyPropertyKey = DependencyProperty.RegisterReadOnly(NameOf(SelectedItem), GetType(XElement), GetType(StoryListInFillWindow), New PropertyMetadata(Nothing, AddressOf SelectedItemChangedCallback))
+    Private Shared ReadOnly SelectedItemPropertyKey As DependencyPropertyKey = DependencyProperty.RegisterReadOnly(NameOf(SelectedItem), GetType(XElement), GetType(StoryListInFillWindow), New PropertyMetadata(Nothing, AddressOf SelectedItemChangedCallback))
     Public Shared ReadOnly SelectedItemChangedEvent As RoutedEvent = EventManager.RegisterRoutedEvent(NameOf(SelectedItemChanged), RoutingStrategy.Bubble, GetType(RoutedPropertyChangedEventHandler(Of XElement)), GetType(StoryListInFillWindow))
 
     Public Property SelectedItem As XElement
         Get
-            Return CType(GetValue(SelectedItemProperty.DependencyProperty), XElement)
+            Return CType(GetValue(SelectedItemPropertyKey.DependencyProperty), XElement)
         End Get
         Private Set(value As XElement)
-            SetValue(SelectedItemProperty, value)
+            SetValue(SelectedItemPropertyKey, value)
         End Set
     End Property
 
@@ -43,15 +43,15 @@ Public Class StoryListInFillWindow
         End RaiseEvent
     End Event
 
-    Private Shared ReadOnly CurrentGroupeProperty As DependencyPropertyKey = DependencyProperty.RegisterReadOnly(NameOf(CurrentGroupe), GetType(XElement), GetType(StoryListInFillWindow), New PropertyMetadata(Nothing, AddressOf CurrentGroupeChangedCallback))
+    Private Shared ReadOnly CurrentGroupePropertyKey As DependencyPropertyKey = DependencyProperty.RegisterReadOnly(NameOf(CurrentGroupe), GetType(XElement), GetType(StoryListInFillWindow), New PropertyMetadata(Nothing, AddressOf CurrentGroupeChangedCallback))
     Public Shared ReadOnly CurrentGroupeChangedEvent As RoutedEvent = EventManager.RegisterRoutedEvent(NameOf(CurrentGroupeChanged), RoutingStrategy.Bubble, GetType(RoutedPropertyChangedEventHandler(Of XElement)), GetType(StoryListInFillWindow))
 
     Public Property CurrentGroupe As XElement
         Get
-            Return CType(GetValue(CurrentGroupeProperty.DependencyProperty), XElement)
+            Return CType(GetValue(CurrentGroupePropertyKey.DependencyProperty), XElement)
         End Get
         Private Set(value As XElement)
-            SetValue(CurrentGroupeProperty, value)
+            SetValue(CurrentGroupePropertyKey, value)
         End Set
     End Property
 
