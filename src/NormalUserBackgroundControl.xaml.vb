@@ -28,46 +28,46 @@ Public Class NormalUserBackgroundControl
         ' 此调用是设计器所必需的。
         InitializeComponent()
         ' 在 InitializeComponent() 调用之后添加任何初始化。
-        ReloadBackgroundc()
+        ReloadBackground()
         '设置第一次更新时间的计时器
-        Dim Now = DateAndTime.Now
+        Dim startTime = DateAndTime.Now
         Timer = New Timers.Timer
         ' The first tick lands on the next minute boundary. At 10:15:42 that is (60 − 42) × 1000 =
         ' 18000 ms, and at second 0 it waits a full 60 s.
-        Timer.Interval = (60 - Now.Second) * 1000
+        Timer.Interval = (60 - startTime.Second) * 1000
         Timer.Start()
-        Time.Text = Now.ToString("HH:mm")
+        Time.Text = startTime.ToString("HH:mm")
         SettingClass = My.Settings
     End Sub
     '重新加载背景
-    Friend Sub ReloadBackgroundc()
+    Friend Sub ReloadBackground()
 
-        Dim ColorBacground = My.Settings.Background
+        Dim backgroundSetting = My.Settings.Background
         Dim showImage As Boolean = My.Settings.ShowImg
 
 
         Dim backgrounds = XElement.Parse(My.Resources.BackgroundStyle)
-        Dim tempInt8 As Byte = My.Settings.BackgroundStyle
-        tempInt8 = If(tempInt8 <> -1, tempInt8, 0)
-        Dim UserDefine As Boolean = True
-        Dim tempElemet As XElement
+        Dim styleIndex As Byte = My.Settings.BackgroundStyle
+        styleIndex = If(styleIndex <> -1, styleIndex, 0)
+        Dim isSolid As Boolean = True
+        Dim styleElement As XElement
         Try
             ' An index past the end of the style list falls back to the first style.
-            tempElemet = backgrounds.Elements().ElementAt(tempInt8)
+            styleElement = backgrounds.Elements().ElementAt(styleIndex)
         Catch ex As Exception
-            tempElemet = backgrounds.Elements().First
+            styleElement = backgrounds.Elements().First
         End Try
-        UserDefine = tempElemet.@solid
+        isSolid = styleElement.@solid
 
-        If UserDefine = True Then
+        If isSolid = True Then
             BaseColorBackground.Visibility = Visibility.Visible
-            BaseLinearColorBrush.Visibility = Visibility.Collapsed
+            BaseLinearColorBackground.Visibility = Visibility.Collapsed
         Else
-            BaseLinearColorBrush.Visibility = Visibility.Visible
+            BaseLinearColorBackground.Visibility = Visibility.Visible
             BaseColorBackground.Visibility = Visibility.Collapsed
         End If
 
-        Dim figure = CInt(tempElemet.@figure)
+        Dim figure = CInt(styleElement.@figure)
         Dim source As ImageSource = Nothing
         Select Case figure
             Case 1
@@ -90,39 +90,39 @@ Public Class NormalUserBackgroundControl
 
         ' The setting is read in this order: a single colour, then two 9-character colours as a
         ' gradient, then a picture file path.
-        If cvt.IsValid(ColorBacground) Then
+        If cvt.IsValid(backgroundSetting) Then
             UserColorBackground.Visibility = Visibility.Visible
-            UserColorBackground.Background = New SolidColorBrush(cvt.ConvertFromInvariantString(ColorBacground))
-        ElseIf ColorBacground.Length = 18 AndAlso CStr(ColorBacground(0)) = "#" AndAlso CStr(ColorBacground(9)) = "#" Then
+            UserColorBackground.Background = New SolidColorBrush(cvt.ConvertFromInvariantString(backgroundSetting))
+        ElseIf backgroundSetting.Length = 18 AndAlso CStr(backgroundSetting(0)) = "#" AndAlso CStr(backgroundSetting(9)) = "#" Then
             '‘#FFFFFFFF#FFFFFFFF’这个乱码就是表示渐变，分割字符串
-            Dim LeftColor = Left(ColorBacground, 9)
+            Dim LeftColor = Left(backgroundSetting, 9)
             ' "#FF000000#FFFFFFFF" splits into "#FF000000" as the start colour and "#FFFFFFFF" as
             ' the end colour.
-            Dim RightColor = Right(ColorBacground, 9)
+            Dim RightColor = Right(backgroundSetting, 9)
 
             If cvt.IsValid(LeftColor) AndAlso cvt.IsValid(RightColor) Then
                 UserColorBackground.Visibility = Visibility.Visible
 
-                Dim BL As New LinearGradientBrush
+                Dim gradient As New LinearGradientBrush
 
                 ' The gradient runs diagonally from the top-left corner to the bottom-right
                 ' corner.
-                BL.StartPoint = New Point(0, 0)
-                BL.EndPoint = New Point(1, 1)
-                BL.GradientStops.Add(New GradientStop(cvt.ConvertFromInvariantString(LeftColor), 0))
-                BL.GradientStops.Add(New GradientStop(cvt.ConvertFromInvariantString(RightColor), 1))
+                gradient.StartPoint = New Point(0, 0)
+                gradient.EndPoint = New Point(1, 1)
+                gradient.GradientStops.Add(New GradientStop(cvt.ConvertFromInvariantString(LeftColor), 0))
+                gradient.GradientStops.Add(New GradientStop(cvt.ConvertFromInvariantString(RightColor), 1))
 
 
-                UserColorBackground.Background = BL
+                UserColorBackground.Background = gradient
             Else
                 UserColorBackground.Visibility = Visibility.Collapsed
             End If
 
         Else
-            If IO.File.Exists(ColorBacground) Then
-                Dim ExtensionName = LCase(Path.GetExtension(ColorBacground))
+            If IO.File.Exists(backgroundSetting) Then
+                Dim ExtensionName = LCase(Path.GetExtension(backgroundSetting))
                 If ExtensionName = ".jpg" OrElse ExtensionName = ".png" OrElse ExtensionName = ".bmp" Then
-                    source = New BitmapImage(New Uri(ColorBacground))
+                    source = New BitmapImage(New Uri(backgroundSetting))
                 End If
             Else
                 UserColorBackground.Visibility = Visibility.Collapsed
@@ -132,10 +132,10 @@ Public Class NormalUserBackgroundControl
 
         ' The Image is declared after the Borders, so it draws over the colour layers.
         If IsNothing(source) Then
-            TestImage.Visibility = Visibility.Collapsed
+            BackgroundImage.Visibility = Visibility.Collapsed
         Else
-            TestImage.Visibility = Visibility.Visible
-            TestImage.Source = source
+            BackgroundImage.Visibility = Visibility.Visible
+            BackgroundImage.Source = source
         End If
 
         ReloadMetto()
@@ -159,13 +159,12 @@ Public Class NormalUserBackgroundControl
     End Sub
     Private Sub ReloadMetto()
         ' Only the first three lines are used. Missing lines leave their Runs empty.
-        Dim t As String = My.Settings.motto
         Dim metto(2) As String
-        Dim O As System.IO.StringReader = New StringReader(t)
-        metto(0) = O.ReadLine
-        metto(1) = O.ReadLine
-        metto(2) = O.ReadLine
-        O.Close()
+        Dim reader As System.IO.StringReader = New StringReader(My.Settings.motto)
+        metto(0) = reader.ReadLine
+        metto(1) = reader.ReadLine
+        metto(2) = reader.ReadLine
+        reader.Close()
 
         Motto1.Text = metto(0)
         Motto2.Text = metto(1)
@@ -175,7 +174,7 @@ Public Class NormalUserBackgroundControl
     Private Sub SettingClass_PropertyChanged(sender As Object, e As PropertyChangedEventArgs) Handles SettingClass.PropertyChanged
         ' Only this tag triggers a reload. Changing Background alone does not.
         If e.PropertyName = "BackgroundSettingChangedTag" Then
-            ReloadBackgroundc()
+            ReloadBackground()
         End If
     End Sub
 #Region "IDisposable Support"
