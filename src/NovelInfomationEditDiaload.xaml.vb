@@ -17,8 +17,8 @@ Public Class NovelInfomationEditDiaload
                 If WindowState = WindowState.Maximized Then WindowState = WindowState.Minimized
                 WindowStyle = WindowStyle.None
                 WindowState = WindowState.Maximized
-                Dim a As New Animation.DoubleAnimation(0, 1, New Duration(TimeSpan.FromSeconds(0.5)))
-                BeginAnimation(OpacityProperty, a)
+                Dim fadeIn As New Animation.DoubleAnimation(0, 1, New Duration(TimeSpan.FromSeconds(0.5)))
+                BeginAnimation(OpacityProperty, fadeIn)
             Else
                 WindowStyle = WindowStyle.SingleBorderWindow
                 WindowState = WindowState.Normal
@@ -30,20 +30,20 @@ Public Class NovelInfomationEditDiaload
 
     Private _FullScreen As Boolean
 
-    Private Sub T1_TextChanged_1(sender As Object, e As TextChangedEventArgs)
+    Private Sub TitleTextBox_TextChanged_1(sender As Object, e As TextChangedEventArgs)
 
         ' Union removes duplicates; "." and "|" are rejected on top of the characters the system
         ' forbids in paths and file names.
-        Dim names = IO.Path.GetInvalidPathChars().Union(IO.Path.GetInvalidFileNameChars.AsEnumerable).Union({"."c, "|"c})
-        Dim inputstring = T1.Text
-        For Each ch In names
+        Dim invalidChars = IO.Path.GetInvalidPathChars().Union(IO.Path.GetInvalidFileNameChars.AsEnumerable).Union({"."c, "|"c})
+        Dim inputstring = TitleTextBox.Text
+        For Each ch In invalidChars
             If inputstring.Contains(ch) Then
                 ' A zero-length animation holds the color at red; passing Nothing below removes
                 ' it, and the brush shows its XAML color (black text, gray border) again.
-                Dim cca As New Animation.ColorAnimation(Colors.Red, New Duration(TimeSpan.FromSeconds(0)))
+                Dim redAnimation As New Animation.ColorAnimation(Colors.Red, New Duration(TimeSpan.FromSeconds(0)))
                 Try
-                    DirectCast(T1.Foreground, SolidColorBrush).BeginAnimation(SolidColorBrush.ColorProperty, cca)
-                    DirectCast(T1.BorderBrush, SolidColorBrush).BeginAnimation(SolidColorBrush.ColorProperty, cca)
+                    DirectCast(TitleTextBox.Foreground, SolidColorBrush).BeginAnimation(SolidColorBrush.ColorProperty, redAnimation)
+                    DirectCast(TitleTextBox.BorderBrush, SolidColorBrush).BeginAnimation(SolidColorBrush.ColorProperty, redAnimation)
                 Catch ex As Exception
 
                 End Try
@@ -52,8 +52,8 @@ Public Class NovelInfomationEditDiaload
             End If
         Next
         Try
-            DirectCast(T1.Foreground, SolidColorBrush).BeginAnimation(SolidColorBrush.ColorProperty, Nothing)
-            DirectCast(T1.BorderBrush, SolidColorBrush).BeginAnimation(SolidColorBrush.ColorProperty, Nothing)
+            DirectCast(TitleTextBox.Foreground, SolidColorBrush).BeginAnimation(SolidColorBrush.ColorProperty, Nothing)
+            DirectCast(TitleTextBox.BorderBrush, SolidColorBrush).BeginAnimation(SolidColorBrush.ColorProperty, Nothing)
         Catch ex As Exception
         End Try
         ' An empty title contains none of the characters, so it also enables Confirm.
@@ -77,25 +77,24 @@ Public Class NovelInfomationEditDiaload
             ' once.
             timer.Interval = 500
             timer.AutoReset = False
-            Dim xes = .GetNovelInformationSources
-            Me.xes = xes
+            novelInfo = .GetNovelInformationSources
             ' First throws if the project has no such element; the name "Titel" must match what
             ' the project stores.
-            T1.Text = xes.Elements(XName.Get("Titel", "http://www.author.com/project")).First.Value
-            T2.Text = xes.Elements(XName.Get("Author", "http://www.author.com/project")).First.Value
-            T3.Text = xes.Elements(XName.Get("Tag", "http://www.author.com/project")).First.Value
-            T4.Text = xes.Elements(XName.Get("Detail", "http://www.author.com/project")).First.Value
+            TitleTextBox.Text = novelInfo.Elements(XName.Get("Titel", "http://www.author.com/project")).First.Value
+            AuthorTextBox.Text = novelInfo.Elements(XName.Get("Author", "http://www.author.com/project")).First.Value
+            TagTextBox.Text = novelInfo.Elements(XName.Get("Tag", "http://www.author.com/project")).First.Value
+            DetailTextBox.Text = novelInfo.Elements(XName.Get("Detail", "http://www.author.com/project")).First.Value
             FullScreen = My.Settings.MainWindowFullScreen
             CoverPath = My.Application.Project.GetCoverPath
             loadcoverimage(CoverPath)
             ' Equal paths mean "cover unchanged" to ConfirmButton_Click_1.
-            CurrentCover = CoverPath
+            ChosenCoverPath = CoverPath
             My.Application.SetFont(Me)
         End With
     End Sub
     Dim CoverPath As String
-    Dim CurrentCover As String
-    Dim xes As XElement
+    Dim ChosenCoverPath As String
+    Dim novelInfo As XElement
 
 
     Private Sub CancelButton_Click_1(sender As Object, e As RoutedEventArgs)
@@ -108,20 +107,20 @@ Public Class NovelInfomationEditDiaload
         End If
     End Sub
     Private Sub ConfirmButton_Click_1(sender As Object, e As RoutedEventArgs)
-        xes.Elements(XName.Get("Titel", "http://www.author.com/project")).First.Value = T1.Text
-        xes.Elements(XName.Get("Author", "http://www.author.com/project")).First.Value = T2.Text
-        xes.Elements(XName.Get("Tag", "http://www.author.com/project")).First.Value = T3.Text
-        xes.Elements(XName.Get("Detail", "http://www.author.com/project")).First.Value = T4.Text
-        If CurrentCover <> CoverPath Then
+        novelInfo.Elements(XName.Get("Titel", "http://www.author.com/project")).First.Value = TitleTextBox.Text
+        novelInfo.Elements(XName.Get("Author", "http://www.author.com/project")).First.Value = AuthorTextBox.Text
+        novelInfo.Elements(XName.Get("Tag", "http://www.author.com/project")).First.Value = TagTextBox.Text
+        novelInfo.Elements(XName.Get("Detail", "http://www.author.com/project")).First.Value = DetailTextBox.Text
+        If ChosenCoverPath <> CoverPath Then
             CoverPath = My.Application.Project.GetCoverPath
-            If CurrentCover <> CoverPath Then
-                Dim ext = LCase(IO.Path.GetExtension(CurrentCover))
+            If ChosenCoverPath <> CoverPath Then
+                Dim ext = LCase(IO.Path.GetExtension(ChosenCoverPath))
                 If ext = ".jpg" Or ext = ".png" Or ext = ".bmp" Then
                     ' The old file goes first because the cover is renamed to "Cover" plus the new
                     ' extension, so Cover.png can become Cover.jpg, and the two-argument File.Copy
                     ' throws if the target exists.
                     IO.File.Delete(CoverPath)
-                    IO.File.Copy(CurrentCover, IO.Path.Combine(My.Application.Project.Directory, "Cover" & ext))
+                    IO.File.Copy(ChosenCoverPath, IO.Path.Combine(My.Application.Project.Directory, "Cover" & ext))
                 End If
             End If
         End If
@@ -157,10 +156,10 @@ Public Class NovelInfomationEditDiaload
 
     Dim ExitSetResoult As Action
 
-    Private Sub loadcoverimage(p As String)
+    Private Sub loadcoverimage(path As String)
         Dim bi As New Imaging.BitmapImage()
         bi.BeginInit()
-        bi.UriSource = New Uri(p)
+        bi.UriSource = New Uri(path)
         ' OnLoad reads the whole file at EndInit and releases it, so the cover can later be
         ' deleted or replaced; IgnoreImageCache makes a reused path load the new content.
         bi.CacheOption = Imaging.BitmapCacheOption.OnLoad
@@ -180,10 +179,10 @@ Public Class NovelInfomationEditDiaload
             If IO.File.Exists(file) Then
                 Dim ext = LCase(IO.Path.GetExtension(file))
                 ' Choosing the file that is already the pending cover is rejected.
-                If Not (ext = ".jpg" Or ext = ".png" Or ext = ".bmp") OrElse file = CurrentCover Then
+                If Not (ext = ".jpg" Or ext = ".png" Or ext = ".bmp") OrElse file = ChosenCoverPath Then
                     DialoadFunction.MsgBox("选择的文件错误！", False, False)
                 Else
-                    CurrentCover = file
+                    ChosenCoverPath = file
                     loadcoverimage(file)
                 End If
             End If
