@@ -110,24 +110,24 @@ Partial Public Class MainWindow
         ' only on failure; after a successful open it stays disabled until ShowNovel returns to
         ' False.
         HistoryListBox.IsEnabled = False
-        Dim b = CType(sender, Button)
-        Dim i As ListBoxItem
-        Dim s As OpenState
+        Dim button = CType(sender, Button)
+        Dim item As ListBoxItem
+        Dim state As OpenState
         Dim path As String
         Try
             ' The button sits inside the item template. Its TemplatedParent is a ContentPresenter,
             ' whose TemplatedParent is the ListBoxItem holding the history XElement. Changing
             ' HistoryItemTemplate breaks this cast chain.
-            i = CType((CType(b.TemplatedParent, ContentPresenter).TemplatedParent), ListBoxItem)
-            Dim h = CType(i.DataContext, XElement)
-            path = h.Elements(History_Namespace.GetName("Path")).First.Value
-            s = My.Application.Project.OpenAProject(path)
+            item = CType((CType(button.TemplatedParent, ContentPresenter).TemplatedParent), ListBoxItem)
+            Dim entry = CType(item.DataContext, XElement)
+            path = entry.Elements(History_Namespace.GetName("Path")).First.Value
+            state = My.Application.Project.OpenAProject(path)
         Catch ex As Exception
             ' A broken entry or a failed open is reported as an unexpected error, and the list is
             ' enabled again below.
-            s = OpenState.OpenFalse
+            state = OpenState.OpenFalse
         End Try
-        Select Case s
+        Select Case state
             Case OpenState.HaveOpenAnProject
                 MsgBox("系统发生严重错误，即将退出Author，您的工作可能会丢失，对此我们深表抱歉！")
                 My.Application.HaveDeadlyError = True
@@ -155,13 +155,12 @@ Partial Public Class MainWindow
             Case OpenState.VersionError
                 MsgBox("项目版本错误！")
         End Select
-        If s <> OpenState.Succeed Then
+        If state <> OpenState.Succeed Then
             HistoryListBox.IsEnabled = True
         End If
     End Sub
 
     Private Sub ScrollViewer_MouseWheel_1(sender As Object, e As MouseWheelEventArgs)
-        Dim a = CType(sender, StackPanel)
         ' Delta is positive when the wheel turns up, so subtracting it scrolls left on wheel-up.
         ' Example: offset 300 with a wheel-down notch of Delta -120 gives 420. This is the only
         ' scrolling path, because vertical scrolling is disabled.
@@ -184,10 +183,8 @@ Partial Public Class MainWindow
         ' ShowDialog returns a nullable Boolean; only an explicit confirm opens the file.
         Select Case openprojectdiaload.ShowDialog
             Case True
-                Dim res As OpenState
                 Dim filepath As String = openprojectdiaload.FileName
-                res = My.Application.Project.OpenAProject(filepath)
-                Select Case res
+                Select Case My.Application.Project.OpenAProject(filepath)
                     Case OpenState.HaveOpenAnProject
                         MsgBox("系统发生严重错误，即将退出Author，您的工作可能会丢失，对此我们深表抱歉！")
                         My.Application.HaveDeadlyError = True
@@ -313,8 +310,8 @@ Partial Public Class MainWindow
     End Sub
 
     Private Sub Button_Click_1(sender As Object, e As RoutedEventArgs)
-        Dim a As New NovelInfomationEditDiaload
-        a.ShowDialog()
+        Dim dialog As New NovelInfomationEditDiaload
+        dialog.ShowDialog()
         ' Reload regardless of the dialog result so that edited counts and cover appear.
         Loadprojectinfomation()
     End Sub
@@ -323,18 +320,18 @@ Partial Public Class MainWindow
         My.Application.Project.CloseProject(SaveState.AskUser)
     End Sub
 
-    Private Function GetImage(ByVal t As String) As ImageSource
-        Dim b As New Imaging.BitmapImage
-        b.BeginInit()
-        ' t must be an absolute path or URI; a relative or empty one makes the Uri constructor
+    Private Function GetImage(ByVal path As String) As ImageSource
+        Dim bitmap As New Imaging.BitmapImage
+        bitmap.BeginInit()
+        ' path must be an absolute path or URI; a relative or empty one makes the Uri constructor
         ' throw.
-        b.UriSource = New Uri(t)
+        bitmap.UriSource = New Uri(path)
         ' OnLoad reads the whole file during EndInit, so the cover file is not held open.
         ' IgnoreImageCache makes a replaced cover at the same path load again.
-        b.CacheOption = Imaging.BitmapCacheOption.OnLoad
-        b.CreateOptions = Imaging.BitmapCreateOptions.IgnoreImageCache
-        b.EndInit()
-        Return b
+        bitmap.CacheOption = Imaging.BitmapCacheOption.OnLoad
+        bitmap.CreateOptions = Imaging.BitmapCreateOptions.IgnoreImageCache
+        bitmap.EndInit()
+        Return bitmap
     End Function
 
     Private Sub Button_Click_7(sender As Object, e As RoutedEventArgs)
@@ -343,22 +340,22 @@ Partial Public Class MainWindow
         w.Close()
         If result = False Then Return
 
-        Dim xDocument = My.Application.Project.GetNovelInformationSources
-        Dim titel As String = xDocument.Elements(XName.Get("Titel", "http://www.author.com/project")).First.Value
+        Dim novelInfo = My.Application.Project.GetNovelInformationSources
+        Dim titel As String = novelInfo.Elements(XName.Get("Titel", "http://www.author.com/project")).First.Value
         Dim shell As New IWshRuntimeLibrary.IWshShell_Class
-        Dim urlAddress As Object = shell.SpecialFolders.Item("Desktop")
+        Dim desktopPath As Object = shell.SpecialFolders.Item("Desktop")
         ' The shortcut is named after the novel title, with characters that a file name may not hold
         ' replaced by "_". An existing shortcut with that name is deleted first so the new one
         ' replaces it.
         Dim fileName As String = titel
         For Each c As Char In IO.Path.GetInvalidFileNameChars : fileName = fileName.Replace(c, "_"c) : Next
-        Dim Path As String = CStr(urlAddress) & "\" & fileName & ".lnk"
-        If System.IO.File.Exists(Path) Then
-            System.IO.File.Delete(Path)
+        Dim shortcutPath As String = CStr(desktopPath) & "\" & fileName & ".lnk"
+        If System.IO.File.Exists(shortcutPath) Then
+            System.IO.File.Delete(shortcutPath)
         End If
-        Dim link As IWshRuntimeLibrary.IWshShortcut = CType(shell.CreateShortcut(Path), IWshRuntimeLibrary.IWshShortcut)
+        Dim link As IWshRuntimeLibrary.IWshShortcut = CType(shell.CreateShortcut(shortcutPath), IWshRuntimeLibrary.IWshShortcut)
         With link
-            .Description = "【Author 项目】" & titel & vbCrLf & xDocument.Elements(XName.Get("Author", "http://www.author.com/project")).First.Value
+            .Description = "【Author 项目】" & titel & vbCrLf & novelInfo.Elements(XName.Get("Author", "http://www.author.com/project")).First.Value
             ' The icon is taken from beside the cover with the extension changed. For example,
             ' "C:\N\cover.png" becomes "C:\N\cover.ico".
             .IconLocation = System.IO.Path.ChangeExtension(My.Application.Project.GetCoverPath, ".ico")
@@ -379,7 +376,7 @@ Partial Public Class MainWindow
                     If .WindowState = WindowState.Minimized Then
                         .WindowState = WindowState.Normal
                     End If
-                    CType(thing, RandomNameToolWindow).Activate()
+                    .Activate()
                 End With
 
                 Return
