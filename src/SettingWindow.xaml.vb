@@ -36,7 +36,7 @@ Partial Public Class SettingWindow
             End If
         End Set
     End Property
-    Private Sub NotesIndexWindow_StateChanged(sender As Object, e As EventArgs) Handles Me.StateChanged
+    Private Sub SettingWindow_StateChanged(sender As Object, e As EventArgs) Handles Me.StateChanged
         If Me.WindowState = Windows.WindowState.Maximized Then
             ' The FullScreen setter changes WindowState itself and raises this event again; the
             ' Not FullScreen check stops that from repeating.
@@ -77,52 +77,51 @@ Partial Public Class SettingWindow
         ' The combo box starts with only the saved font. The full list is built the next time the
         ' drop-down opens, also after a reset has put the single font back.
         Me._LoadFont = False
-        Dim collect As New Collection(Of System.Windows.Media.FontFamily)
+        Dim fontList As New Collection(Of System.Windows.Media.FontFamily)
         Dim fontFamily As String = My.Settings.FontFamily
-        Dim _FontFamily As System.Windows.Media.FontFamily = Nothing
+        Dim family As System.Windows.Media.FontFamily = Nothing
         Try
-            _FontFamily = New System.Windows.Media.FontFamily(fontFamily)
+            family = New System.Windows.Media.FontFamily(fontFamily)
         Catch ex As Exception
-            Dim collectF As ICollection(Of System.Windows.Media.FontFamily) = System.Windows.Media.Fonts.SystemFontFamilies
-            Dim collection As New Collection(Of System.Windows.Media.FontFamily)()
-            For Each i As FontFamily In collectF
+            Dim systemFonts As ICollection(Of System.Windows.Media.FontFamily) = System.Windows.Media.Fonts.SystemFontFamilies
+            For Each i As FontFamily In systemFonts
                 For Each ii As KeyValuePair(Of System.Windows.Markup.XmlLanguage, String) In i.FamilyNames
                     If ii.Key.IetfLanguageTag = "zh-cn" Then
-                        _FontFamily = i
+                        family = i
                         Exit For
                     End If
                 Next
-                If Not IsNothing(_FontFamily) Then
+                If Not IsNothing(family) Then
                     Exit For
                 End If
             Next
-            If IsNothing(_FontFamily) Then
-                _FontFamily = collectF.First
+            If IsNothing(family) Then
+                family = systemFonts.First
             End If
 
         End Try
-        collect.Add(_FontFamily)
-        FontCombobox.DataContext = collect
+        fontList.Add(family)
+        FontCombobox.DataContext = fontList
         FontCombobox.SelectedIndex = 0
         BoldToggleButton.IsChecked = My.Settings.Bold
     End Sub
 
 
     Private Sub textBox1_TextChanged_1(sender As Object, e As TextChangedEventArgs)
-        Dim _textBox1 As TextBox = CType(sender, TextBox)
-        Dim source As String = _textBox1.Text
+        Dim pathBox As TextBox = CType(sender, TextBox)
+        Dim source As String = pathBox.Text
         Dim extensions() As String = {".jpg", ".png", ".bmp"}
         ' A path counts only if it is non-empty, exists, and ends in .jpg, .png or .bmp in any
         ' letter case.
         If Not source = "" AndAlso IO.File.Exists(source) AndAlso extensions.Contains(LCase(IO.Path.GetExtension(source))) Then
             Me._ImageUseable = True
             Try
-                Dim b As System.Windows.Media.SolidColorBrush = CType(_textBox1.BorderBrush, System.Windows.Media.SolidColorBrush)
+                Dim brush As System.Windows.Media.SolidColorBrush = CType(pathBox.BorderBrush, System.Windows.Media.SolidColorBrush)
                 ' Passing Nothing removes the red animation, so the brush returns to its base
                 ' colour.
-                b.BeginAnimation(System.Windows.Media.SolidColorBrush.ColorProperty, Nothing)
-                b = CType(_textBox1.Foreground, System.Windows.Media.SolidColorBrush)
-                b.BeginAnimation(System.Windows.Media.SolidColorBrush.ColorProperty, Nothing)
+                brush.BeginAnimation(System.Windows.Media.SolidColorBrush.ColorProperty, Nothing)
+                brush = CType(pathBox.Foreground, System.Windows.Media.SolidColorBrush)
+                brush.BeginAnimation(System.Windows.Media.SolidColorBrush.ColorProperty, Nothing)
             Catch ex As Exception
 
             End Try
@@ -135,12 +134,12 @@ Partial Public Class SettingWindow
                 Dim to_color As System.Windows.Media.Color = System.Windows.Media.Colors.Red
                 Dim dut As System.Windows.Duration
                 dut = New System.Windows.Duration(System.TimeSpan.FromSeconds(0.2))
-                Dim dsl As New System.Windows.Media.Animation.ColorAnimation(to_color, dut)
+                Dim redAnimation As New System.Windows.Media.Animation.ColorAnimation(to_color, dut)
 
-                Dim bb As System.Windows.Media.SolidColorBrush = CType(_textBox1.BorderBrush, System.Windows.Media.SolidColorBrush)
-                bb.BeginAnimation(System.Windows.Media.SolidColorBrush.ColorProperty, dsl)
-                bb = CType(_textBox1.Foreground, System.Windows.Media.SolidColorBrush)
-                bb.BeginAnimation(System.Windows.Media.SolidColorBrush.ColorProperty, dsl)
+                Dim brush As System.Windows.Media.SolidColorBrush = CType(pathBox.BorderBrush, System.Windows.Media.SolidColorBrush)
+                brush.BeginAnimation(System.Windows.Media.SolidColorBrush.ColorProperty, redAnimation)
+                brush = CType(pathBox.Foreground, System.Windows.Media.SolidColorBrush)
+                brush.BeginAnimation(System.Windows.Media.SolidColorBrush.ColorProperty, redAnimation)
             Catch ex As Exception
 
             End Try
@@ -178,36 +177,33 @@ Partial Public Class SettingWindow
         ElseIf Me.RB_LinerBackground.IsChecked = True Then
             Dim cc As ColorConverter = New ColorConverter()
             ' The two colours are joined with no separator, for example "#FFFF0000#FF0000FF".
-            Dim tmp As String = cc.ConvertToInvariantString(Me.col_LinerColorSelected1.SelectedColor) & cc.ConvertToInvariantString(Me.col_LinerColorSelected2.SelectedColor)
-            My.Settings.Background = tmp
+            My.Settings.Background = cc.ConvertToInvariantString(Me.col_LinerColorSelected1.SelectedColor) & cc.ConvertToInvariantString(Me.col_LinerColorSelected2.SelectedColor)
         ElseIf Me.RB_SolidColorBackground.IsChecked = True Then
             Dim cc As ColorConverter = New ColorConverter()
-            Dim tmp As String = cc.ConvertToInvariantString(Me.col_SolidColorSelected.SelectedColor)
-            My.Settings.Background = tmp
+            My.Settings.Background = cc.ConvertToInvariantString(Me.col_SolidColorSelected.SelectedColor)
         Else
             My.Settings.Background = ""
         End If
         '标志
-        My.Settings.ShowImg = Me.UseBackImage.IsChecked
+        My.Settings.ShowImg = Me.ShowFigureCheckBox.IsChecked
         '格言
-        Dim Motto As String = String.Concat(Me.Motto1.Text, vbNewLine, Me.Motto2.Text, vbNewLine, Me.Motto3.Text)
-        My.Settings.motto = Motto
+        My.Settings.motto = String.Concat(Me.Motto1.Text, vbNewLine, Me.Motto2.Text, vbNewLine, Me.Motto3.Text)
         '自动保存
         My.Settings.AutoSave = Me.AutoSaveNumeric.Value
         '分支剧情
-        My.Settings.ShowBranchStory = Me.CheckedBox_BS.IsChecked
+        My.Settings.ShowBranchStory = Me.ShowBranchStoryToggle.IsChecked
         '舍弃大纲
-        My.Settings.ShowDisposeRecords = Me.CheckedBox_DR.IsChecked
+        My.Settings.ShowDisposeRecords = Me.ShowDisposeRecordsToggle.IsChecked
         '舍弃剧情
-        My.Settings.ShowDisposeStory = Me.CheckedBox_DS.IsChecked
+        My.Settings.ShowDisposeStory = Me.ShowDisposeStoryToggle.IsChecked
         '加粗
         My.Settings.Bold = Me.BoldToggleButton.IsChecked
         '字体
-        Dim _FontFamily As FontFamily = TryCast(FontCombobox.SelectedItem, FontFamily)
+        Dim family As FontFamily = TryCast(FontCombobox.SelectedItem, FontFamily)
         ' Nothing is selected while the list is being replaced; the saved font is then left as it
         ' was.
-        If Not IsNothing(_FontFamily) Then
-            My.Settings.FontFamily = _FontFamily.Source
+        If Not IsNothing(family) Then
+            My.Settings.FontFamily = family.Source
         End If
         If My.Application.Project.HaveOpened Then
             '分卷
@@ -245,7 +241,7 @@ Partial Public Class SettingWindow
             Me.RB_DefaultBackground.IsChecked = True
         End If
         '标志
-        Me.UseBackImage.IsChecked = My.Settings.ShowImg
+        Me.ShowFigureCheckBox.IsChecked = My.Settings.ShowImg
         '格言
         Dim Motto As New IO.StringReader(My.Settings.motto)
         Me.Motto1.Text = Motto.ReadLine
@@ -253,9 +249,9 @@ Partial Public Class SettingWindow
         Me.Motto3.Text = Motto.ReadLine
         '自动保存
         Me.AutoSaveNumeric.Value = My.Settings.AutoSave
-        Me.CheckedBox_BS.IsChecked = My.Settings.ShowBranchStory
-        Me.CheckedBox_DR.IsChecked = My.Settings.ShowDisposeRecords
-        Me.CheckedBox_DS.IsChecked = My.Settings.ShowDisposeStory
+        Me.ShowBranchStoryToggle.IsChecked = My.Settings.ShowBranchStory
+        Me.ShowDisposeRecordsToggle.IsChecked = My.Settings.ShowDisposeRecords
+        Me.ShowDisposeStoryToggle.IsChecked = My.Settings.ShowDisposeStory
     End Sub
 
     Private Sub ReSet()
@@ -263,19 +259,18 @@ Partial Public Class SettingWindow
         ' button, and the project's chapter options are not reset.
         If DialoadFunction.MsgBox("确认重置Author设置吗？", True, False) Then
             '背景
-            My.Settings.BackgroundStyle = CByte(1)
-            My.Settings.TileStyle = CByte(5)
+            My.Settings.BackgroundStyle = 1
+            My.Settings.TileStyle = 5
             My.Settings.Background = ""
 
             '标志
             My.Settings.ShowImg = True
 
             '格言
-            Dim Motto As String = vbNewLine & "不积跬步无以至千里，不积小流无以成江海！" & vbNewLine & "——《荀子》"
-            My.Settings.motto = Motto
+            My.Settings.motto = vbNewLine & "不积跬步无以至千里，不积小流无以成江海！" & vbNewLine & "——《荀子》"
 
             '自动保存
-            My.Settings.AutoSave = CDec(30)
+            My.Settings.AutoSave = 30
 
             '分支剧情
             My.Settings.ShowBranchStory = True
@@ -322,16 +317,16 @@ Partial Public Class SettingWindow
         If Not Me._LoadFont Then
             Dim previousSelection As Object = cbx.SelectedItem
             Dim collect As ICollection(Of System.Windows.Media.FontFamily) = System.Windows.Media.Fonts.SystemFontFamilies
-            Dim coll As New Collection(Of System.Windows.Media.FontFamily)
+            Dim zhFonts As New Collection(Of System.Windows.Media.FontFamily)
             For Each i As FontFamily In collect
                 For Each ii As KeyValuePair(Of System.Windows.Markup.XmlLanguage, String) In i.FamilyNames
                     If ii.Key.IetfLanguageTag = "zh-cn" Then
-                        coll.Add(i)
+                        zhFonts.Add(i)
                         Exit For
                     End If
                 Next
             Next
-            cbx.DataContext = coll
+            cbx.DataContext = zhFonts
             ' Reselects the earlier choice, because replacing the list would otherwise clear the
             ' selection.
             cbx.SelectedItem = previousSelection
@@ -340,10 +335,10 @@ Partial Public Class SettingWindow
     End Sub
 
     Private Sub FontCombobox_SelectionChanged_1(sender As Object, e As SelectionChangedEventArgs)
-        Dim _FontFamily As FontFamily = CType(FontCombobox.SelectedItem, FontFamily)
-        If Not IsNothing(_FontFamily) Then
+        Dim family As FontFamily = CType(FontCombobox.SelectedItem, FontFamily)
+        If Not IsNothing(family) Then
             ' Previews the font across the whole window. Only Confirm stores it.
-            Me.SetValue(Controls.Control.FontFamilyProperty, _FontFamily)
+            Me.SetValue(Controls.Control.FontFamilyProperty, family)
         End If
     End Sub
 
