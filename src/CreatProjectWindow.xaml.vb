@@ -42,8 +42,8 @@ Public Class CreatProjectWindow
     End Sub
 
     ''' <summary>
-    ''' Cancelling leaves T2 unchanged. A chosen folder is written to T2, which triggers T2's
-    ''' existence check.
+    ''' Cancelling leaves LocationTextBox unchanged. A chosen folder is written to
+    ''' LocationTextBox, which triggers LocationTextBox's existence check.
     ''' </summary>
     Private Sub Button_Click_1(sender As Object, e As RoutedEventArgs)
         Dim MyFolderBrowserDialog As New System.Windows.Forms.FolderBrowserDialog
@@ -53,9 +53,8 @@ Public Class CreatProjectWindow
             .ShowNewFolderButton = True '新建文件夹按钮
         End With
         '如果打开的是选择文件夹对话框
-        Dim ReDialogResult As Forms.DialogResult = MyFolderBrowserDialog.ShowDialog()
-        If ReDialogResult = Forms.DialogResult.OK Then
-            T2.Text = MyFolderBrowserDialog.SelectedPath
+        If MyFolderBrowserDialog.ShowDialog() = Forms.DialogResult.OK Then
+            LocationTextBox.Text = MyFolderBrowserDialog.SelectedPath
         End If
     End Sub
 
@@ -66,11 +65,11 @@ Public Class CreatProjectWindow
     End Property
 
     Private Sub TextBox_TextChanged_1(sender As Object, e As TextChangedEventArgs)
-        ' T1 is a single folder name, so '.' and '|' are rejected along with the path and
-        ' file-name invalid characters.
+        ' ProjectNameTextBox is a single folder name, so '.' and '|' are rejected along with the
+        ' path and file-name invalid characters.
         Dim InvalidChars As IEnumerable(Of Char) = IO.Path.GetInvalidPathChars.Union(IO.Path.GetInvalidFileNameChars.AsEnumerable)
         InvalidChars = InvalidChars.Union(New Char() {"."c, "|"c})
-        Dim s = T1.Text
+        Dim s = ProjectNameTextBox.Text
         For Each InvalidChar In InvalidChars
             If s.Contains(InvalidChar) Then
                 ' A zero-length animation turns the brush red at once. Passing Nothing later
@@ -79,8 +78,8 @@ Public Class CreatProjectWindow
                 ' The cast or the animation can throw if the brush is not an animatable
                 ' SolidColorBrush. Only the colour cue is lost; the button state is still set.
                 Try
-                    CType(T1.Foreground, SolidColorBrush).BeginAnimation(SolidColorBrush.ColorProperty, RedAnimation)
-                    CType(T1.BorderBrush, SolidColorBrush).BeginAnimation(SolidColorBrush.ColorProperty, RedAnimation)
+                    CType(ProjectNameTextBox.Foreground, SolidColorBrush).BeginAnimation(SolidColorBrush.ColorProperty, RedAnimation)
+                    CType(ProjectNameTextBox.BorderBrush, SolidColorBrush).BeginAnimation(SolidColorBrush.ColorProperty, RedAnimation)
                 Catch ex As Exception
                 End Try
                 ConfirmButton.IsEnabled = False
@@ -88,42 +87,42 @@ Public Class CreatProjectWindow
             End If
         Next
         Try
-            CType(T1.Foreground, SolidColorBrush).BeginAnimation(SolidColorBrush.ColorProperty, Nothing)
-            CType(T1.BorderBrush, SolidColorBrush).BeginAnimation(SolidColorBrush.ColorProperty, Nothing)
+            CType(ProjectNameTextBox.Foreground, SolidColorBrush).BeginAnimation(SolidColorBrush.ColorProperty, Nothing)
+            CType(ProjectNameTextBox.BorderBrush, SolidColorBrush).BeginAnimation(SolidColorBrush.ColorProperty, Nothing)
         Catch ex As Exception
         End Try
         ' A valid name enables the button only when the folder is valid too.
-        ConfirmButton.IsEnabled = IO.Directory.Exists(T2.Text)
+        ConfirmButton.IsEnabled = IO.Directory.Exists(LocationTextBox.Text)
     End Sub
 
     Private Sub TextBox_TextChanged_2(sender As Object, e As TextChangedEventArgs)
         ' Directory.Exists returns False for empty or malformed text rather than throwing.
-        If Not IO.Directory.Exists(T2.Text) Then
+        If Not IO.Directory.Exists(LocationTextBox.Text) Then
             Dim RedAnimation As New ColorAnimation(Colors.Red, New Duration(TimeSpan.FromSeconds(0)))
             Try
-                CType(T2.Foreground, SolidColorBrush).BeginAnimation(SolidColorBrush.ColorProperty, RedAnimation)
-                CType(T2.BorderBrush, SolidColorBrush).BeginAnimation(SolidColorBrush.ColorProperty, RedAnimation)
+                CType(LocationTextBox.Foreground, SolidColorBrush).BeginAnimation(SolidColorBrush.ColorProperty, RedAnimation)
+                CType(LocationTextBox.BorderBrush, SolidColorBrush).BeginAnimation(SolidColorBrush.ColorProperty, RedAnimation)
             Catch ex As Exception
             End Try
             ConfirmButton.IsEnabled = False
             Exit Sub
         End If
         Try
-            CType(T2.Foreground, SolidColorBrush).BeginAnimation(SolidColorBrush.ColorProperty, Nothing)
-            CType(T2.BorderBrush, SolidColorBrush).BeginAnimation(SolidColorBrush.ColorProperty, Nothing)
+            CType(LocationTextBox.Foreground, SolidColorBrush).BeginAnimation(SolidColorBrush.ColorProperty, Nothing)
+            CType(LocationTextBox.BorderBrush, SolidColorBrush).BeginAnimation(SolidColorBrush.ColorProperty, Nothing)
         Catch ex As Exception
         End Try
         ' A valid folder leaves the button to the name check, which enables it only for a valid name.
-        TextBox_TextChanged_1(T1, Nothing)
+        TextBox_TextChanged_1(ProjectNameTextBox, Nothing)
     End Sub
 
     Private Sub Button_Click_2(sender As Object, e As RoutedEventArgs)
-        Dim FolderDirectory As String = T2.Text, Name As String = T1.Text
+        Dim FolderDirectory As String = LocationTextBox.Text, projectName As String = ProjectNameTextBox.Text
         ' An empty developer falls back to the machine name and an empty publisher to a fixed
         ' default. The description is passed as typed and may be empty.
-        Dim Developer As String = If(Not T3.Text = "", T3.Text, My.Computer.Name)
-        Dim Publisher As String = If(Not T4.Text = "", T4.Text, "YY小说")
-        Dim Result = Project.CreatANewProject(FolderDirectory, Name, Developer, Publisher, T5.Text)
+        Dim Developer As String = If(Not DeveloperTextBox.Text = "", DeveloperTextBox.Text, My.Computer.Name)
+        Dim Publisher As String = If(Not PublisherTextBox.Text = "", PublisherTextBox.Text, "YY小说")
+        Dim Result = Project.CreatANewProject(FolderDirectory, projectName, Developer, Publisher, DescriptionTextBox.Text)
         ' An empty result means creation failed. Otherwise the path is exposed through
         ' ProjectFile, and setting DialogResult closes the modal dialog.
         If Not Result = "" Then
