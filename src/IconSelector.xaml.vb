@@ -14,13 +14,14 @@ Public Class IconSelector
         ' 此调用是设计器所必需的。
         InitializeComponent()
         Dim coverpath As String = Path.Combine(My.Application.Project.Directory, "Cover.ico")
-        ' R3 is checked while the text box is still empty, so R3_Checked_1 shows nothing. Setting
-        ' the path afterwards fires TextChanged, which loads the preview.
+        ' CustomIconRadio is checked while the text box is still empty, so
+        ' CustomIconRadio_Checked_1 shows nothing. Setting the path afterwards fires TextChanged,
+        ' which loads the preview.
         If File.Exists(coverpath) Then
-            R3.IsChecked = True
+            CustomIconRadio.IsChecked = True
             PathTextBox.Text = coverpath
         Else
-            R1.IsChecked = True
+            FileTypeIconRadio.IsChecked = True
         End If
         My.Application.SetFont(Me)
         ' 在 InitializeComponent() 调用之后添加任何初始化。
@@ -31,7 +32,7 @@ Public Class IconSelector
         Dim coverpath As String = Path.Combine(My.Application.Project.Directory, "Cover.ico")
         Dim defalutpath As String
         Dim newpath As String
-        If R1.IsChecked = True Then
+        If FileTypeIconRadio.IsChecked = True Then
             defalutpath = Path.Combine(My.Application.Info.DirectoryPath, "Resources", "manuico.ico")
             If Not File.Exists(defalutpath) Then
                 MsgBox("软件文件丢失！")
@@ -42,7 +43,7 @@ Public Class IconSelector
                 File.Delete(coverpath)
             End If
             File.Copy(defalutpath, coverpath)
-        ElseIf R2.IsChecked = True Then
+        ElseIf DefaultCoverRadio.IsChecked = True Then
             defalutpath = Path.Combine(My.Application.Info.DirectoryPath, "Resources", "DefaultCover.ico")
             If Not File.Exists(defalutpath) Then
                 MsgBox("软件文件丢失！")
@@ -52,7 +53,7 @@ Public Class IconSelector
                 File.Delete(coverpath)
             End If
             File.Copy(defalutpath, coverpath)
-        ElseIf R3.IsChecked = True Then
+        ElseIf CustomIconRadio.IsChecked = True Then
             newpath = PathTextBox.Text
             ' An invalid custom path copies nothing and keeps the dialog open.
             If File.Exists(newpath) AndAlso
@@ -83,37 +84,34 @@ Public Class IconSelector
     Private Sub Button_Click_3(sender As Object, e As RoutedEventArgs)
         ' The chosen file goes into the text box, whose TextChanged handler validates it and
         ' updates the preview.
-        Dim ofile As New OpenFileDialog
-        ofile.CheckFileExists = True
-        ofile.Filter = "图标文件|*.ico"
-        ofile.InitialDirectory = My.Application.Project.Directory
-        ofile.Multiselect = False
-        Dim result = ofile.ShowDialog
+        Dim openDialog As New OpenFileDialog
+        openDialog.CheckFileExists = True
+        openDialog.Filter = "图标文件|*.ico"
+        openDialog.InitialDirectory = My.Application.Project.Directory
+        openDialog.Multiselect = False
+        Dim result = openDialog.ShowDialog
         If result = True Then
-            PathTextBox.Text = ofile.FileName
+            PathTextBox.Text = openDialog.FileName
         End If
 
 
     End Sub
 
     Private Sub PathTextBox_TextChanged_1(sender As Object, e As TextChangedEventArgs)
-        If Not R3.IsChecked Then
+        If Not CustomIconRadio.IsChecked Then
             Exit Sub
         End If
-        Dim scr As TextBox = sender
-        Dim newpath As String = scr.Text
+        Dim box As TextBox = sender
+        Dim newpath As String = box.Text
 
         If File.Exists(newpath) AndAlso
         LCase(Path.GetExtension(newpath)) = ".ico" Then
-            Dim c1 = Colors.Red
-            Dim duration1 = New Duration(TimeSpan.FromSeconds(0.0))
-            Dim ani1 = New ColorAnimation(c1, duration1)
             ' Passing Nothing removes the red animation and restores the normal brushes. The
             ' cast or the animation throws if a brush is not an animatable SolidColorBrush; only
             ' the colour cue is lost then.
             Try
-                CType(scr.BorderBrush, SolidColorBrush).BeginAnimation(SolidColorBrush.ColorProperty, Nothing)
-                CType(scr.Foreground, SolidColorBrush).BeginAnimation(SolidColorBrush.ColorProperty, Nothing)
+                CType(box.BorderBrush, SolidColorBrush).BeginAnimation(SolidColorBrush.ColorProperty, Nothing)
+                CType(box.Foreground, SolidColorBrush).BeginAnimation(SolidColorBrush.ColorProperty, Nothing)
             Catch ex As Exception
             End Try
             SetImage(newpath)
@@ -124,15 +122,15 @@ Public Class IconSelector
             ' A zero-length animation holds its end value, so the box stays red while the path is
             ' invalid.
             Try
-                CType(scr.BorderBrush, SolidColorBrush).BeginAnimation(SolidColorBrush.ColorProperty, ani1)
-                CType(scr.Foreground, SolidColorBrush).BeginAnimation(SolidColorBrush.ColorProperty, ani1)
+                CType(box.BorderBrush, SolidColorBrush).BeginAnimation(SolidColorBrush.ColorProperty, ani1)
+                CType(box.Foreground, SolidColorBrush).BeginAnimation(SolidColorBrush.ColorProperty, ani1)
             Catch ex As Exception
             End Try
             CoverImage.Source = Nothing
         End If
     End Sub
 
-    Private Sub R1_Checked_1(sender As Object, e As RoutedEventArgs)
+    Private Sub FileTypeIconRadio_Checked_1(sender As Object, e As RoutedEventArgs)
         Dim defalutpath As String = Path.Combine(My.Application.Info.DirectoryPath, "Resources", "manuico.ico")
         If File.Exists(defalutpath) Then
             SetImage(defalutpath)
@@ -142,7 +140,7 @@ Public Class IconSelector
         End If
     End Sub
 
-    Private Sub R2_Checked_1(sender As Object, e As RoutedEventArgs)
+    Private Sub DefaultCoverRadio_Checked_1(sender As Object, e As RoutedEventArgs)
         Dim defalutpath As String = Path.Combine(My.Application.Info.DirectoryPath, "Resources", "DefaultCover.ico")
         If File.Exists(defalutpath) Then
             SetImage(defalutpath)
@@ -152,7 +150,7 @@ Public Class IconSelector
         End If
     End Sub
 
-    Private Sub R3_Checked_1(sender As Object, e As RoutedEventArgs)
+    Private Sub CustomIconRadio_Checked_1(sender As Object, e As RoutedEventArgs)
         Dim filepath As String = PathTextBox.Text
         If File.Exists(filepath) AndAlso
            LCase(Path.GetExtension(filepath)) = ".ico" Then
@@ -163,10 +161,10 @@ Public Class IconSelector
         End If
     End Sub
 
-    Private Sub SetImage(ByVal t As String)
+    Private Sub SetImage(ByVal path As String)
         Dim bmp As New System.Windows.Media.Imaging.BitmapImage
         bmp.BeginInit()
-        bmp.UriSource = New Uri(t)
+        bmp.UriSource = New Uri(path)
         ' OnLoad reads the file completely in EndInit, so the preview does not keep Cover.ico
         ' locked against delete or copy.
         bmp.CacheOption = System.Windows.Media.Imaging.BitmapCacheOption.OnLoad
