@@ -54,23 +54,20 @@ Public Class NovelStatistics
         ' 在 InitializeComponent() 调用之后添加任何初始化。
         FullScreen = My.Settings.WorkingAreaFullScreen
         DataBackgroundWorker = New BackgroundWorker
-        Dim coverstring As String = My.Application.Project.GetCoverPath
-        Dim titel = My.Application.Project.GetNovelInformationSources...<pj:Titel>.First.Value
-        NovelTitel.Text = titel
+        My.Application.Project.GetCoverPath
+        NovelTitel.Text = My.Application.Project.GetNovelInformationSources...<pj:Titel>.First.Value
         My.Application.SetFont(Me)
     End Sub
     Private Sub ReloadallData()
-        Dim List = My.Application.Project.GetAllEditWindow
-        Dim aim As XElement
-        Dim xe = <v></v>
-        aim = xe
+        Dim editWindows = My.Application.Project.GetAllEditWindow
+        Dim fileList As XElement = <v></v>
         ' Sorted by FileCode; the list binds to the e elements and the click handler reads c back,
         ' so these names must stay in step with the XAML and the handler.
-        For Each i In From t In List Order By t.FileCode Select <e c=<%= t.FileCode %>><%= t.FileHeaderText %></e>
-            aim.Add(i)
+        For Each i In From t In editWindows Order By t.FileCode Select <e c=<%= t.FileCode %>><%= t.FileHeaderText %></e>
+            fileList.Add(i)
         Next
-        editfile_xes = aim
-        OpenFileListBox.DataContext = aim
+        editfile_xes = fileList
+        OpenFileListBox.DataContext = fileList
     End Sub
 #Region "数据统计"
 
@@ -149,18 +146,18 @@ Public Class NovelStatistics
             ' instead.
             Me.Dispatcher.Invoke(
                 Sub()
-                    Dim re As NovelStatisticsBackgroundWorkerargs = e.Result
-                    RecordsCountText.Text = re.RecordsCount
-                    StoriesCountText.Text = re.StoriesCount
-                    BranchStoriesCountText.Text = re.BranchStoriesCount
-                    ManuTextCount.Text = re.ManuTextCount
-                    VolumeCountText.Text = re.VolumeCount
-                    ChapterCountText.Text = re.ChapterCount
-                    ChapterTextCountText.Text = re.ChapterTextCount
-                    PublishChapterCount.Text = re.PublishChapterCount
-                    PublishCount.Text = re.PublishCount
-                    UnpublishChapterCount.Text = re.UnpublishChapterCount
-                    UnpublishCount.Text = re.UnpublishCount
+                    Dim result As NovelStatisticsBackgroundWorkerargs = e.Result
+                    RecordsCountText.Text = result.RecordsCount
+                    StoriesCountText.Text = result.StoriesCount
+                    BranchStoriesCountText.Text = result.BranchStoriesCount
+                    ManuTextCount.Text = result.ManuTextCount
+                    VolumeCountText.Text = result.VolumeCount
+                    ChapterCountText.Text = result.ChapterCount
+                    ChapterTextCountText.Text = result.ChapterTextCount
+                    PublishChapterCount.Text = result.PublishChapterCount
+                    PublishCount.Text = result.PublishCount
+                    UnpublishChapterCount.Text = result.UnpublishChapterCount
+                    UnpublishCount.Text = result.UnpublishCount
                     ' The disabled button marks that no count is running.
                     LoadingButton1.IsEnabled = False
                 End Sub)
@@ -199,53 +196,48 @@ Public Class NovelStatistics
     End Sub
 
     Private Sub Button_Click_8(sender As Object, e As RoutedEventArgs)
-        Dim edw As FileEdiWindow = My.Application.Project.OpenEditWindow("LN")
-        edw.TryAct()
+        My.Application.Project.OpenEditWindow("LN").TryAct()
     End Sub
 
     Private Sub Button_Click_9(sender As Object, e As RoutedEventArgs)
-        Dim edw As FileEdiWindow = My.Application.Project.OpenEditWindow("LL")
-        edw.TryAct()
+        My.Application.Project.OpenEditWindow("LL").TryAct()
     End Sub
 
     Private Sub Button_Click_10(sender As Object, e As RoutedEventArgs)
-        Dim edw As FileEdiWindow = My.Application.Project.OpenEditWindow("LE")
-        edw.TryAct()
+        My.Application.Project.OpenEditWindow("LE").TryAct()
     End Sub
 
     Private Sub Button_Click_11(sender As Object, e As RoutedEventArgs)
-        Dim edw As FileEdiWindow = My.Application.Project.OpenEditWindow("LF")
-        edw.TryAct()
+        My.Application.Project.OpenEditWindow("LF").TryAct()
     End Sub
 
     Private Sub Button_Click_6(sender As Object, e As RoutedEventArgs)
-        Dim edw As FileEdiWindow = My.Application.Project.OpenEditWindow("LP")
-        edw.TryAct()
+        My.Application.Project.OpenEditWindow("LP").TryAct()
     End Sub
 
     Private Sub Button_Click_7(sender As Object, e As RoutedEventArgs)
-        Dim q = My.Application.Project.ProjectLastOpenFile
+        Dim lastOpenFiles = My.Application.Project.ProjectLastOpenFile
         Dim Removelist As New List(Of XElement)
-        While q.MoveNext
-            Dim s As XElement
+        While lastOpenFiles.MoveNext
+            Dim entry As XElement
             Try
                 ' An entry whose Current fails is skipped and is not removed.
-                s = q.Current
+                entry = lastOpenFiles.Current
             Catch ex As Exception
                 Continue While
             End Try
-            If IsNothing(s) Then
+            If IsNothing(entry) Then
                 Continue While
             End If
             ' Empty entries are not opened but are still removed.
-            If s.Value = "" Then
+            If entry.Value = "" Then
             Else
                 ' An entry whose story, record or chapter was deleted gives no window and is only
                 ' removed.
-                Dim w = My.Application.Project.OpenEditWindow(s)
+                Dim w = My.Application.Project.OpenEditWindow(entry)
                 If Not IsNothing(w) Then w.TryAct()
             End If
-            Removelist.Add(s)
+            Removelist.Add(entry)
         End While
         ' Removal waits until enumeration ends so the sequence is not changed while it is walked.
         For Each i In Removelist
