@@ -100,11 +100,11 @@ Public Class Application
         ' One timer is created and reused, so repeated calls from SetAuthor only change its
         ' interval and state.
         If IsNothing(Timer) Then Timer = New System.Timers.Timer()
-        Dim a = My.Settings.AutoSave
-        If a > 0 Then
+        Dim autoSaveMinutes = My.Settings.AutoSave
+        If autoSaveMinutes > 0 Then
             ' The setting is in minutes and the interval is in milliseconds, so a setting of 5
             ' gives 5 * 1000 * 60 = 300000.
-            Timer.Interval = a * 1000 * 60
+            Timer.Interval = autoSaveMinutes * 1000 * 60
             IsAutoSave = True
             ' The timer only runs while a project is open. If none is open yet, ProjectOpened
             ' starts it later when IsAutoSave is set.
@@ -167,17 +167,17 @@ Public Class Application
     End Sub
 
     Private Sub ReloadFont()
-        Dim a = My.Settings.FontFamily
-        Dim f As Media.FontFamily = Nothing
+        Dim fontName = My.Settings.FontFamily
+        Dim family As Media.FontFamily = Nothing
         Try
-            f = New Media.FontFamily(a)
+            family = New Media.FontFamily(fontName)
         Catch ex As Exception
 
         End Try
         ' If the font name is invalid, the family stays Nothing and SetFont changes only the
         ' weight.
-        If Not IsNothing(f) Then
-            _FontFamily = f
+        If Not IsNothing(family) Then
+            _FontFamily = family
         Else
             _FontFamily = Nothing
         End If
