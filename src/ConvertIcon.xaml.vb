@@ -2,7 +2,7 @@ Imports System.Windows
 
 Public Class ConvertIcon
     Private Sub Hyperlink_Click_1(sender As Object, e As RoutedEventArgs)
-        ' The help window closes itself after opening the converter site.
+        ' This window closes itself after opening the converter site.
         Process.Start("http://www.converticon.com/")
         Me.Close()
     End Sub

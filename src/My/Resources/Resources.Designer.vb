@@ -46,7 +46,11 @@ Namespace My.Resources
         End Property
         
         '''<summary>
-        '''  查找类似 Pack://application:,,,/Author;component/Theme/Color/{0}.xaml 的本地化字符串。
+        '''  查找类似 &lt;Styles&gt;
+        '''  &lt;AppColorStyle solid=&quot;True&quot; figure=&quot;0&quot;&gt;
+        '''    &lt;AppBackground&gt;#FFFFFFFF&lt;/AppBackground&gt;
+        '''    &lt;Background1&gt;#FFF7F7F7&lt;/Background1&gt;
+        '''    [字符串的其余部分被截断]&quot;; 的本地化字符串。
         '''</summary>
         Friend ReadOnly Property BackgroundStyle() As String
             Get
@@ -55,7 +59,11 @@ Namespace My.Resources
         End Property
         
         '''<summary>
-        '''  查找类似 Pack://application:,,,/Author;component/Theme/Color/{0}.xaml 的本地化字符串。
+        '''  查找类似 &lt;Styles&gt;
+        '''  &lt;AppColorStyle&gt;
+        '''    &lt;TCNormalBackground&gt;#FF2B78C5&lt;/TCNormalBackground&gt;
+        '''    &lt;TCNormalForeground&gt;#FFFFFFFF&lt;/TCNormalForeground&gt;
+        '''    [字符串的其余部分被截断]&quot;; 的本地化字符串。
         '''</summary>
         Friend ReadOnly Property ColorStyle() As String
             Get
