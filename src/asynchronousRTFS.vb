@@ -8,8 +8,8 @@ Imports System.ComponentModel
 ''' </summary>
 Public Class asynchronousRTFS
     Sub New(ByVal t As RTFType, ByVal x As XElement)
-        RTFT = t
-        xe = x
+        ExportType = t
+        Source = x
         BackgroundWorker1 = New BackgroundWorker
         BackgroundWorker1.WorkerReportsProgress = False
         BackgroundWorker1.WorkerSupportsCancellation = False
@@ -17,16 +17,16 @@ Public Class asynchronousRTFS
         ' AppenToLine and EndLine write only when it is False.
         LineEnd = True
     End Sub
-    Private RTFT As RTFType, xe As XElement
+    Private ExportType As RTFType, Source As XElement
     Private WithEvents BackgroundWorker1 As BackgroundWorker
-    Private Writer As StreamWriter, Path As String, LSPath As String, LineEnd As Boolean
+    Private Writer As StreamWriter, TargetPath As String, TempPath As String, LineEnd As Boolean
     Sub StartSave(ByVal p As String)
         ' The temporary file has the target's folder and name, with the extension replaced.
-        Path = p : LSPath = System.IO.Path.ChangeExtension(p, ".authordat")
-        If File.Exists(Path) Then File.Delete(Path)
+        TargetPath = p : TempPath = System.IO.Path.ChangeExtension(p, ".authordat")
+        If File.Exists(TargetPath) Then File.Delete(TargetPath)
         ' GB2312 must match \ansicpg936 in the header, or Chinese text is read with the wrong code
         ' page.
-        Writer = New StreamWriter(LSPath, False, System.Text.Encoding.GetEncoding("GB2312"))
+        Writer = New StreamWriter(TempPath, False, System.Text.Encoding.GetEncoding("GB2312"))
         ' The outer group opened here stays open until the completion handler writes the closing
         ' brace.
         Writer.WriteLine("{\rtf1\ansi\ansicpg936\deff0\deflang1033\deflangfe2052{\fonttbl{\f0\fnil\fcharset134 \'cb\'ce\'cc\'e5;}}")
@@ -34,7 +34,7 @@ Public Class asynchronousRTFS
         BackgroundWorker1.RunWorkerAsync()
     End Sub
     Private Sub BackgroundWorker1_DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles BackgroundWorker1.DoWork
-        Select Case RTFT
+        Select Case ExportType
             Case RTFType.PublishChapter
                 PublishChapterWrite()
             Case RTFType.StoryLine
@@ -53,12 +53,12 @@ Public Class asynchronousRTFS
         If Not LineEnd Then EndLine()
         Writer.Write("}")
         If e.Error IsNot Nothing Then
-            Writer.Close() : File.Delete(LSPath)
+            Writer.Close() : File.Delete(TempPath)
             MsgBox("导出失败：" & e.Error.Message)
             Return
         End If
         ' RenameFile takes a bare name, so the file keeps the temporary file's folder.
-        Writer.Close() : My.Computer.FileSystem.RenameFile(LSPath, System.IO.Path.GetFileName(Path))
+        Writer.Close() : My.Computer.FileSystem.RenameFile(TempPath, System.IO.Path.GetFileName(TargetPath))
     End Sub
     ''' <summary>
     ''' Does nothing while a paragraph is open. \fs counts half-points: \fs60 is 30 pt, \fs48 is 24
@@ -66,43 +66,44 @@ Public Class asynchronousRTFS
     ''' </summary>
     Private Sub AddLine(ByVal s As String, ByVal Format As RtfFormat)
         If Not LineEnd Then Exit Sub
-        ' An unmatched format leaves F empty, so the text keeps the previous paragraph's settings.
-        Dim F As String = ""
+        ' An unmatched format leaves prefix empty, so the text keeps the previous paragraph's
+        ' settings.
+        Dim prefix As String = ""
         Select Case Format
             Case RtfFormat.Titel
-                F = "\pard\sl276\slmult1\qc\lang2052\b\f0\fs60 "
+                prefix = "\pard\sl276\slmult1\qc\lang2052\b\f0\fs60 "
             Case RtfFormat.ScendTitel
-                F = "\pard\sl276\slmult1\qc\lang2052\b\f0\fs48 "
+                prefix = "\pard\sl276\slmult1\qc\lang2052\b\f0\fs48 "
             Case RtfFormat.GroupTitel
-                F = "\pard\sl276\slmult1\b\fs48 "
+                prefix = "\pard\sl276\slmult1\b\fs48 "
             Case RtfFormat.text
-                F = "\pard\b0\sl276\slmult1\fs24 "
+                prefix = "\pard\b0\sl276\slmult1\fs24 "
             Case RtfFormat.CenterTitel
-                F = "\pard\sl276\slmult1\b\fs32 "
+                prefix = "\pard\sl276\slmult1\b\fs32 "
             Case RtfFormat.bolid
-                F = "\pard\b0\b\fs24 "
+                prefix = "\pard\b0\b\fs24 "
         End Select
-        Writer.WriteLine(F & RtfSaver.EscapeText(s) & "\par") : LineEnd = True
+        Writer.WriteLine(prefix & RtfSaver.EscapeText(s) & "\par") : LineEnd = True
     End Sub
     Private Sub NewLine(ByVal s As String, ByVal Format As RtfFormat)
         If Not LineEnd Then Exit Sub
-        Dim F As String = ""
+        Dim prefix As String = ""
         Select Case Format
             Case RtfFormat.Titel
-                F = "\pard\sl276\slmult1\qc\lang2052\b\f0\fs60 "
+                prefix = "\pard\sl276\slmult1\qc\lang2052\b\f0\fs60 "
             Case RtfFormat.ScendTitel
-                F = "\pard\sl276\slmult1\qc\lang2052\b\f0\fs48 "
+                prefix = "\pard\sl276\slmult1\qc\lang2052\b\f0\fs48 "
             Case RtfFormat.GroupTitel
-                F = "\pard\sl276\slmult1\b\fs48 "
+                prefix = "\pard\sl276\slmult1\b\fs48 "
             Case RtfFormat.text
                 ' This case has no \pard, so the previous paragraph's alignment and spacing carry
                 ' over.
-                F = "\b0\fs24 "
+                prefix = "\b0\fs24 "
             Case RtfFormat.CenterTitel
-                F = "\pard\sl276\slmult1\qc\b\fs32 "
+                prefix = "\pard\sl276\slmult1\qc\b\fs32 "
         End Select
         ' Leaves the paragraph open for AppenToLine until EndLine closes it.
-        Writer.Write(F & RtfSaver.EscapeText(s)) : LineEnd = False
+        Writer.Write(prefix & RtfSaver.EscapeText(s)) : LineEnd = False
     End Sub
     Private Sub AppenToLine(ByVal s As String, Optional ByVal fs As Integer = -1)
         If LineEnd Then Exit Sub
@@ -125,7 +126,7 @@ Public Class asynchronousRTFS
         Next
     End Sub
     Private Sub PublishChapterWrite()
-        If xe.Name = publish_Namespace.GetName("Publish") Then
+        If Source.Name = publish_Namespace.GetName("Publish") Then
             Dim NovelInfo As XElement = My.Application.Project.GetNovelInformationSources
             ' First throws if the project information lacks Tag, Titel, Author or Detail.
             AddLine(NovelInfo.Elements(Project_Namespace + "Tag").First.Value, RtfFormat.ScendTitel)
@@ -133,7 +134,7 @@ Public Class asynchronousRTFS
             ' RSet right-aligns the author in 26 characters and cuts longer names to 26.
             AddLine(RSet(NovelInfo.Elements(Project_Namespace + "Author").First.Value, 26), RtfFormat.GroupTitel)
             AddLine(NovelInfo.Elements(Project_Namespace + "Detail").First.Value, RtfFormat.text)
-            For Each e As XElement In xe.Elements(publish_Namespace + "Volume")
+            For Each e As XElement In Source.Elements(publish_Namespace + "Volume")
                 AddLine(e.@Name.ToString, RtfFormat.CenterTitel)
                 OneVolumeWrite(e)
                 ' An empty paragraph separates volumes.
@@ -149,48 +150,45 @@ Public Class asynchronousRTFS
     ''' convert to an integer.
     ''' </summary>
     Private Sub OneVolumeWrite(ByVal xe As XElement)
-        Dim AC As Boolean = My.Application.Project.AutoChapter
+        Dim autoChapter As Boolean = My.Application.Project.AutoChapter
         For Each e As XElement In xe.Elements
             NewLine("", RtfFormat.GroupTitel)
-            If AC Then
-                Dim nu As String = e.@Nu
-                Dim z = ChapterIntegerToStringConversion.Converting(nu)
-                AppenToLine(" " & z)
+            If autoChapter Then
+                AppenToLine(" " & ChapterIntegerToStringConversion.Converting(e.@Nu))
             End If
             AppenToLine(e.@Titel.ToString)
             EndLine()
-            Dim p_dir = My.Application.Project.PublishPath(CInt(e.@id))
+            Dim chapterFile = My.Application.Project.PublishPath(CInt(e.@id))
             ' A chapter without a published file still gets its heading, with no body.
-            If IO.File.Exists(p_dir) Then
-                Dim text As String = IO.File.ReadAllText(p_dir)
-                WriteAllText(text)
+            If IO.File.Exists(chapterFile) Then
+                WriteAllText(IO.File.ReadAllText(chapterFile))
             End If
         Next
     End Sub
     Private Sub StoryLineWrite()
         ' Expects the story index root. Its children are volumes named by n; their children are
         ' stories with n and i.
-        If xe.Name = StoryIndex_Namespace.GetName("StoryIndex") Then
+        If Source.Name = StoryIndex_Namespace.GetName("StoryIndex") Then
             Dim NovelInfo As XElement = My.Application.Project.GetNovelInformationSources
             AddLine(NovelInfo.Elements(Project_Namespace + "Tag").First.Value, RtfFormat.ScendTitel)
             AddLine(NovelInfo.Elements(Project_Namespace + "Titel").First.Value, RtfFormat.CenterTitel)
 
             AddLine("大纲", RtfFormat.Titel)
             AddLine("", RtfFormat.Titel)
-            For Each e As XElement In xe.Elements
+            For Each e As XElement In Source.Elements
                 AddLine("卷 " & e.@n.ToString, RtfFormat.CenterTitel)
                 For Each e1 In e.Elements
                     AddLine(e1.@n, RtfFormat.GroupTitel)
-                    Dim pth As String = System.IO.Path.Combine(My.Application.Project.StoryDir(CInt(e1.@i), False), "info.manux")
-                    If File.Exists(pth) Then
-                        Dim ele As XElement = XElement.Load(pth)
+                    Dim infoPath As String = System.IO.Path.Combine(My.Application.Project.StoryDir(CInt(e1.@i), False), "info.manux")
+                    If File.Exists(infoPath) Then
+                        Dim ele As XElement = XElement.Load(infoPath)
                         ' info.manux must contain Detail and MainLine elements, or First throws.
                         WriteAllText(ele.Elements(Story_Namespace + "Detail").First.Value)
-                        Dim t As String = ele.Elements(Story_Namespace + "MainLine").First.Value
+                        Dim mainLine As String = ele.Elements(Story_Namespace + "MainLine").First.Value
                         ' The main line heading appears only when there is text.
-                        If t <> "" Then
+                        If mainLine <> "" Then
                             AddLine("    主线：", RtfFormat.Bolid)
-                            WriteAllText(t)
+                            WriteAllText(mainLine)
                         End If
                     End If
                 Next
@@ -202,14 +200,14 @@ Public Class asynchronousRTFS
     End Sub
     Private Sub VolumeChapterWrite()
         ' Expects a single Volume element, not the whole Publish tree.
-        If xe.Name = publish_Namespace.GetName("Volume") Then
+        If Source.Name = publish_Namespace.GetName("Volume") Then
             Dim NovelInfo As XElement = My.Application.Project.GetNovelInformationSources
             AddLine(NovelInfo.Elements(Project_Namespace + "Tag").First.Value, RtfFormat.ScendTitel)
             AddLine(NovelInfo.Elements(Project_Namespace + "Titel").First.Value, RtfFormat.CenterTitel)
 
-            AddLine(xe.@Name & " 卷", RtfFormat.Titel)
+            AddLine(Source.@Name & " 卷", RtfFormat.Titel)
             AddLine("", RtfFormat.Titel)
-            OneVolumeWrite(xe)
+            OneVolumeWrite(Source)
         Else
             AddLine("系统错误", RtfFormat.Titel)
         End If
