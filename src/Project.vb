@@ -15,7 +15,7 @@ Public Class Project
     Public Event ProjectClosed(sender As Object, e As EventArgs)            '关闭后事件
 
     Private _HaveOpened As Boolean
-    Private _Project As String
+    Private _FilePath As String
     Private _Directory As String
     Private _Lock As FileStream
 
@@ -26,7 +26,7 @@ Public Class Project
     End Property
     ReadOnly Property FilePath As String
         Get
-            Return _Project
+            Return _FilePath
         End Get
     End Property
     ReadOnly Property Directory As String
@@ -49,19 +49,19 @@ Public Class Project
         If Not LCase(IO.Path.GetExtension(path)) = ".manu" Then
             Return OpenState.NotNeedFileEx            '非项目文件
         End If
-        Dim pp As String = Left(path, path.Length - 5)
+        Dim projectDir As String = Left(path, path.Length - 5)
 
-        If Not (File.Exists(path) AndAlso IO.Directory.Exists(pp)) Then
+        If Not (File.Exists(path) AndAlso IO.Directory.Exists(projectDir)) Then
             Return OpenState.NotExistFilePathOrDir        '如果项目文件或项目文件目录 不存在
         End If
 
         '检查是否符合项目要求
-        If Not ISProjectPath(pp) Then
+        If Not ISProjectPath(projectDir) Then
             Return OpenState.NotProjectPath        '不是项目文件夹
         End If
         ' While this instance holds the project, _Lock also makes this check fail. Opening the
         ' same project again therefore returns IsLock, not HaveOpenAnProject.
-        If ISLockProject(IO.Path.Combine(pp, "History.dat")) Then
+        If ISLockProject(IO.Path.Combine(projectDir, "History.dat")) Then
             Return OpenState.IsLock        '项目被锁定
         End If
         Dim xe As XElement
@@ -86,13 +86,13 @@ Public Class Project
         Try
             ' The stream stays open in _Lock until CloseProject disposes it. FileShare.None makes
             ' ISLockProject in any other process fail on this file.
-            _Lock = File.Open(IO.Path.Combine(pp, "History.dat"), FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.None)
+            _Lock = File.Open(IO.Path.Combine(projectDir, "History.dat"), FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.None)
         Catch ex As Exception
             Return OpenState.OpenFalse        '此文件被占用，无法锁定
         End Try
 
-        _Project = path
-        _Directory = pp
+        _FilePath = path
+        _Directory = projectDir
         XESources = xe
         ' The four index files load all or nothing. If any one fails, all four and XESources are
         ' cleared.
@@ -139,15 +139,15 @@ Public Class Project
                 Me.Save()
             Case SaveState.AskUser
                 '这里需要对用户询问
-                Dim OEA As New System.ComponentModel.CancelEventArgs(False)
-                RaiseEvent AskedUserToSave(Me, OEA)
-                If OEA.Cancel Then
+                Dim askArgs As New System.ComponentModel.CancelEventArgs(False)
+                RaiseEvent AskedUserToSave(Me, askArgs)
+                If askArgs.Cancel Then
                     Return False             '用户取消了该操作
                 End If
         End Select
         RaiseEvent ProjectClosing(Me, New EventArgs)
         _Directory = ""
-        _Project = ""
+        _FilePath = ""
         XESources = Nothing
         ' Releases the lock on History.dat for other processes.
         _Lock.Dispose()
@@ -217,10 +217,10 @@ Public Class Project
         ' The id must be 1 to 10 and maps to F1 to F10, for example 3 gives "F3". A missing
         ' QuickInput element or a closed project throws inside the Try and gives False.
         If Not (id >= 1 And id <= 10) Then Return False
-        Dim k As String = "F" & id
+        Dim keyName As String = "F" & id
         Dim xe As XElement
         Try
-            xe = XESources.Elements(Namespaces.Project_Namespace.GetName("QuickInput")).First.Element(Namespaces.Project_Namespace.GetName(k))
+            xe = XESources.Elements(Namespaces.Project_Namespace.GetName("QuickInput")).First.Element(Namespaces.Project_Namespace.GetName(keyName))
         Catch ex As Exception
             Return False           '未知错误
         End Try
@@ -238,24 +238,24 @@ Public Class Project
 ''' </summary>
     Function InstrQuickInput(id As Byte, textbox As Controls.TextBox) As Boolean
         If Not (id >= 1 And id <= 10) Then Return False
-        Dim k As String = "F" & id
+        Dim keyName As String = "F" & id
         Dim xe As XElement
         Try
-            xe = XESources.Elements(Namespaces.Project_Namespace.GetName("QuickInput")).First.Element(Namespaces.Project_Namespace.GetName(k))
+            xe = XESources.Elements(Namespaces.Project_Namespace.GetName("QuickInput")).First.Element(Namespaces.Project_Namespace.GetName(keyName))
         Catch ex As Exception
             Return False           '未知错误
         End Try
         If Not IsNothing(xe) Then                     '以下顺序不可改变
             Dim index As Integer = textbox.SelectionStart
-            Dim s As String = xe.Value
-            Dim ss As String = My.Computer.Clipboard.GetText
+            Dim keyText As String = xe.Value
+            Dim oldClipboard As String = My.Computer.Clipboard.GetText
             ' SetText refuses an empty string: an empty key inserts nothing, and a clipboard that
             ' held no text is left with none.
-            If s = "" Then Return True
-            My.Computer.Clipboard.SetText(s)
+            If keyText = "" Then Return True
+            My.Computer.Clipboard.SetText(keyText)
             textbox.Paste()
             '恢复剪辑板中原来的数据（只有第一个是原生数据，后面都是用户输入的）
-            If ss = "" Then My.Computer.Clipboard.Clear() Else My.Computer.Clipboard.SetText(ss)
+            If oldClipboard = "" Then My.Computer.Clipboard.Clear() Else My.Computer.Clipboard.SetText(oldClipboard)
             Return True    '修改完成，顺利返回
         Else
             Return False   '修改失败，不知名原因
@@ -267,10 +267,10 @@ Public Class Project
     ''' failure, so "" does not tell an empty value from a missing one.
     ''' </summary>
     Friend Function GetInputKey(key As Byte) As String
-        Dim s As String = "F" & key
+        Dim keyName As String = "F" & key
         Dim xe As XElement
         Try
-            xe = XESources.Elements(Namespaces.Project_Namespace.GetName("QuickInput")).First.Element(Namespaces.Project_Namespace.GetName(s))
+            xe = XESources.Elements(Namespaces.Project_Namespace.GetName("QuickInput")).First.Element(Namespaces.Project_Namespace.GetName(keyName))
         Catch ex As Exception
             Return ""           '未知错误
         End Try
@@ -334,9 +334,9 @@ Public Class Project
             Return XESources.Elements(Namespaces.Project_Namespace.GetName("VolumeChapter")).First.Value
         End Get
         Set(value As Boolean)
-            Dim f As Boolean = VolumeChapter
+            Dim oldValue As Boolean = VolumeChapter
             XESources.Elements(Namespaces.Project_Namespace.GetName("VolumeChapter")).First.SetValue(value)
-            If f <> value AndAlso AutoChapter Then
+            If oldValue <> value AndAlso AutoChapter Then
                 Me.ReChapterByOption()
             End If
         End Set
@@ -351,9 +351,9 @@ Public Class Project
             Return XESources.Elements(Namespaces.Project_Namespace.GetName("AutoChapter")).First.Value
         End Get
         Set(value As Boolean)
-            Dim f As Boolean = AutoChapter
+            Dim oldValue As Boolean = AutoChapter
             XESources.Elements(Namespaces.Project_Namespace.GetName("AutoChapter")).First.SetValue(value)
-            If Not f AndAlso value Then
+            If Not oldValue AndAlso value Then
                 Me.ReChapterByOption()
             End If
         End Set
@@ -592,15 +592,15 @@ Public Class Project
     End Property
     '添加一个新的Story
     Friend Function CreatNewStory(ByVal Titel As String, ByVal g As Integer, Optional instr As Integer = -1, Optional Detail As String = "") As Integer
-        Dim xee As XElement
+        Dim group As XElement
         Try
             ' Only top-level groups are searched. An unknown g makes First throw, and the
             ' exception is wrapped.
-            xee = _StoryIndexXESources.Elements(Namespaces.StoryIndex_Namespace.GetName("g")).Where( _
+            group = _StoryIndexXESources.Elements(Namespaces.StoryIndex_Namespace.GetName("g")).Where( _
                                                 Function(x)
                                                     Return CInt(x.@i) = g
                                                 End Function).First
-            Return CreatNewStory(Titel, xee, instr, Detail)
+            Return CreatNewStory(Titel, group, instr, Detail)
         Catch ex As Exception
             Throw New Exception(" 啊呀，我好像做错了神马……", ex)
         End Try
@@ -705,63 +705,63 @@ Public Class Project
     Private Function CleanStoryFloader(ByVal i As Integer, ByVal xe As XElement) As Integer
         '先询问用户
         If DialoadFunction.MsgBox("发现上次工作中意外（或因未保存）丢失的文件，是否修复？（选否将删除所有这样的文件！）", True, True) Then
-            Dim wrei1 As Integer = 0, wrei As Integer = 0, p1 As Integer = i
-            For index1 As Integer = i To Integer.MaxValue
-                Dim pp As String = Me.StoryDir(index1, False)
-                Dim ppf As String = IO.Path.Combine(pp, "info.manux")
-                If IO.Directory.Exists(pp) AndAlso IO.File.Exists(ppf) Then
+            Dim missesInARow As Integer = 0, recoveredCount As Integer = 0, nextId As Integer = i
+            For id As Integer = i To Integer.MaxValue
+                Dim storyDir As String = Me.StoryDir(id, False)
+                Dim infoPath As String = IO.Path.Combine(storyDir, "info.manux")
+                If IO.Directory.Exists(storyDir) AndAlso IO.File.Exists(infoPath) Then
                     '目常目录合格
                     '检查StoryIndex.manux（现在的）中是否已有他
-                    Dim count As Integer = _StoryIndexXESources.Descendants(Namespaces.StoryIndex_Namespace.GetName("s")).Where(Function(ifd) CInt(ifd.@i) = index1).Count
+                    Dim count As Integer = _StoryIndexXESources.Descendants(Namespaces.StoryIndex_Namespace.GetName("s")).Where(Function(entry) CInt(entry.@i) = id).Count
                     If count = 0 Then
                         '说明他不在索引中,将他加入索引
-                        Dim x1 As XElement = XElement.Load(ppf)
+                        Dim x1 As XElement = XElement.Load(infoPath)
                         ' A recovered story is indexed under its saved Titel and appended to the
                         ' group the new story is going into. It is not put back where it was
                         ' before.
-                        xe.Add(CreatStoryIndexXelement(index1, x1.Elements(Namespaces.Story_Namespace.GetName("Titel")).First.Value))
+                        xe.Add(CreatStoryIndexXelement(id, x1.Elements(Namespaces.Story_Namespace.GetName("Titel")).First.Value))
                     End If
-                    wrei += 1
-                    ' p1 ends one past the last usable folder. Example: i = 5, folders 5 and 7
-                    ' usable, 6 and 8 to 17 missing. At 5 p1 becomes 6; at 7 wrei1 is 1, so p1
-                    ' becomes 8. The new story then gets id 8, and maxid is set to 8.
-                    p1 += wrei1 + 1
-                    wrei1 = 0
+                    recoveredCount += 1
+                    ' nextId ends one past the last usable folder. Example: i = 5, folders 5 and 7
+                    ' usable, 6 and 8 to 17 missing. At 5 nextId becomes 6; at 7 missesInARow is 1,
+                    ' so nextId becomes 8. The new story then gets id 8, and maxid is set to 8.
+                    nextId += missesInARow + 1
+                    missesInARow = 0
                 Else
-                    If IO.Directory.Exists(pp) Then IO.Directory.Delete(pp, True)
-                    wrei1 += 1
+                    If IO.Directory.Exists(storyDir) Then IO.Directory.Delete(storyDir, True)
+                    missesInARow += 1
                 End If
-                If wrei1 >= 10 Then Exit For
+                If missesInARow >= 10 Then Exit For
             Next
-            DialoadFunction.MsgBox("找回" & wrei & "个故事项！", False, False)
-            Return p1
+            DialoadFunction.MsgBox("找回" & recoveredCount & "个故事项！", False, False)
+            Return nextId
         Else
             ' The "no" branch deletes every folder whose id is not in the index, and every folder
-            ' without info.manux. Here wrei1 counts only ids with no folder at all, and it is
-            ' never reset, so the scan stops after ten such ids over the whole scan.
-            Dim wrei1 As Integer = 0, p1 As Integer = i
-            For index1 As Integer = i To Integer.MaxValue
-                Dim pp As String = Me.StoryDir(index1, False)
-                Dim ppf As String = IO.Path.Combine(pp, "info.manux")
-                If IO.Directory.Exists(pp) AndAlso IO.File.Exists(ppf) Then
+            ' without info.manux. Here missingCount counts only ids with no folder at all, and it
+            ' is never reset, so the scan stops after ten such ids over the whole scan.
+            Dim missingCount As Integer = 0, nextId As Integer = i
+            For id As Integer = i To Integer.MaxValue
+                Dim storyDir As String = Me.StoryDir(id, False)
+                Dim infoPath As String = IO.Path.Combine(storyDir, "info.manux")
+                If IO.Directory.Exists(storyDir) AndAlso IO.File.Exists(infoPath) Then
                     '目常目录合格
                     '检查StoryIndex.manux（现在的）中是否已有他
-                    Dim count As Integer = _StoryIndexXESources.Descendants(Namespaces.StoryIndex_Namespace.GetName("s")).Where(Function(ifd) CInt(ifd.@i) = index1).Count
+                    Dim count As Integer = _StoryIndexXESources.Descendants(Namespaces.StoryIndex_Namespace.GetName("s")).Where(Function(entry) CInt(entry.@i) = id).Count
                     If count = 0 Then
-                        IO.Directory.Delete(pp, True)
+                        IO.Directory.Delete(storyDir, True)
                     Else
-                        p1 = index1 + 1
+                        nextId = id + 1
                     End If
                 Else
-                    If IO.Directory.Exists(pp) Then
-                        IO.Directory.Delete(pp, True)
+                    If IO.Directory.Exists(storyDir) Then
+                        IO.Directory.Delete(storyDir, True)
                     Else
-                        wrei1 += 1
+                        missingCount += 1
                     End If
                 End If
-                If wrei1 >= 10 Then Exit For
+                If missingCount >= 10 Then Exit For
             Next
-            Return p1
+            Return nextId
         End If
     End Function
 
@@ -798,14 +798,14 @@ Public Class Project
     End Property
     '添加一个新的Records
     Friend Function CreatNewRecord(ByVal Titel As String, ByVal i As Integer, Optional instr As Integer = -1, Optional Detail As String = "") As Integer
-        Dim xee As XElement
+        Dim group As XElement
         Try
             ' Record groups can nest, so all descendants are searched for group i.
-            xee = _RecordsIndexXESources.Descendants(Namespaces.RecordsIndex_Namespace.GetName("i")).Where( _
+            group = _RecordsIndexXESources.Descendants(Namespaces.RecordsIndex_Namespace.GetName("i")).Where( _
                                                 Function(x)
                                                     Return CInt(x.@i) = i
                                                 End Function).First
-            Return CreatNewRecord(Titel, xee, instr, Detail)
+            Return CreatNewRecord(Titel, group, instr, Detail)
         Catch ex As Exception
             Throw New Exception(" 啊呀，我好像做错了神马……", ex)
         End Try
@@ -827,11 +827,11 @@ Public Class Project
         End If
         p = Me.RecordDir(id, True)
         Dim x1 As XElement, x2 As XElement
-        x2 = New XElement(Namespaces.Project_Record.GetName("Record"))
-        x2.Add(New XAttribute("xmlns", Namespaces.Project_Record.NamespaceName))
-        x2.Add(New XElement(Namespaces.Project_Record.GetName("Titel"), Titel))
-        x2.Add(New XElement(Namespaces.Project_Record.GetName("Images"), ""))
-        x2.Add(New XElement(Namespaces.Project_Record.GetName("Detail"), Detail))
+        x2 = New XElement(Namespaces.Record_Namespace.GetName("Record"))
+        x2.Add(New XAttribute("xmlns", Namespaces.Record_Namespace.NamespaceName))
+        x2.Add(New XElement(Namespaces.Record_Namespace.GetName("Titel"), Titel))
+        x2.Add(New XElement(Namespaces.Record_Namespace.GetName("Images"), ""))
+        x2.Add(New XElement(Namespaces.Record_Namespace.GetName("Detail"), Detail))
 
         x1 = x2
         x1.Save(IO.Path.Combine(p, "info.manux"))
@@ -864,54 +864,54 @@ Public Class Project
     Private Function CleanRecordFloader(ByVal i As Integer, ByVal xe As XElement) As Integer
         '先询问用户
         If DialoadFunction.MsgBox("发现上次工作中意外（或因未保存）丢失的文件，是否修复？（选否将删除所有这样的文件！）", True, True) Then
-            Dim wrei1 As Integer = 0, wrei As Integer = 0, p1 As Integer = i
-            For index1 As Integer = i To Integer.MaxValue
-                Dim pp As String = Me.RecordDir(index1, False)
-                Dim ppf As String = IO.Path.Combine(pp, "info.manux")
-                If IO.Directory.Exists(pp) AndAlso IO.File.Exists(ppf) Then
+            Dim missesInARow As Integer = 0, recoveredCount As Integer = 0, nextId As Integer = i
+            For id As Integer = i To Integer.MaxValue
+                Dim recordDir As String = Me.RecordDir(id, False)
+                Dim infoPath As String = IO.Path.Combine(recordDir, "info.manux")
+                If IO.Directory.Exists(recordDir) AndAlso IO.File.Exists(infoPath) Then
                     '目常目录合格
                     '检查RecordsIndex.manux（现在的）中是否已有他
-                    Dim count As Integer = _RecordsIndexXESources.Descendants(Namespaces.RecordsIndex_Namespace.GetName("r")).Where(Function(ifd) CInt(ifd.@i) = index1).Count
+                    Dim count As Integer = _RecordsIndexXESources.Descendants(Namespaces.RecordsIndex_Namespace.GetName("r")).Where(Function(entry) CInt(entry.@i) = id).Count
                     If count = 0 Then
                         '说明他不在索引中,将他加入索引
-                        Dim x1 As XElement = XElement.Load(ppf)
-                        xe.Add(CreatRecordIndexXelement(index1, x1.Elements(Namespaces.Project_Record.GetName("Titel")).First.Value))
+                        Dim x1 As XElement = XElement.Load(infoPath)
+                        xe.Add(CreatRecordIndexXelement(id, x1.Elements(Namespaces.Record_Namespace.GetName("Titel")).First.Value))
                     End If
-                    wrei += 1
-                    p1 += wrei1 + 1
-                    wrei1 = 0
+                    recoveredCount += 1
+                    nextId += missesInARow + 1
+                    missesInARow = 0
                 Else
-                    If IO.Directory.Exists(pp) Then IO.Directory.Delete(pp, True)
-                    wrei1 += 1
+                    If IO.Directory.Exists(recordDir) Then IO.Directory.Delete(recordDir, True)
+                    missesInARow += 1
                 End If
-                If wrei1 >= 10 Then Exit For
+                If missesInARow >= 10 Then Exit For
             Next
-            DialoadFunction.MsgBox("找回" & wrei & "个档案！", False, False)
-            Return p1
+            DialoadFunction.MsgBox("找回" & recoveredCount & "个档案！", False, False)
+            Return nextId
         Else
-            Dim wrei1 As Integer = 0, p1 As Integer = i
-            For index1 As Integer = i To Integer.MaxValue
-                Dim pp As String = Me.RecordDir(index1, False)
-                Dim ppf As String = IO.Path.Combine(pp, "info.manux")
-                If IO.Directory.Exists(pp) AndAlso IO.File.Exists(ppf) Then
+            Dim missingCount As Integer = 0, nextId As Integer = i
+            For id As Integer = i To Integer.MaxValue
+                Dim recordDir As String = Me.RecordDir(id, False)
+                Dim infoPath As String = IO.Path.Combine(recordDir, "info.manux")
+                If IO.Directory.Exists(recordDir) AndAlso IO.File.Exists(infoPath) Then
                     '目常目录合格
                     '检查RecordsIndex.manux（现在的）中是否已有他
-                    Dim count As Integer = _RecordsIndexXESources.Descendants(Namespaces.RecordsIndex_Namespace.GetName("r")).Where(Function(ifd) CInt(ifd.@i) = index1).Count
+                    Dim count As Integer = _RecordsIndexXESources.Descendants(Namespaces.RecordsIndex_Namespace.GetName("r")).Where(Function(entry) CInt(entry.@i) = id).Count
                     If count = 0 Then
-                        IO.Directory.Delete(pp, True)
+                        IO.Directory.Delete(recordDir, True)
                     Else
-                        p1 = index1 + 1
+                        nextId = id + 1
                     End If
                 Else
-                    If IO.Directory.Exists(pp) Then
-                        IO.Directory.Delete(pp, True)
+                    If IO.Directory.Exists(recordDir) Then
+                        IO.Directory.Delete(recordDir, True)
                     Else
-                        wrei1 += 1
+                        missingCount += 1
                     End If
                 End If
-                If wrei1 >= 10 Then Exit For
+                If missingCount >= 10 Then Exit For
             Next
-            Return p1
+            Return nextId
         End If
     End Function
     '向一个RecordssxeIndex添加新的Gxe
@@ -929,20 +929,19 @@ Public Class Project
         Return num
     End Function
     '获取一个Gxe的level
-    Friend Function GetRecordIndexLevel(ByVal x As XElement) As Byte
-        Dim xe As XElement = x
-        If Not (xe.Name.Namespace = Namespaces.RecordsIndex_Namespace AndAlso xe.Name.LocalName = "i") Then
+    Friend Function GetRecordIndexLevel(ByVal group As XElement) As Byte
+        If Not (group.Name.Namespace = Namespaces.RecordsIndex_Namespace AndAlso group.Name.LocalName = "i") Then
             Throw New Exception("貌似我又一次做错了神马……")
         End If
-        Dim P As Byte = 0
-        Dim p1 As XElement = xe
+        Dim level As Byte = 0
+        Dim node As XElement = group
         Do
-            If CInt(p1.@i) = 0 Then Exit Do
-            P += 1
-            p1 = p1.Parent
-        Loop While Not p1.Name.LocalName = "RecordsIndex"
+            If CInt(node.@i) = 0 Then Exit Do
+            level += 1
+            node = node.Parent
+        Loop While Not node.Name.LocalName = "RecordsIndex"
 
-        Return P
+        Return level
     End Function
 #End Region
 #Region "处理Publish.manux"
@@ -1012,28 +1011,28 @@ Public Class Project
     Friend Function CreacNewNote() As FileEdiWindow
         Dim num As Integer = CInt(Me.NotesIndexXESources.@maxid) + 1
         Me.NotesIndexXESources.@maxid = num
-        Dim x As XElement
-        Dim P As IEnumerator(Of XElement) = Me.NotesIndexXESources.Elements().GetEnumerator
-        Dim y As XElement
+        Dim newNote As XElement
+        Dim notes As IEnumerator(Of XElement) = Me.NotesIndexXESources.Elements().GetEnumerator
+        Dim note As XElement
         ' The new note goes after the pinned notes. Example: with children Top, Top, normal, it
         ' becomes the third child, before the normal note. If every note is Top, it goes after the
         ' last one.
-        If P.MoveNext Then
-            y = P.Current
-            Do While CBool(y.@Top)
-                If Not P.MoveNext Then Exit Do
-                y = P.Current
+        If notes.MoveNext Then
+            note = notes.Current
+            Do While CBool(note.@Top)
+                If Not notes.MoveNext Then Exit Do
+                note = notes.Current
             Loop
-            x = New XElement(Namespaces.Notes_Namespace.GetName("N"), New XAttribute("ID", num), New XAttribute("Top", False), New XAttribute("Cd", Now.ToString("yyyy年MM月dd日HH时mm分")), New XAttribute("Ld", Now.ToString("yyyy-MM-dd HH:mm:ss")), "一条新的笔记")
-            If Not CBool(y.@Top) Then
-                y.AddBeforeSelf(x)
+            newNote = New XElement(Namespaces.Notes_Namespace.GetName("N"), New XAttribute("ID", num), New XAttribute("Top", False), New XAttribute("Cd", Now.ToString("yyyy年MM月dd日HH时mm分")), New XAttribute("Ld", Now.ToString("yyyy-MM-dd HH:mm:ss")), "一条新的笔记")
+            If Not CBool(note.@Top) Then
+                note.AddBeforeSelf(newNote)
             Else
-                y.AddAfterSelf(x)
+                note.AddAfterSelf(newNote)
             End If
 
         Else
-            x = New XElement(Namespaces.Notes_Namespace.GetName("N"), New XAttribute("ID", num), New XAttribute("Top", False), New XAttribute("Cd", Now.ToString("yyyy年MM月dd日HH时mm分")), New XAttribute("Ld", Now.ToString("yyyy-MM-dd HH:mm:ss")), "一条新的笔记")
-            Me.NotesIndexXESources.Add(x)
+            newNote = New XElement(Namespaces.Notes_Namespace.GetName("N"), New XAttribute("ID", num), New XAttribute("Top", False), New XAttribute("Cd", Now.ToString("yyyy年MM月dd日HH时mm分")), New XAttribute("Ld", Now.ToString("yyyy-MM-dd HH:mm:ss")), "一条新的笔记")
+            Me.NotesIndexXESources.Add(newNote)
         End If
         ' The window key is "FN" plus the id, for example "FN3".
         Return OpenEditWindow("FN" & num)
@@ -1049,12 +1048,12 @@ Public Class Project
     Friend ReadOnly Property HaveSaved As Boolean
         Get
             '所有的都必须是已保存的
-            Dim f As Boolean
-            f = _havesave
+            Dim allSaved As Boolean
+            allSaved = _havesave
             For Each p As FileEdiWindow In _EditPageCollection.Values
-                f = p.HasSaved And f
+                allSaved = p.HasSaved And allSaved
             Next
-            Return f
+            Return allSaved
         End Get
     End Property
     ''' <summary>
@@ -1099,25 +1098,25 @@ Public Class Project
     Private Sub CloseAllOpenFile(ByVal s As SaveState, ByRef cencel As Boolean)
         ' The windows are copied to a list first, so the dictionary may change while each window
         ' closes.
-        Dim value As New List(Of FileEdiWindow)
+        Dim windows As New List(Of FileEdiWindow)
         For Each p As FileEdiWindow In _EditPageCollection.Values
-            value.Add(p)
+            windows.Add(p)
         Next
-        Dim ss As SaveState = s
+        Dim closeState As SaveState = s
         If s = SaveState.AskUser Then
             Select Case DialoadFunction.AskSave("所有文件")
                 Case AskSaveResault.Save
-                    ss = SaveState.Save
+                    closeState = SaveState.Save
                 Case AskSaveResault.NoSave
-                    ss = SaveState.NoSave
+                    closeState = SaveState.NoSave
                 Case AskSaveResault.Cancel
 
                     cencel = True
                     Exit Sub
             End Select
         End If
-        For Each p As FileEdiWindow In value
-            p.Close(ss)
+        For Each p As FileEdiWindow In windows
+            p.Close(closeState)
         Next
     End Sub
     '获取所有已打开的FileEdiWindow
@@ -1151,7 +1150,7 @@ Public Class Project
         If Not HaveOpened Then Return Nothing
         Dim p As FileEdiWindow = EditPageCollection_Item(key)
         If Not IsNothing(p) Then Return p
-        p = GetKeyValue(key)
+        p = NewWindowForKey(key)
         If Not IsNothing(p) Then _EditPageCollection.Add(key, p)
         Return p
     End Function
@@ -1160,7 +1159,7 @@ Public Class Project
     ''' For F keys the rest is a numeric id, for example "FS12" opens story 12. Keys need at least
     ''' two characters.
     ''' </summary>
-    Private Function GetKeyValue(key As String) As FileEdiWindow
+    Private Function NewWindowForKey(key As String) As FileEdiWindow
         If key(0) = "L" Then
             Select Case key(1)
                 Case "N"
@@ -1261,9 +1260,9 @@ Public Class Project
     Private Function NoteEdit_Get(ByVal key As String) As FileEdiWindow
         ' Mid from position 3 takes the text after the two-letter prefix, for example "FN12" gives
         ' 12. Text that is not a number throws in CInt.
-        Dim pj As Integer = CInt(Mid(key, 3))
+        Dim id As Integer = CInt(Mid(key, 3))
         Dim q = From l As XElement In Me.NotesIndexXESources.Descendants(Namespaces.Notes_Namespace.GetName("N")) _
-                  Where (CInt(l.@ID) = pj)
+                  Where (CInt(l.@ID) = id)
         Dim p As NoteEdit
         If q.Count > 0 Then
             p = New NoteEdit(q.First)
@@ -1276,9 +1275,9 @@ Public Class Project
 #End Region
 #Region "获取RecordEdit"
     Private Function RecordEdit_Get(ByVal key As String) As FileEdiWindow
-        Dim pj As Integer = CInt(Mid(key, 3))
+        Dim id As Integer = CInt(Mid(key, 3))
         Dim q = From l As XElement In Me.RecordsIndexXESources.Descendants(Namespaces.RecordsIndex_Namespace.GetName("r")) _
-                  Where (CInt(l.@i) = pj)
+                  Where (CInt(l.@i) = id)
         Dim p As RecordEdit
         If q.Count > 0 Then
             p = New RecordEdit(q.First)
@@ -1290,9 +1289,9 @@ Public Class Project
 #End Region
 #Region "获取StoryEdit"
     Private Function StoryEdit_Get(ByVal key As String) As FileEdiWindow
-        Dim pj As Integer = CInt(Mid(key, 3))
+        Dim id As Integer = CInt(Mid(key, 3))
         Dim q = From l As XElement In Me.StoryIndexXESources.Descendants(Namespaces.StoryIndex_Namespace.GetName("s")) _
-                  Where (CInt(l.@i) = pj)
+                  Where (CInt(l.@i) = id)
         Dim p As StoryEdit
         If q.Count > 0 Then
             p = New StoryEdit(q.First)
@@ -1304,9 +1303,9 @@ Public Class Project
 #End Region
 #Region "获取PublishEdit"
     Private Function PublishEdit_Get(ByVal key As String) As FileEdiWindow
-        Dim pj As Integer = CInt(Mid(key, 3))
+        Dim id As Integer = CInt(Mid(key, 3))
         Dim q = From l As XElement In Me.PublishXESources.Descendants(Namespaces.Publish_Namespace.GetName("Chapter")) _
-                  Where (CInt(l.@id) = pj)
+                  Where (CInt(l.@id) = id)
         Dim p As PublishChapterWindow
         If q.Count > 0 Then
             p = New PublishChapterWindow(q.First)

@@ -29,7 +29,7 @@ Friend Module Namespaces
             Return "http://www.author.com/story"
         End Get
     End Property
-    Public ReadOnly Property Project_Record() As XNamespace
+    Public ReadOnly Property Record_Namespace() As XNamespace
         Get
             Return "http://www.author.com/record"
         End Get
