@@ -373,8 +373,7 @@ Public Class Project
 
     ReadOnly Property ProjectLastOpenFile As IEnumerator(Of XElement)
         Get
-            Dim xe As IEnumerable(Of XElement) = XESources.Elements(Namespaces.Project_Namespace.GetName("Last")).First.Elements
-            Return xe.GetEnumerator
+            Return XESources.Elements(Namespaces.Project_Namespace.GetName("Last")).First.Elements.GetEnumerator
         End Get
     End Property
     ''' <summary>
@@ -520,8 +519,7 @@ Public Class Project
         Xe.Add(New XAttribute("Name", "正文"))
         Xe.Add("")
         xP.Add(Xe)
-        pp = xP
-        pp.Save(IO.Path.Combine(path, "Publish.manux"))
+        xP.Save(IO.Path.Combine(path, "Publish.manux"))
 
         '建立publish文件
 
@@ -534,8 +532,7 @@ Public Class Project
         Xe.Add(New XAttribute("i", "0"))
         Xe.Add(New XAttribute("n", "未命名"))
         xP.Add(Xe)
-        pp = xP
-        pp.Save(IO.Path.Combine(path, "StoryIndex.manux"))
+        xP.Save(IO.Path.Combine(path, "StoryIndex.manux"))
         '建立StoryIndex.manux文件
 
         xP = New XElement(Namespaces.RecordsIndex_Namespace.GetName("RecordsIndex"))
@@ -547,15 +544,13 @@ Public Class Project
         Xe.Add(New XAttribute("i", "0"))
         Xe.Add(New XAttribute("n", Name & "默认"))
         xP.Add(Xe)
-        pp = xP
-        pp.Save(IO.Path.Combine(path, "RecordsIndex.manux"))
+        xP.Save(IO.Path.Combine(path, "RecordsIndex.manux"))
         'RecordsIndex.manux
 
         xP = New XElement(Namespaces.Notes_Namespace.GetName("NotesIndex"))
         xP.Add(New XAttribute("maxid", "-1"))
         xP.Add(New XAttribute("xmlns", Namespaces.Notes_Namespace.NamespaceName))
-        pp = xP
-        pp.Save(IO.Path.Combine(path, "NotesIndex.manux"))
+        xP.Save(IO.Path.Combine(path, "NotesIndex.manux"))
         'NotesIndex.manux
 
         '建立文件结构
@@ -635,8 +630,7 @@ Public Class Project
         x2.Add(New XElement(Namespaces.Story_Namespace.GetName("Detail"), Detail))
         x2.Add(New XElement(Namespaces.Story_Namespace.GetName("MainLine"), ""))
 
-        x1 = x2
-        x1.Save(IO.Path.Combine(p, "info.manux"))
+        x2.Save(IO.Path.Combine(p, "info.manux"))
 
         x2 = New XElement(Namespaces.Version_Namespace.GetName("version"))
         x2.Add(New XAttribute("xmlns", Namespaces.Version_Namespace.NamespaceName))
@@ -648,8 +642,7 @@ Public Class Project
         x1.Add(New XAttribute("n", "初稿"))
         x1.Add("")
         x2.Add(x1)
-        x1 = x2
-        x1.Save(IO.Path.Combine(p, "manu.manux"))
+        x2.Save(IO.Path.Combine(p, "manu.manux"))
 
         x2 = New XElement(Namespaces.Story_Namespace.GetName("Summ"))
         x2.Add(New XAttribute("xmlns", Namespaces.Story_Namespace.NamespaceName))
@@ -662,15 +655,13 @@ Public Class Project
         x2.Add(New XElement(Namespaces.Story_Namespace.GetName("dislike"), ""))
         x2.Add(New XElement(Namespaces.Story_Namespace.GetName("other"), ""))
 
-        x1 = x2
-        x1.Save(IO.Path.Combine(p, "summ.manux"))
+        x2.Save(IO.Path.Combine(p, "summ.manux"))
         '建立summ文件
 
         x2 = New XElement(Namespaces.Property_Namespace.GetName("Properties"))
         x2.Add(New XAttribute("xmlns", Namespaces.Property_Namespace.NamespaceName))
         x2.Add("")
-        x1 = x2
-        x1.Save(IO.Path.Combine(p, "property.manux"))
+        x2.Save(IO.Path.Combine(p, "property.manux"))
 
 
         IO.Directory.CreateDirectory(IO.Path.Combine(p, "image"))
@@ -833,14 +824,12 @@ Public Class Project
         x2.Add(New XElement(Namespaces.Record_Namespace.GetName("Images"), ""))
         x2.Add(New XElement(Namespaces.Record_Namespace.GetName("Detail"), Detail))
 
-        x1 = x2
-        x1.Save(IO.Path.Combine(p, "info.manux"))
+        x2.Save(IO.Path.Combine(p, "info.manux"))
 
         x2 = New XElement(Namespaces.Property_Namespace.GetName("Properties"))
         x2.Add(New XAttribute("xmlns", Namespaces.Property_Namespace.NamespaceName))
         x2.Add("")
-        x1 = x2
-        x1.Save(IO.Path.Combine(p, "property.manux"))
+        x2.Save(IO.Path.Combine(p, "property.manux"))
 
         IO.Directory.CreateDirectory(IO.Path.Combine(p, "image"))
 
@@ -954,8 +943,7 @@ Public Class Project
     End Property
     Friend ReadOnly Property publishCount As Integer
         Get
-            Dim b = From l As XElement In _PublishXESources.Descendants(Namespaces.Publish_Namespace.GetName("Chapter"))
-            Return b.Count
+            Return _PublishXESources.Descendants(Namespaces.Publish_Namespace.GetName("Chapter")).Count
         End Get
     End Property
     ''' <summary>
@@ -1001,8 +989,7 @@ Public Class Project
     End Property
     Friend ReadOnly Property notesindexCount As Integer
         Get
-            Dim b = From l As XElement In _NotesIndexXESources.Descendants(Namespaces.Notes_Namespace.GetName("N"))
-            Return b.Count
+            Return _NotesIndexXESources.Descendants(Namespaces.Notes_Namespace.GetName("N")).Count
         End Get
     End Property
     ''' <summary>
@@ -1194,8 +1181,7 @@ Public Class Project
 
 #Region "获取NoteList"
     Private Function NoteList_Get() As FileEdiWindow
-        Dim p As New Author.NotesIndexWindow
-        Return p
+        Return New Author.NotesIndexWindow
     End Function
 #End Region
 #Region "获取SandRList"
@@ -1212,8 +1198,7 @@ Public Class Project
         If Not IsNothing(P) Then
             P.Close(SaveState.NoSave)
         End If
-        Dim p1 As New StoryandRecordList
-        Return p1
+        Return New StoryandRecordList
     End Function
 
 
@@ -1229,8 +1214,7 @@ Public Class Project
         If Not IsNothing(P) Then
             P.Close(SaveState.NoSave)
         End If
-        Dim p1 As New RecordAndStoryEditWindow
-        Return p1
+        Return New RecordAndStoryEditWindow
     End Function
 
 #End Region
@@ -1244,14 +1228,12 @@ Public Class Project
         If Not IsNothing(P) Then
             P.Close(SaveState.NoSave)
         End If
-        Dim p1 As New RecordsAndStoryFillWindow
-        Return p1
+        Return New RecordsAndStoryFillWindow
     End Function
 #End Region
 #Region "获取PublishList"
     Private Function PublishList_Get() As FileEdiWindow
-        Dim p As New PublishList
-        Return p
+        Return New PublishList
     End Function
 
 
@@ -1361,13 +1343,11 @@ Public Class Project
     ''' </summary>
     Public Function NotePath(ByVal id As Integer) As String
         If Not HaveOpened Then Return ""
-        Dim p As String = IO.Path.Combine(Directory, "Notes", id & ".manux")
-        Return p
+        Return IO.Path.Combine(Directory, "Notes", id & ".manux")
     End Function
     Public Function PublishPath(ByVal id As Integer) As String
         If Not HaveOpened Then Return ""
-        Dim p As String = IO.Path.Combine(Directory, "Publish", id & ".manux")
-        Return p
+        Return IO.Path.Combine(Directory, "Publish", id & ".manux")
     End Function
 
 End Class
