@@ -27,56 +27,55 @@ Public Class History
         ' Drops the last five characters of the project path to get the folder searched for
         ' Cover.*. A path shorter than five characters throws. When several images match, the last
         ' one listed wins.
-        Dim ImageData As String() = IO.Directory.GetFiles(Microsoft.VisualBasic.Left(ProjectPath, ProjectPath.Length - 5), "Cover.*")
+        Dim coverFiles As String() = IO.Directory.GetFiles(Microsoft.VisualBasic.Left(ProjectPath, ProjectPath.Length - 5), "Cover.*")
         Dim ImagePath As String = ""
-        If ImageData.Count > 0 Then
-            For Each obja As String In ImageData
-                Select Case LCase(IO.Path.GetExtension(obja))
+        If coverFiles.Count > 0 Then
+            For Each file As String In coverFiles
+                Select Case LCase(IO.Path.GetExtension(file))
                     Case ".jpg", ".png", ".bmp"
-                        ImagePath = obja
+                        ImagePath = file
                 End Select
             Next
         End If
         Dim NsHistory As XNamespace = "http://www.author.com/history"
-        Dim date1 As String = Now.ToString("yyyy-MM-dd HH:mm:ss")
-        Dim ele As XElement = New XElement(NsHistory + "H",
+        Dim entry As XElement = New XElement(NsHistory + "H",
             New XElement(NsHistory + "Path", ProjectPath),
             New XElement(NsHistory + "Titel", Titel),
             New XElement(NsHistory + "Author", Author),
             New XElement(NsHistory + "Detail", Detail),
-            New XElement(NsHistory + "Date", date1),
+            New XElement(NsHistory + "Date", Now.ToString("yyyy-MM-dd HH:mm:ss")),
             New XElement(NsHistory + "Cover", ImagePath))
-        Dim ele1 As XElement = cp
+        Dim root As XElement = cp
 
         ' Path comparison is exact and case-sensitive. The jump leaves the loop right after the
         ' first removal, so only one matching entry is removed and enumeration does not continue
         ' over the changed tree.
-        For Each g In ele1.Descendants(XName.Get("Path", "http://www.author.com/history"))
+        For Each g In root.Descendants(XName.Get("Path", "http://www.author.com/history"))
             If g.Value = ProjectPath Then
                 g.Parent.Remove() : GoTo 1
             End If
         Next
 1:
-        ele1.AddFirst(ele)
+        root.AddFirst(entry)
 
         ' Removes one element only, so the list stays at ten entries only if the file held ten or
         ' fewer before.
-        If ele1.Elements.Count > 10 Then ele1.Elements.Last.Remove()
-        ele1.Save(HistoryPath)
-        Return ele1
+        If root.Elements.Count > 10 Then root.Elements.Last.Remove()
+        root.Save(HistoryPath)
+        Return root
 
     End Function
     Public Shared Function RemoveHistory(ByVal ProjectPath As String) As XElement
-        Dim hi As XElement = cp
-        For Each g In hi.Descendants(XName.Get("Path", "http://www.author.com/history"))
+        Dim root As XElement = cp
+        For Each g In root.Descendants(XName.Get("Path", "http://www.author.com/history"))
             If g.Value = ProjectPath Then
                 g.Parent.Remove() : GoTo 1
             End If
         Next
 1:
         ' Saves even when no entry matched.
-        hi.Save(HistoryPath)
-        Return hi
+        root.Save(HistoryPath)
+        Return root
 
     End Function
 End Class

@@ -8,23 +8,23 @@ Public Class RtfSaver
     ''' is escaped, so it shows as text. A Format not handled below gets no paragraph prefix.
     ''' </summary>
     Public Sub AddLine(s As String, Format As RtfFormat)
-        Dim Head As String = ""
+        Dim Line As String = ""
         Select Case Format
             Case RtfFormat.Titel
-                Head = "\pard\sl276\slmult1\qc\lang2052\b\f0\fs60 "
+                Line = "\pard\sl276\slmult1\qc\lang2052\b\f0\fs60 "
             Case RtfFormat.ScendTitel
-                Head = "\pard\sl276\slmult1\qc\lang2052\b\f0\fs44 "
+                Line = "\pard\sl276\slmult1\qc\lang2052\b\f0\fs44 "
             Case RtfFormat.GroupTitel
-                Head = "\pard\sl276\slmult1\b\fs48 "
+                Line = "\pard\sl276\slmult1\b\fs48 "
             Case RtfFormat.Text
-                Head = "\pard\b0\sl276\slmult1\fs24 "
+                Line = "\pard\b0\sl276\slmult1\fs24 "
             Case RtfFormat.CenterTitel
-                Head = "\pard\sl276\slmult1\b\fs32 "
+                Line = "\pard\sl276\slmult1\b\fs32 "
             Case RtfFormat.Bolid
-                Head = "\pard\b0\b\fs24 "
+                Line = "\pard\b0\b\fs24 "
         End Select
-        Head += EscapeText(s) & "\par" & vbCrLf
-        CurrentText += Head
+        Line += EscapeText(s) & "\par" & vbCrLf
+        CurrentText += Line
     End Sub
     ''' <summary>
     ''' Escapes the three characters that RTF reads as markup: "a\b{c}" becomes "a\\b\{c\}".
@@ -36,11 +36,11 @@ Public Class RtfSaver
         Get
             ' The header declares code page 936 and a GB font charset (134), which matches the
             ' GB2312 encoding used in Save.
-            Dim Head As String = "{\rtf1\ansi\ansicpg936\deff0\deflang1033\deflangfe2052{\fonttbl{\f0\fnil\fcharset134 \'cb\'ce\'cc\'e5;}}" & vbCrLf
-            Head &= "{\*\generator Msftedit 5.41.21.2510;}\viewkind4\uc1"
-            Head &= CurrentText
-            Head &= "}"
-            Return Head
+            Dim Rtf As String = "{\rtf1\ansi\ansicpg936\deff0\deflang1033\deflangfe2052{\fonttbl{\f0\fnil\fcharset134 \'cb\'ce\'cc\'e5;}}" & vbCrLf
+            Rtf &= "{\*\generator Msftedit 5.41.21.2510;}\viewkind4\uc1"
+            Rtf &= CurrentText
+            Rtf &= "}"
+            Return Rtf
         End Get
     End Property
     Public Sub Save(path As String)
