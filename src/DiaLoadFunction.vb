@@ -5,13 +5,13 @@ Imports Microsoft.Win32
 ''' Each helper shows its window modally, reads the result, then closes the window.
 ''' </summary>
 Module DialoadFunction
-    ''' <param name="s">提示信息</param>
-    ''' <param name="i">默认选择</param>
-    ''' <param name="c">选项</param>
-    Public Function ComboboxDiaload(ByVal s As String,
-                                   ByVal i As Integer,
-                                   ByVal ParamArray c As String()) As Integer
-        Dim win = New MyComboboxDiaload(s, i, c)
+    ''' <param name="prompt">提示信息</param>
+    ''' <param name="defaultIndex">默认选择</param>
+    ''' <param name="options">选项</param>
+    Public Function ComboboxDiaload(ByVal prompt As String,
+                                   ByVal defaultIndex As Integer,
+                                   ByVal ParamArray options As String()) As Integer
+        Dim win = New MyComboboxDiaload(prompt, defaultIndex, options)
         Dim result As Integer
         ' A cancelled or closed dialog gives -1, otherwise the chosen index.
         If win.ShowDialog = True Then
@@ -22,8 +22,8 @@ Module DialoadFunction
         win.Close()
         Return result
     End Function
-    Public Function MsgBox(ByVal s As String, Optional showcancel As Boolean = False, Optional Yesno As Boolean = False) As Boolean
-        Dim win = New MyMessageBox(s, showcancel, Yesno)
+    Public Function MsgBox(ByVal prompt As String, Optional showcancel As Boolean = False, Optional Yesno As Boolean = False) As Boolean
+        Dim win = New MyMessageBox(prompt, showcancel, Yesno)
         Dim result As Boolean = win.ShowDialog
         win.Close()
         Return result
@@ -37,18 +37,18 @@ Module DialoadFunction
         Return result
     End Function
 
-    Public Function InputBox(ByVal s As String, Optional ByVal d As String = "", Optional ByVal MaxLenth As Integer = 100) As String
-        Dim win = New MyInputBox(s, d, MaxLenth)
+    Public Function InputBox(ByVal prompt As String, Optional ByVal defaultText As String = "", Optional ByVal MaxLenth As Integer = 100) As String
+        Dim win = New MyInputBox(prompt, defaultText, MaxLenth)
         Dim result As Boolean? = win.ShowDialog
-        Dim r As String
+        Dim text As String
         ' A cancelled dialog returns an empty string, the same as confirming an empty input.
         If result Then
-            r = win.InputText
+            text = win.InputText
         Else
-            r = ""
+            text = ""
         End If
         win.Close()
-        Return r
+        Return text
     End Function
     Friend Function GetRtfSavePath() As String
         Dim dialog As New SaveFileDialog
