@@ -1,5 +1,7 @@
 ''' <summary>
 ''' 文本记法
+''' Values are explicit and not in declaration order, so each format is identified by its
+''' number, not its position.
 ''' </summary>
 Public Enum RtfFormat
     ''' <summary>
@@ -10,10 +12,6 @@ Public Enum RtfFormat
     ''' 卷标题
     ''' </summary>
     ScendTitel = 2
-    ''' <summary>
-    ''' Values are explicit and not in declaration order, so each format is identified by its
-    ''' number, not its position.
-    ''' </summary>
     CenterTitel = 4
     ''' <summary>
     ''' 正文
