@@ -12,7 +12,7 @@ Public Class History
     ''' Reloads the file on every access. If the file is missing or unreadable, an empty root is
     ''' returned; it is written only by AddHistory or RemoveHistory.
     ''' </summary>
-    Public Shared ReadOnly Property cp() As XElement
+    Public Shared ReadOnly Property Root() As XElement
         Get
             Dim ele As XElement
             Try
@@ -45,37 +45,37 @@ Public Class History
             New XElement(NsHistory + "Detail", Detail),
             New XElement(NsHistory + "Date", Now.ToString("yyyy-MM-dd HH:mm:ss")),
             New XElement(NsHistory + "Cover", ImagePath))
-        Dim root As XElement = cp
+        Dim historyRoot As XElement = Root
 
         ' Path comparison is exact and case-sensitive. The jump leaves the loop right after the
         ' first removal, so only one matching entry is removed and enumeration does not continue
         ' over the changed tree.
-        For Each g In root.Descendants(XName.Get("Path", "http://www.author.com/history"))
+        For Each g In historyRoot.Descendants(XName.Get("Path", "http://www.author.com/history"))
             If g.Value = ProjectPath Then
                 g.Parent.Remove() : GoTo 1
             End If
         Next
 1:
-        root.AddFirst(entry)
+        historyRoot.AddFirst(entry)
 
         ' Removes one element only, so the list stays at ten entries only if the file held ten or
         ' fewer before.
-        If root.Elements.Count > 10 Then root.Elements.Last.Remove()
-        root.Save(HistoryPath)
-        Return root
+        If historyRoot.Elements.Count > 10 Then historyRoot.Elements.Last.Remove()
+        historyRoot.Save(HistoryPath)
+        Return historyRoot
 
     End Function
     Public Shared Function RemoveHistory(ByVal ProjectPath As String) As XElement
-        Dim root As XElement = cp
-        For Each g In root.Descendants(XName.Get("Path", "http://www.author.com/history"))
+        Dim historyRoot As XElement = Root
+        For Each g In historyRoot.Descendants(XName.Get("Path", "http://www.author.com/history"))
             If g.Value = ProjectPath Then
                 g.Parent.Remove() : GoTo 1
             End If
         Next
 1:
         ' Saves even when no entry matched.
-        root.Save(HistoryPath)
-        Return root
+        historyRoot.Save(HistoryPath)
+        Return historyRoot
 
     End Function
 End Class

@@ -51,7 +51,7 @@ Partial Public Class MainWindow
             ' ShowNovel switches views without animation.
             WhenProjectOpen()
         Else
-            Me.HistoryListBox.DataContext = History.cp
+            Me.HistoryListBox.DataContext = History.Root
         End If
         My.Application.SetFont(Me)
     End Sub
@@ -76,7 +76,7 @@ Partial Public Class MainWindow
     Friend Sub WhenProjectClose()
         Me.ShowNovel = False
         Me.ProjectBorder.DataContext = Nothing
-        Me.HistoryListBox.DataContext = History.cp
+        Me.HistoryListBox.DataContext = History.Root
         Me.SettingButton1.Visibility = Windows.Visibility.Visible
         Me.ExitButton1.Visibility = Windows.Visibility.Visible
         Me.Title = "Author - 您最好的写作伙伴"
@@ -294,7 +294,7 @@ Partial Public Class MainWindow
                 ProjectBorder.BeginAnimation(UIElement.VisibilityProperty, Visibility)
                 ' Rebind the history and re-enable the list that HistoryButton_Click_2 left
                 ' disabled after a successful open.
-                Me.HistoryListBox.DataContext = History.cp
+                Me.HistoryListBox.DataContext = History.Root
                 Me.HistoryListBox.IsEnabled = True
             End If
         End Set
