@@ -320,18 +320,18 @@ Partial Public Class MainWindow
         My.Application.Project.CloseProject(SaveState.AskUser)
     End Sub
 
-    Private Function GetImage(ByVal path As String) As ImageSource
-        Dim bitmap As New Imaging.BitmapImage
-        bitmap.BeginInit()
-        ' path must be an absolute path or URI; a relative or empty one makes the Uri constructor
+    Private Function GetImage(ByVal t As String) As ImageSource
+        Dim b As New Imaging.BitmapImage
+        b.BeginInit()
+        ' t must be an absolute path or URI; a relative or empty one makes the Uri constructor
         ' throw.
-        bitmap.UriSource = New Uri(path)
+        b.UriSource = New Uri(t)
         ' OnLoad reads the whole file during EndInit, so the cover file is not held open.
         ' IgnoreImageCache makes a replaced cover at the same path load again.
-        bitmap.CacheOption = Imaging.BitmapCacheOption.OnLoad
-        bitmap.CreateOptions = Imaging.BitmapCreateOptions.IgnoreImageCache
-        bitmap.EndInit()
-        Return bitmap
+        b.CacheOption = Imaging.BitmapCacheOption.OnLoad
+        b.CreateOptions = Imaging.BitmapCreateOptions.IgnoreImageCache
+        b.EndInit()
+        Return b
     End Function
 
     Private Sub Button_Click_7(sender As Object, e As RoutedEventArgs)

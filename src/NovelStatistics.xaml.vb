@@ -146,18 +146,18 @@ Public Class NovelStatistics
             ' instead.
             Me.Dispatcher.Invoke(
                 Sub()
-                    Dim result As NovelStatisticsBackgroundWorkerargs = e.Result
-                    RecordsCountText.Text = result.RecordsCount
-                    StoriesCountText.Text = result.StoriesCount
-                    BranchStoriesCountText.Text = result.BranchStoriesCount
-                    ManuTextCount.Text = result.ManuTextCount
-                    VolumeCountText.Text = result.VolumeCount
-                    ChapterCountText.Text = result.ChapterCount
-                    ChapterTextCountText.Text = result.ChapterTextCount
-                    PublishChapterCount.Text = result.PublishChapterCount
-                    PublishCount.Text = result.PublishCount
-                    UnpublishChapterCount.Text = result.UnpublishChapterCount
-                    UnpublishCount.Text = result.UnpublishCount
+                    Dim re As NovelStatisticsBackgroundWorkerargs = e.Result
+                    RecordsCountText.Text = re.RecordsCount
+                    StoriesCountText.Text = re.StoriesCount
+                    BranchStoriesCountText.Text = re.BranchStoriesCount
+                    ManuTextCount.Text = re.ManuTextCount
+                    VolumeCountText.Text = re.VolumeCount
+                    ChapterCountText.Text = re.ChapterCount
+                    ChapterTextCountText.Text = re.ChapterTextCount
+                    PublishChapterCount.Text = re.PublishChapterCount
+                    PublishCount.Text = re.PublishCount
+                    UnpublishChapterCount.Text = re.UnpublishChapterCount
+                    UnpublishCount.Text = re.UnpublishCount
                     ' The disabled button marks that no count is running.
                     LoadingButton1.IsEnabled = False
                 End Sub)

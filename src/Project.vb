@@ -49,19 +49,19 @@ Public Class Project
         If Not LCase(IO.Path.GetExtension(path)) = ".manu" Then
             Return OpenState.NotNeedFileEx            '非项目文件
         End If
-        Dim projectDir As String = Left(path, path.Length - 5)
+        Dim pp As String = Left(path, path.Length - 5)
 
-        If Not (File.Exists(path) AndAlso IO.Directory.Exists(projectDir)) Then
+        If Not (File.Exists(path) AndAlso IO.Directory.Exists(pp)) Then
             Return OpenState.NotExistFilePathOrDir        '如果项目文件或项目文件目录 不存在
         End If
 
         '检查是否符合项目要求
-        If Not ISProjectPath(projectDir) Then
+        If Not ISProjectPath(pp) Then
             Return OpenState.NotProjectPath        '不是项目文件夹
         End If
         ' While this instance holds the project, _Lock also makes this check fail. Opening the
         ' same project again therefore returns IsLock, not HaveOpenAnProject.
-        If ISLockProject(IO.Path.Combine(projectDir, "History.dat")) Then
+        If ISLockProject(IO.Path.Combine(pp, "History.dat")) Then
             Return OpenState.IsLock        '项目被锁定
         End If
         Dim xe As XElement
@@ -86,13 +86,13 @@ Public Class Project
         Try
             ' The stream stays open in _Lock until CloseProject disposes it. FileShare.None makes
             ' ISLockProject in any other process fail on this file.
-            _Lock = File.Open(IO.Path.Combine(projectDir, "History.dat"), FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.None)
+            _Lock = File.Open(IO.Path.Combine(pp, "History.dat"), FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.None)
         Catch ex As Exception
             Return OpenState.OpenFalse        '此文件被占用，无法锁定
         End Try
 
         _FilePath = path
-        _Directory = projectDir
+        _Directory = pp
         XESources = xe
         ' The four index files load all or nothing. If any one fails, all four and XESources are
         ' cleared.
@@ -217,10 +217,10 @@ Public Class Project
         ' The id must be 1 to 10 and maps to F1 to F10, for example 3 gives "F3". A missing
         ' QuickInput element or a closed project throws inside the Try and gives False.
         If Not (id >= 1 And id <= 10) Then Return False
-        Dim keyName As String = "F" & id
+        Dim k As String = "F" & id
         Dim xe As XElement
         Try
-            xe = XESources.Elements(Namespaces.Project_Namespace.GetName("QuickInput")).First.Element(Namespaces.Project_Namespace.GetName(keyName))
+            xe = XESources.Elements(Namespaces.Project_Namespace.GetName("QuickInput")).First.Element(Namespaces.Project_Namespace.GetName(k))
         Catch ex As Exception
             Return False           '未知错误
         End Try
@@ -238,10 +238,10 @@ Public Class Project
 ''' </summary>
     Function InstrQuickInput(id As Byte, textbox As Controls.TextBox) As Boolean
         If Not (id >= 1 And id <= 10) Then Return False
-        Dim keyName As String = "F" & id
+        Dim k As String = "F" & id
         Dim xe As XElement
         Try
-            xe = XESources.Elements(Namespaces.Project_Namespace.GetName("QuickInput")).First.Element(Namespaces.Project_Namespace.GetName(keyName))
+            xe = XESources.Elements(Namespaces.Project_Namespace.GetName("QuickInput")).First.Element(Namespaces.Project_Namespace.GetName(k))
         Catch ex As Exception
             Return False           '未知错误
         End Try
@@ -267,10 +267,10 @@ Public Class Project
     ''' failure, so "" does not tell an empty value from a missing one.
     ''' </summary>
     Friend Function GetInputKey(key As Byte) As String
-        Dim keyName As String = "F" & key
+        Dim s As String = "F" & key
         Dim xe As XElement
         Try
-            xe = XESources.Elements(Namespaces.Project_Namespace.GetName("QuickInput")).First.Element(Namespaces.Project_Namespace.GetName(keyName))
+            xe = XESources.Elements(Namespaces.Project_Namespace.GetName("QuickInput")).First.Element(Namespaces.Project_Namespace.GetName(s))
         Catch ex As Exception
             Return ""           '未知错误
         End Try
@@ -334,9 +334,9 @@ Public Class Project
             Return XESources.Elements(Namespaces.Project_Namespace.GetName("VolumeChapter")).First.Value
         End Get
         Set(value As Boolean)
-            Dim oldValue As Boolean = VolumeChapter
+            Dim f As Boolean = VolumeChapter
             XESources.Elements(Namespaces.Project_Namespace.GetName("VolumeChapter")).First.SetValue(value)
-            If oldValue <> value AndAlso AutoChapter Then
+            If f <> value AndAlso AutoChapter Then
                 Me.ReChapterByOption()
             End If
         End Set
@@ -351,9 +351,9 @@ Public Class Project
             Return XESources.Elements(Namespaces.Project_Namespace.GetName("AutoChapter")).First.Value
         End Get
         Set(value As Boolean)
-            Dim oldValue As Boolean = AutoChapter
+            Dim f As Boolean = AutoChapter
             XESources.Elements(Namespaces.Project_Namespace.GetName("AutoChapter")).First.SetValue(value)
-            If Not oldValue AndAlso value Then
+            If Not f AndAlso value Then
                 Me.ReChapterByOption()
             End If
         End Set
@@ -587,15 +587,15 @@ Public Class Project
     End Property
     '添加一个新的Story
     Friend Function CreatNewStory(ByVal Titel As String, ByVal g As Integer, Optional instr As Integer = -1, Optional Detail As String = "") As Integer
-        Dim group As XElement
+        Dim xee As XElement
         Try
             ' Only top-level groups are searched. An unknown g makes First throw, and the
             ' exception is wrapped.
-            group = _StoryIndexXESources.Elements(Namespaces.StoryIndex_Namespace.GetName("g")).Where( _
+            xee = _StoryIndexXESources.Elements(Namespaces.StoryIndex_Namespace.GetName("g")).Where( _
                                                 Function(x)
                                                     Return CInt(x.@i) = g
                                                 End Function).First
-            Return CreatNewStory(Titel, group, instr, Detail)
+            Return CreatNewStory(Titel, xee, instr, Detail)
         Catch ex As Exception
             Throw New Exception(" 啊呀，我好像做错了神马……", ex)
         End Try
@@ -789,14 +789,14 @@ Public Class Project
     End Property
     '添加一个新的Records
     Friend Function CreatNewRecord(ByVal Titel As String, ByVal i As Integer, Optional instr As Integer = -1, Optional Detail As String = "") As Integer
-        Dim group As XElement
+        Dim xee As XElement
         Try
             ' Record groups can nest, so all descendants are searched for group i.
-            group = _RecordsIndexXESources.Descendants(Namespaces.RecordsIndex_Namespace.GetName("i")).Where( _
+            xee = _RecordsIndexXESources.Descendants(Namespaces.RecordsIndex_Namespace.GetName("i")).Where( _
                                                 Function(x)
                                                     Return CInt(x.@i) = i
                                                 End Function).First
-            Return CreatNewRecord(Titel, group, instr, Detail)
+            Return CreatNewRecord(Titel, xee, instr, Detail)
         Catch ex As Exception
             Throw New Exception(" 啊呀，我好像做错了神马……", ex)
         End Try
@@ -998,28 +998,28 @@ Public Class Project
     Friend Function CreacNewNote() As FileEdiWindow
         Dim num As Integer = CInt(Me.NotesIndexXESources.@maxid) + 1
         Me.NotesIndexXESources.@maxid = num
-        Dim newNote As XElement
-        Dim notes As IEnumerator(Of XElement) = Me.NotesIndexXESources.Elements().GetEnumerator
-        Dim note As XElement
+        Dim x As XElement
+        Dim P As IEnumerator(Of XElement) = Me.NotesIndexXESources.Elements().GetEnumerator
+        Dim y As XElement
         ' The new note goes after the pinned notes. Example: with children Top, Top, normal, it
         ' becomes the third child, before the normal note. If every note is Top, it goes after the
         ' last one.
-        If notes.MoveNext Then
-            note = notes.Current
-            Do While CBool(note.@Top)
-                If Not notes.MoveNext Then Exit Do
-                note = notes.Current
+        If P.MoveNext Then
+            y = P.Current
+            Do While CBool(y.@Top)
+                If Not P.MoveNext Then Exit Do
+                y = P.Current
             Loop
-            newNote = New XElement(Namespaces.Notes_Namespace.GetName("N"), New XAttribute("ID", num), New XAttribute("Top", False), New XAttribute("Cd", Now.ToString("yyyy年MM月dd日HH时mm分")), New XAttribute("Ld", Now.ToString("yyyy-MM-dd HH:mm:ss")), "一条新的笔记")
-            If Not CBool(note.@Top) Then
-                note.AddBeforeSelf(newNote)
+            x = New XElement(Namespaces.Notes_Namespace.GetName("N"), New XAttribute("ID", num), New XAttribute("Top", False), New XAttribute("Cd", Now.ToString("yyyy年MM月dd日HH时mm分")), New XAttribute("Ld", Now.ToString("yyyy-MM-dd HH:mm:ss")), "一条新的笔记")
+            If Not CBool(y.@Top) Then
+                y.AddBeforeSelf(x)
             Else
-                note.AddAfterSelf(newNote)
+                y.AddAfterSelf(x)
             End If
 
         Else
-            newNote = New XElement(Namespaces.Notes_Namespace.GetName("N"), New XAttribute("ID", num), New XAttribute("Top", False), New XAttribute("Cd", Now.ToString("yyyy年MM月dd日HH时mm分")), New XAttribute("Ld", Now.ToString("yyyy-MM-dd HH:mm:ss")), "一条新的笔记")
-            Me.NotesIndexXESources.Add(newNote)
+            x = New XElement(Namespaces.Notes_Namespace.GetName("N"), New XAttribute("ID", num), New XAttribute("Top", False), New XAttribute("Cd", Now.ToString("yyyy年MM月dd日HH时mm分")), New XAttribute("Ld", Now.ToString("yyyy-MM-dd HH:mm:ss")), "一条新的笔记")
+            Me.NotesIndexXESources.Add(x)
         End If
         ' The window key is "FN" plus the id, for example "FN3".
         Return OpenEditWindow("FN" & num)
@@ -1035,12 +1035,12 @@ Public Class Project
     Friend ReadOnly Property HaveSaved As Boolean
         Get
             '所有的都必须是已保存的
-            Dim allSaved As Boolean
-            allSaved = _havesave
+            Dim f As Boolean
+            f = _havesave
             For Each p As FileEdiWindow In _EditPageCollection.Values
-                allSaved = p.HasSaved And allSaved
+                f = p.HasSaved And f
             Next
-            Return allSaved
+            Return f
         End Get
     End Property
     ''' <summary>
@@ -1089,13 +1089,13 @@ Public Class Project
         For Each p As FileEdiWindow In _EditPageCollection.Values
             windows.Add(p)
         Next
-        Dim closeState As SaveState = s
+        Dim ss As SaveState = s
         If s = SaveState.AskUser Then
             Select Case DialoadFunction.AskSave("所有文件")
                 Case AskSaveResault.Save
-                    closeState = SaveState.Save
+                    ss = SaveState.Save
                 Case AskSaveResault.NoSave
-                    closeState = SaveState.NoSave
+                    ss = SaveState.NoSave
                 Case AskSaveResault.Cancel
 
                     cencel = True
@@ -1103,7 +1103,7 @@ Public Class Project
             End Select
         End If
         For Each p As FileEdiWindow In windows
-            p.Close(closeState)
+            p.Close(ss)
         Next
     End Sub
     '获取所有已打开的FileEdiWindow

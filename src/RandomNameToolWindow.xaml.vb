@@ -77,55 +77,55 @@ Public Class RandomNameToolWindow
         CountUpDown.MinValue = 1
         ' The path indexes Elements by namespace-qualified name, so the XML child elements must
         ' use this namespace or the binding finds nothing.
-        Dim countBinding As New Data.Binding("Elements[{http://www.Author.com/randomnamed}Count]/Value")
-        countBinding.Mode = Data.BindingMode.TwoWay
-        CountUpDown.SetBinding(NumericUpDown.ValueProperty, countBinding)
+        Dim s As New Data.Binding("Elements[{http://www.Author.com/randomnamed}Count]/Value")
+        s.Mode = Data.BindingMode.TwoWay
+        CountUpDown.SetBinding(NumericUpDown.ValueProperty, s)
 
         RepValUpDown.MaxValue = 50
         RepValUpDown.MinValue = 1
-        Dim repValBinding As New Data.Binding("Elements[{http://www.Author.com/randomnamed}RepVal]/Value")
-        repValBinding.Mode = Data.BindingMode.TwoWay
-        RepValUpDown.SetBinding(NumericUpDown.ValueProperty, repValBinding)
+        Dim p As New Data.Binding("Elements[{http://www.Author.com/randomnamed}RepVal]/Value")
+        p.Mode = Data.BindingMode.TwoWay
+        RepValUpDown.SetBinding(NumericUpDown.ValueProperty, p)
 
         MaxLengthUpDown.MaxValue = 5
-        Dim minLengthLimitBinding As New Data.Binding("Value")
-        minLengthLimitBinding.ElementName = "MinLengthUpDown"
-        minLengthLimitBinding.Mode = Data.BindingMode.OneWay
+        Dim a As New Data.Binding("Value")
+        a.ElementName = "MinLengthUpDown"
+        a.Mode = Data.BindingMode.OneWay
         ' The lower limit of MaxLengthUpDown follows MinLengthUpDown's value, and the upper limit of
         ' MinLengthUpDown follows MaxLengthUpDown's value, so the minimum cannot pass the maximum
         ' within 1 to 5.
-        MaxLengthUpDown.SetBinding(NumericUpDown.MinValueProperty, minLengthLimitBinding)
-        Dim maxLengthBinding As New Data.Binding("Elements[{http://www.Author.com/randomnamed}MaxV]/Value")
-        maxLengthBinding.Mode = Data.BindingMode.TwoWay
-        MaxLengthUpDown.SetBinding(NumericUpDown.ValueProperty, maxLengthBinding)
+        MaxLengthUpDown.SetBinding(NumericUpDown.MinValueProperty, a)
+        Dim b As New Data.Binding("Elements[{http://www.Author.com/randomnamed}MaxV]/Value")
+        b.Mode = Data.BindingMode.TwoWay
+        MaxLengthUpDown.SetBinding(NumericUpDown.ValueProperty, b)
 
         MinLengthUpDown.MinValue = 1
-        Dim maxLengthLimitBinding As New Data.Binding("Value")
-        maxLengthLimitBinding.ElementName = "MaxLengthUpDown"
-        maxLengthLimitBinding.Mode = Data.BindingMode.OneWay
-        MinLengthUpDown.SetBinding(NumericUpDown.MaxValueProperty, maxLengthLimitBinding)
-        Dim minLengthBinding As New Data.Binding("Elements[{http://www.Author.com/randomnamed}MinV]/Value")
-        minLengthBinding.Mode = Data.BindingMode.TwoWay
-        MinLengthUpDown.SetBinding(NumericUpDown.ValueProperty, minLengthBinding)
+        Dim c As New Data.Binding("Value")
+        c.ElementName = "MaxLengthUpDown"
+        c.Mode = Data.BindingMode.OneWay
+        MinLengthUpDown.SetBinding(NumericUpDown.MaxValueProperty, c)
+        Dim d As New Data.Binding("Elements[{http://www.Author.com/randomnamed}MinV]/Value")
+        d.Mode = Data.BindingMode.TwoWay
+        MinLengthUpDown.SetBinding(NumericUpDown.ValueProperty, d)
 
         FixedLengthUpDown.MaxValue = 5
         FixedLengthUpDown.MinValue = 1
-        Dim fixedLengthBinding As New Data.Binding("Elements[{http://www.Author.com/randomnamed}Val]/Value")
-        fixedLengthBinding.Mode = Data.BindingMode.TwoWay
-        FixedLengthUpDown.SetBinding(NumericUpDown.ValueProperty, fixedLengthBinding)
+        Dim v As New Data.Binding("Elements[{http://www.Author.com/randomnamed}Val]/Value")
+        v.Mode = Data.BindingMode.TwoWay
+        FixedLengthUpDown.SetBinding(NumericUpDown.ValueProperty, v)
 
         SelectCharAtUpDown.MaxValue = 5
         SelectCharAtUpDown.MinValue = 1
-        Dim selectCharAtBinding As New Data.Binding("Elements[{http://www.Author.com/randomnamed}Select_Char_AtValue]/Value")
-        selectCharAtBinding.Mode = Data.BindingMode.TwoWay
-        SelectCharAtUpDown.SetBinding(NumericUpDown.ValueProperty, selectCharAtBinding)
+        Dim f As New Data.Binding("Elements[{http://www.Author.com/randomnamed}Select_Char_AtValue]/Value")
+        f.Mode = Data.BindingMode.TwoWay
+        SelectCharAtUpDown.SetBinding(NumericUpDown.ValueProperty, f)
 
         ' Each option control binds to the element of its own name.
         For Each o As Primitives.ToggleButton In {ChinessButton, EnglishButton_1, CheckSexy_1, CheckSexy_2, CheckSexy_3, checkbox_UsePopu, checkBox_RadomReplace,
                                                  Checkbox_ToTraditionalChiness, Checkbox_SetMaxValueOrMinValue, Q_Length, O_Length, checkBox, radioButton}
-            Dim optionBinding As New Data.Binding("Elements[{http://www.Author.com/randomnamed}" & o.Name & "]/Value")
-            optionBinding.Mode = Data.BindingMode.TwoWay
-            o.SetBinding(Primitives.ToggleButton.IsCheckedProperty, optionBinding)
+            Dim t As New Data.Binding("Elements[{http://www.Author.com/randomnamed}" & o.Name & "]/Value")
+            t.Mode = Data.BindingMode.TwoWay
+            o.SetBinding(Primitives.ToggleButton.IsCheckedProperty, t)
         Next
     End Sub
 

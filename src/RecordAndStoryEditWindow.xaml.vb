@@ -581,9 +581,9 @@ Public Class RecordAndStoryEditWindow
         ' At the depth limit the new folder goes into the parent currently shown, so depth never
         ' exceeds 5.
         If cLevel >= 5 Then cCurrentItem = RecordIndexSelector.CurrentParentItem
-        Dim cNewTitle As String = InputBox("请输入新目录的标题：", "", 25)
-        If cNewTitle = "" Then Exit Sub
-        My.Application.Project.AddNewRecordIndexGroupe(cNewTitle, cCurrentItem)
+        Dim cNewItem As String = InputBox("请输入新目录的标题：", "", 25)
+        If cNewItem = "" Then Exit Sub
+        My.Application.Project.AddNewRecordIndexGroupe(cNewItem, cCurrentItem)
         ' The selector only navigates into the chosen folder when that folder actually received
         ' the child.
         If cLevel < 5 Then
@@ -623,9 +623,9 @@ Public Class RecordAndStoryEditWindow
     End Sub
 
     Private Sub Button_Click_12(sender As Object, e As RoutedEventArgs)
-        Dim cNewTitle As String = InputBox("请输入新档案的标题：", "", 25)
-        If cNewTitle = "" Then Exit Sub
-        My.Application.Project.CreatNewRecord(cNewTitle, RecordIndexSelector.SelectedItem, -1, "")
+        Dim cNewItem As String = InputBox("请输入新档案的标题：", "", 25)
+        If cNewItem = "" Then Exit Sub
+        My.Application.Project.CreatNewRecord(cNewItem, RecordIndexSelector.SelectedItem, -1, "")
         ' The bound list is re-read so the new record appears in it.
         Me.RecordItemListBox.GetBindingExpression(ItemsControl.ItemsSourceProperty).UpdateTarget()
     End Sub
@@ -651,9 +651,9 @@ Public Class RecordAndStoryEditWindow
     End Sub
 
     Private Sub Button_Click_14(sender As Object, e As RoutedEventArgs)
-        Dim cNewTitle As String = InputBox("请输入新卷的标题：", "", 25)
-        If cNewTitle = "" Then Exit Sub
-        My.Application.Project.AddNewStoryIndexGroupe(cNewTitle)
+        Dim cNewItem As String = InputBox("请输入新卷的标题：", "", 25)
+        If cNewItem = "" Then Exit Sub
+        My.Application.Project.AddNewStoryIndexGroupe(cNewItem)
         ' Selects the last volume in the list.
         StoryGroupeListBox.SelectedIndex = StoryGroupeListBox.Items.Count - 1
     End Sub
@@ -722,9 +722,9 @@ Public Class RecordAndStoryEditWindow
     Private Sub Button_Click_19(sender As Object, e As RoutedEventArgs)
         Dim cVolume As XElement = StoryGroupeListBox.SelectedItem
         If Not IsNothing(cVolume) Then
-            Dim cNewTitle As String = InputBox("请输入新故事的标题：", "", 25)
-            If cNewTitle = "" Then Exit Sub
-            My.Application.Project.CreatNewStory(cNewTitle, cVolume.@i.ToString, -1, "")
+            Dim cNewItem As String = InputBox("请输入新故事的标题：", "", 25)
+            If cNewItem = "" Then Exit Sub
+            My.Application.Project.CreatNewStory(cNewItem, cVolume.@i.ToString, -1, "")
         End If
     End Sub
 

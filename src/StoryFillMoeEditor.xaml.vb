@@ -12,37 +12,37 @@ Public Class StoryFillMoeEditor
             ' visible at 0.1 s and fades in from 0.1 s to 0.3 s. The animations hold their end
             ' values, which override the Collapsed set in XAML.
             If AddIndexState = True Then
-                Dim FadeInAnim As New DoubleAnimation(0, 1, New Duration(TimeSpan.FromSeconds(0.2)))
-                FadeInAnim.BeginTime = TimeSpan.FromSeconds(0.1)
-                Dim FadeOutAnim As New DoubleAnimation(1, 0, New Duration(TimeSpan.FromSeconds(0.2)))
+                Dim ShowButtonAniX As New DoubleAnimation(0, 1, New Duration(TimeSpan.FromSeconds(0.2)))
+                ShowButtonAniX.BeginTime = TimeSpan.FromSeconds(0.1)
+                Dim HideButtonAniX As New DoubleAnimation(1, 0, New Duration(TimeSpan.FromSeconds(0.2)))
 
-                Dim ShowAnim As New ObjectAnimationUsingKeyFrames()
-                ShowAnim.KeyFrames.Add(New DiscreteObjectKeyFrame(Visibility.Visible, KeyTime.FromTimeSpan(TimeSpan.FromSeconds(0.1))))
+                Dim ShowButtonAniY As New ObjectAnimationUsingKeyFrames()
+                ShowButtonAniY.KeyFrames.Add(New DiscreteObjectKeyFrame(Visibility.Visible, KeyTime.FromTimeSpan(TimeSpan.FromSeconds(0.1))))
 
-                Dim CollapseAnim As New ObjectAnimationUsingKeyFrames()
-                CollapseAnim.KeyFrames.Add(New DiscreteObjectKeyFrame(Visibility.Collapsed, KeyTime.FromTimeSpan(TimeSpan.FromSeconds(0.2))))
+                Dim HideButtonAniY As New ObjectAnimationUsingKeyFrames()
+                HideButtonAniY.KeyFrames.Add(New DiscreteObjectKeyFrame(Visibility.Collapsed, KeyTime.FromTimeSpan(TimeSpan.FromSeconds(0.2))))
 
-                AddIndexButton.BeginAnimation(UIElement.OpacityProperty, FadeOutAnim)
-                AddIndexButton.BeginAnimation(UIElement.VisibilityProperty, CollapseAnim)
+                AddIndexButton.BeginAnimation(UIElement.OpacityProperty, HideButtonAniX)
+                AddIndexButton.BeginAnimation(UIElement.VisibilityProperty, HideButtonAniY)
 
-                AddIndexBorder.BeginAnimation(UIElement.OpacityProperty, FadeInAnim)
-                AddIndexBorder.BeginAnimation(UIElement.VisibilityProperty, ShowAnim)
+                AddIndexBorder.BeginAnimation(UIElement.OpacityProperty, ShowButtonAniX)
+                AddIndexBorder.BeginAnimation(UIElement.VisibilityProperty, ShowButtonAniY)
             Else
-                Dim FadeInAnim As New DoubleAnimation(0, 1, New Duration(TimeSpan.FromSeconds(0.2)))
-                FadeInAnim.BeginTime = TimeSpan.FromSeconds(0.1)
-                Dim FadeOutAnim As New DoubleAnimation(1, 0, New Duration(TimeSpan.FromSeconds(0.2)))
+                Dim ShowButtonAniX As New DoubleAnimation(0, 1, New Duration(TimeSpan.FromSeconds(0.2)))
+                ShowButtonAniX.BeginTime = TimeSpan.FromSeconds(0.1)
+                Dim HideButtonAniX As New DoubleAnimation(1, 0, New Duration(TimeSpan.FromSeconds(0.2)))
 
-                Dim ShowAnim As New ObjectAnimationUsingKeyFrames()
-                ShowAnim.KeyFrames.Add(New DiscreteObjectKeyFrame(Visibility.Visible, KeyTime.FromTimeSpan(TimeSpan.FromSeconds(0.1))))
+                Dim ShowButtonAniY As New ObjectAnimationUsingKeyFrames()
+                ShowButtonAniY.KeyFrames.Add(New DiscreteObjectKeyFrame(Visibility.Visible, KeyTime.FromTimeSpan(TimeSpan.FromSeconds(0.1))))
 
-                Dim CollapseAnim As New ObjectAnimationUsingKeyFrames()
-                CollapseAnim.KeyFrames.Add(New DiscreteObjectKeyFrame(Visibility.Collapsed, KeyTime.FromTimeSpan(TimeSpan.FromSeconds(0.2))))
+                Dim HideButtonAniY As New ObjectAnimationUsingKeyFrames()
+                HideButtonAniY.KeyFrames.Add(New DiscreteObjectKeyFrame(Visibility.Collapsed, KeyTime.FromTimeSpan(TimeSpan.FromSeconds(0.2))))
 
-                AddIndexButton.BeginAnimation(UIElement.OpacityProperty, FadeInAnim)
-                AddIndexButton.BeginAnimation(UIElement.VisibilityProperty, ShowAnim)
+                AddIndexButton.BeginAnimation(UIElement.OpacityProperty, ShowButtonAniX)
+                AddIndexButton.BeginAnimation(UIElement.VisibilityProperty, ShowButtonAniY)
 
-                AddIndexBorder.BeginAnimation(UIElement.OpacityProperty, FadeOutAnim)
-                AddIndexBorder.BeginAnimation(UIElement.VisibilityProperty, CollapseAnim)
+                AddIndexBorder.BeginAnimation(UIElement.OpacityProperty, HideButtonAniX)
+                AddIndexBorder.BeginAnimation(UIElement.VisibilityProperty, HideButtonAniY)
 
             End If
         End Set
@@ -161,13 +161,13 @@ Public Class StoryFillMoeEditor
         ' slots 1 to 10. Both text boxes share this handler, so the slot is read from or written
         ' to whichever box raised the event.
         If pressedKey >= Input.Key.F1 And pressedKey <= Input.Key.F10 Then
-            Dim box As TextBox = sender
+            Dim k As TextBox = sender
             ' Ctrl still held at key-up stores the selected text in the slot; a plain F-key
             ' inserts the stored text.
             If e.KeyboardDevice.IsKeyDown(Input.Key.LeftCtrl) Or e.KeyboardDevice.IsKeyDown(Input.Key.RightCtrl) Then
-                My.Application.Project.SetQuickInputKey(CByte(pressedKey - Input.Key.F1 + 1), box.SelectedText)
+                My.Application.Project.SetQuickInputKey(CByte(pressedKey - Input.Key.F1 + 1), k.SelectedText)
             Else
-                My.Application.Project.InstrQuickInput(CByte(pressedKey - Input.Key.F1 + 1), box)
+                My.Application.Project.InstrQuickInput(CByte(pressedKey - Input.Key.F1 + 1), k)
             End If
         End If
 

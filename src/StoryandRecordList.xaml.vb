@@ -283,29 +283,29 @@ Public Class StoryandRecordList
     End Sub
 
     Private Sub Button_Click_10(sender As Object, e As RoutedEventArgs)
-        Dim cStoryIndex As XElement = My.Application.Project.StoryIndexXESources
+        Dim sl As XElement = My.Application.Project.StoryIndexXESources
         ' Export is skipped when there is no story index or the save dialog returns an empty path.
-        If IsNothing(cStoryIndex) Then Exit Sub
+        If IsNothing(sl) Then Exit Sub
         Dim path As String = DialoadFunction.GetRtfSavePath()
         If path = "" Then
             Exit Sub
         End If
-        Dim cSaver As New asynchronousRTFS(RTFType.StoryLine, cStoryIndex)
-        cSaver.StartSave(path)
+        Dim r As New asynchronousRTFS(RTFType.StoryLine, sl)
+        r.StartSave(path)
     End Sub
 
     Private Sub Grid_MouseLeftButtonUp_1(sender As Object, e As MouseButtonEventArgs)
-        Dim cElement As XElement = CType(CType(sender, Grid).DataContext, XElement)
-        Dim recordId As Integer = CInt(cElement.@i)
+        Dim re As XElement = CType(CType(sender, Grid).DataContext, XElement)
+        Dim record As Integer = CInt(re.@i)
         ' The edit window code is "FR" plus the attribute i, so i="12" opens "FR12". A non-numeric
         ' value makes CInt throw.
-        My.Application.Project.OpenEditWindow("FR" & recordId).TryAct()
+        My.Application.Project.OpenEditWindow("FR" & record).TryAct()
     End Sub
 
     Private Sub Grid_MouseLeftButtonUp_2(sender As Object, e As MouseButtonEventArgs)
-        Dim cElement As XElement = CType(CType(sender, Grid).DataContext, XElement)
-        Dim storyId As Integer = CInt(cElement.@i)
-        My.Application.Project.OpenEditWindow("FS" & storyId).TryAct()
+        Dim re As XElement = CType(CType(sender, Grid).DataContext, XElement)
+        Dim story As Integer = CInt(re.@i)
+        My.Application.Project.OpenEditWindow("FS" & story).TryAct()
     End Sub
 
     Private Sub Button_Click_6(sender As Object, e As RoutedEventArgs)

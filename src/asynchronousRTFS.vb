@@ -66,44 +66,43 @@ Public Class asynchronousRTFS
     ''' </summary>
     Private Sub AddLine(ByVal s As String, ByVal Format As RtfFormat)
         If Not LineEnd Then Exit Sub
-        ' An unmatched format leaves prefix empty, so the text keeps the previous paragraph's
-        ' settings.
-        Dim prefix As String = ""
+        ' An unmatched format leaves F empty, so the text keeps the previous paragraph's settings.
+        Dim F As String = ""
         Select Case Format
             Case RtfFormat.Titel
-                prefix = "\pard\sl276\slmult1\qc\lang2052\b\f0\fs60 "
+                F = "\pard\sl276\slmult1\qc\lang2052\b\f0\fs60 "
             Case RtfFormat.ScendTitel
-                prefix = "\pard\sl276\slmult1\qc\lang2052\b\f0\fs48 "
+                F = "\pard\sl276\slmult1\qc\lang2052\b\f0\fs48 "
             Case RtfFormat.GroupTitel
-                prefix = "\pard\sl276\slmult1\b\fs48 "
+                F = "\pard\sl276\slmult1\b\fs48 "
             Case RtfFormat.text
-                prefix = "\pard\b0\sl276\slmult1\fs24 "
+                F = "\pard\b0\sl276\slmult1\fs24 "
             Case RtfFormat.CenterTitel
-                prefix = "\pard\sl276\slmult1\b\fs32 "
+                F = "\pard\sl276\slmult1\b\fs32 "
             Case RtfFormat.bolid
-                prefix = "\pard\b0\b\fs24 "
+                F = "\pard\b0\b\fs24 "
         End Select
-        Writer.WriteLine(prefix & RtfSaver.EscapeText(s) & "\par") : LineEnd = True
+        Writer.WriteLine(F & RtfSaver.EscapeText(s) & "\par") : LineEnd = True
     End Sub
     Private Sub NewLine(ByVal s As String, ByVal Format As RtfFormat)
         If Not LineEnd Then Exit Sub
-        Dim prefix As String = ""
+        Dim F As String = ""
         Select Case Format
             Case RtfFormat.Titel
-                prefix = "\pard\sl276\slmult1\qc\lang2052\b\f0\fs60 "
+                F = "\pard\sl276\slmult1\qc\lang2052\b\f0\fs60 "
             Case RtfFormat.ScendTitel
-                prefix = "\pard\sl276\slmult1\qc\lang2052\b\f0\fs48 "
+                F = "\pard\sl276\slmult1\qc\lang2052\b\f0\fs48 "
             Case RtfFormat.GroupTitel
-                prefix = "\pard\sl276\slmult1\b\fs48 "
+                F = "\pard\sl276\slmult1\b\fs48 "
             Case RtfFormat.text
                 ' This case has no \pard, so the previous paragraph's alignment and spacing carry
                 ' over.
-                prefix = "\b0\fs24 "
+                F = "\b0\fs24 "
             Case RtfFormat.CenterTitel
-                prefix = "\pard\sl276\slmult1\qc\b\fs32 "
+                F = "\pard\sl276\slmult1\qc\b\fs32 "
         End Select
         ' Leaves the paragraph open for AppenToLine until EndLine closes it.
-        Writer.Write(prefix & RtfSaver.EscapeText(s)) : LineEnd = False
+        Writer.Write(F & RtfSaver.EscapeText(s)) : LineEnd = False
     End Sub
     Private Sub AppenToLine(ByVal s As String, Optional ByVal fs As Integer = -1)
         If LineEnd Then Exit Sub
@@ -150,10 +149,10 @@ Public Class asynchronousRTFS
     ''' convert to an integer.
     ''' </summary>
     Private Sub OneVolumeWrite(ByVal xe As XElement)
-        Dim autoChapter As Boolean = My.Application.Project.AutoChapter
+        Dim AC As Boolean = My.Application.Project.AutoChapter
         For Each e As XElement In xe.Elements
             NewLine("", RtfFormat.GroupTitel)
-            If autoChapter Then
+            If AC Then
                 AppenToLine(" " & ChapterIntegerToStringConversion.Converting(e.@Nu))
             End If
             AppenToLine(e.@Titel.ToString)
@@ -179,16 +178,16 @@ Public Class asynchronousRTFS
                 AddLine("卷 " & e.@n.ToString, RtfFormat.CenterTitel)
                 For Each e1 In e.Elements
                     AddLine(e1.@n, RtfFormat.GroupTitel)
-                    Dim infoPath As String = System.IO.Path.Combine(My.Application.Project.StoryDir(CInt(e1.@i), False), "info.manux")
-                    If File.Exists(infoPath) Then
-                        Dim ele As XElement = XElement.Load(infoPath)
+                    Dim pth As String = System.IO.Path.Combine(My.Application.Project.StoryDir(CInt(e1.@i), False), "info.manux")
+                    If File.Exists(pth) Then
+                        Dim ele As XElement = XElement.Load(pth)
                         ' info.manux must contain Detail and MainLine elements, or First throws.
                         WriteAllText(ele.Elements(Story_Namespace + "Detail").First.Value)
-                        Dim mainLine As String = ele.Elements(Story_Namespace + "MainLine").First.Value
+                        Dim t As String = ele.Elements(Story_Namespace + "MainLine").First.Value
                         ' The main line heading appears only when there is text.
-                        If mainLine <> "" Then
+                        If t <> "" Then
                             AddLine("    主线：", RtfFormat.Bolid)
-                            WriteAllText(mainLine)
+                            WriteAllText(t)
                         End If
                     End If
                 Next
